@@ -11,7 +11,6 @@ Imports Microsoft.WindowsCE.Forms
 Imports System.Net.Sockets
 
 Partial Module Engine
-	Private Property GPSDecode As GPSdecoder
 
 	Function runprint(ByVal curprog As EngineObj.progdef) As String
 		Dim i As Integer

@@ -777,7 +777,7 @@ ErrOut:
         Dim sr As System.IO.StreamReader
         Dim tstr As String
         Dim tName, tName2 As String
-        tName2 = System.Reflection.Assembly.GetExecutingAssembly().GetName().CodeBase
+        tName2 = System.Reflection.Assembly.GetExecutingAssembly().Location
 
         k = 0
         codep = 0

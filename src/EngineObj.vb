@@ -415,4 +415,147 @@ Module EngineObj
 
     End Class
 
+    ''' <summary>
+    ''' The code words that runprint reads. Each takes the number that getvalue, getfloatvalue and
+    ''' getstringvalue read for the same token; the print terminators, which only runprint has,
+    ''' take the readers' end tokens (0, 8, 9, 10, 28, 35) and one free number. The function names
+    ''' are the words after ZFUNCTION (41) and the form names the words after ZFORMFUNC (44).
+    ''' </summary>
+    Public Enum TokenEnum
+        ZEOL = 0
+        ZINTVARB = 2
+        ZCRLF = 3
+        ZQUOTE = 5
+        ZEOLCRLF = 8
+        ZEOLCRLF2 = 9
+        ZSUB = 10
+        ZINTLITERAL = 11
+        ZFLOATLITERAL = 18
+        ZFLOATVARB = 19
+        ZINTVARBA = 21
+        ZFLOATVARBA = 22
+        ZSTRINGVARB = 23
+        ZCR = 28
+        ZLEFTSHIFT = 33
+        ZRIGHTSHIFT = 34
+        ZENDSUB = 35
+        ZCASEINT = 36
+        ZCASEFLOAT = 37
+        ZCASECHR = 38
+        ZCASEVAL = 39
+        ZCASEASC = 40
+        ZFUNCTION = 41
+        ZSTRINGVARBA = 42
+        ZCASESTRING = 43
+        ZFORMFUNC = 44
+        ZMINTVARBA = 45
+        ZMFLOATVARBA = 46
+        ZMSTRINGVARBA = 47
+        ZINTFUNC = 70
+        ZFLOATFUNC = 71
+        ZSTRINGFUNC = 72
+        ZKEYSTATE = 116
+        ZKEYDOWN = 117
+        ZBITGET = 124
+        ZINCS = 125
+        ZDECS = 126
+        ZCLIPGET = 128
+        ZWRITEBIT = 131
+        ZREADBIT = 132
+        ZRUNTIMER = 135
+        ZTOFLOAT = 139
+        ZFROMFLOAT = 140
+        ZSTRING = 141
+        ZCOM = 145
+        ZGPSFUNC = 151
+        ZFILE = 159
+        ZFILE2 = 160
+        ZKRDB = 162
+        ZSOCK = 165
+        ZREGISTRYFUNC = 170
+        'functions
+        ZSTRLOOKUP = 13
+        ZSTRLOOKDOWN = 15
+        ZARGS = 24
+        ZGETDATE = 27
+        ZGETTIME = 28
+        ZARGSPASSED = 36
+        ZARGSPASSEDINT = 37
+        ZARGSPASSEDFLOAT = 38
+        ZFORMAT = 42
+        ZARGSPASSEDSTRING = 43
+        ZLOOKUP = 46
+        ZLOOKDOWN = 47
+        ZPEEK = 50
+        ZGETLABEL = 53
+        ZGETTICS = 54
+        ZRANDOM = 57
+        ZMSGBOX = 58
+        ZINPUTBOX = 59
+        ZINSTR = 60
+        ZMID = 61
+        ZLEFT = 62
+        ZRIGHT = 63
+        ZLEN = 64
+        ZREPLACE = 65
+        ZABS = 73
+        ZACOS = 74
+        ZASIN = 75
+        ZATAN = 76
+        ZATAN2 = 77
+        ZCEILING = 78
+        ZCOS = 79
+        ZCOSH = 80
+        ZEXP = 81
+        ZFLOOR = 82
+        ZLOG = 83
+        ZLOG10 = 84
+        ZMAX = 85
+        ZMIN = 86
+        ZPOW = 87
+        ZROUND = 88
+        ZSIN = 89
+        ZSINH = 90
+        ZTAN = 91
+        ZTANH = 92
+        ZSQRT = 93
+        ZE = 94
+        ZGETWORD = 95
+        ZUCASE = 96
+        ZLCASE = 97
+        ZTRIM = 98
+        ZRTRIM = 99
+        ZLTRIM = 100
+        ZBEGINSWITH = 101
+        ZENCLOSEDIN = 102
+        ZPROPER = 103
+        ZPARSEVALUE = 104
+        ZINSERT = 105
+        ZOVERLAY = 106
+        ZSHUNT = 114
+        ZGETOWNER = 115
+        ZWILD = 129
+        ZHEX = 130
+        ZINT = 134
+        ZCOLORBOX = 137
+        ZAPPINFO = 138
+        ZFUZZY = 142
+        'form functions
+        ZFIELDSELECT = 5
+        ZTEXTGET = 6
+        ZADDBITMAP = 21
+        ZGETMOUSEDOWN = 27
+        ZMOUSEX = 28
+        ZMOUSEY = 29
+        ZGETMENU = 33
+        ZCREATEBITMAP = 41
+        ZMOUSEMOVEX = 43
+        ZMOUSEMOVEY = 44
+        ZGETMOUSEMOVE = 46
+        ZGETALLBUTTONS = 47
+        ZGETSELECTEDTEXT = 51
+        ZGETTEXTW = 71
+        ZGETTEXTH = 72
+    End Enum
+
 End Module

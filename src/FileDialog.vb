@@ -1,5 +1,13 @@
 Partial Public Class FileDialog
 
+    ''' <summary>
+    ''' The values of DialogType: 0 opens, 1 saves.
+    ''' </summary>
+    Public Enum Type
+        OpenFile = 0
+        SaveFile = 1
+    End Enum
+
     Public Property ZeusOnly() As Boolean
         Get
             Return mZeusOnly

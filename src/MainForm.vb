@@ -56,7 +56,7 @@ Partial Public Class MainForm
 
         ' The help page is help\<program>.htm under apppath(), lower-cased with the _ppc and .exe
         ' suffixes dropped. For example, Game_PPC.exe gives help\game.htm.
-        helpname = apppath() + "help\" + LCase(getfile(Reflection.Assembly.GetExecutingAssembly.GetName.CodeBase)).Replace("_ppc.exe", "").Replace(".exe", "") + ".htm"
+        helpname = apppath() + "help\" + LCase(System.IO.Path.GetFileName(Reflection.Assembly.GetExecutingAssembly.Location)).Replace("_ppc.exe", "").Replace(".exe", "") + ".htm"
         ' An empty helpname means there is no help page, and MiInstructions then shows
         ' Engine.Vinstructions instead.
         If System.IO.File.Exists(helpname) = False Then
@@ -73,7 +73,7 @@ Partial Public Class MainForm
 
         globaltics = GetMegaTicks(1)
         Dim hwndToRestore As IntPtr
-        Dim tname As String = getfile(Reflection.Assembly.GetExecutingAssembly.GetName.CodeBase)
+        Dim tname As String = System.IO.Path.GetFileName(Reflection.Assembly.GetExecutingAssembly.Location)
         ' This name is not lower-cased, so only the exact "_PPc.exe" casing is stripped from the
         ' title. Game_PPc.exe shows as "Game".
         tname = Replace(tname, "_PPc.exe", "")
@@ -116,10 +116,9 @@ Partial Public Class MainForm
         ZeusWindowForm = Me
 
 
-        ' m_msg is addressed to whichever window has focus right after ClipBox.Focus. docopy and
-        ' dopaste reuse that handle, so the clipboard works only if that window is ClipBox.
+        ' m_msg is addressed to ClipBox, the window that docopy and dopaste fill and read.
         ClipBox.Focus()
-        hwndToRestore = GetFocus()
+        hwndToRestore = ClipBox.Handle
         m_msg = Message.Create(hwndToRestore, 0, IntPtr.Zero, IntPtr.Zero)
         ' Starting the program from the timer lets Load finish and the form appear first.
         Timer1.Enabled = True
@@ -154,6 +153,8 @@ Partial Public Class MainForm
     ''' </summary>
     Private Sub MainForm_Closing(ByVal sender As System.Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles MyBase.Closing
         Dim z As Int32
+        ' Application.Exit raises Closing again; by then the engine is stopped and the ports closed.
+        If StopEngine = 1 Then Exit Sub
         For z = 1 To 5
             If Engine.SerialIO(z).PortOpen Then
                 Engine.SerialIO(z).PortOpen = False

@@ -190,7 +190,7 @@ Module Module1
     Public Function apppath() As String
         Dim execpath As String
         Dim sep As String
-        execpath = System.Reflection.Assembly.GetExecutingAssembly.GetName.CodeBase
+        execpath = System.Reflection.Assembly.GetExecutingAssembly.Location
         sep = Path.GetDirectoryName(execpath)
         Return sep & "\"
     End Function
