@@ -149,7 +149,7 @@ Partial Public Class MainForm
 
     ''' <summary>
     ''' Open ports are closed before StopEngine is set and the application exits. DoEvents between
-    ''' the Exit calls lets queued messages run.
+    ''' the Exit calls lets queued messages run; End then ends the program.
     ''' </summary>
     Private Sub MainForm_Closing(ByVal sender As System.Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles MyBase.Closing
         Dim z As Int32
@@ -168,6 +168,8 @@ Partial Public Class MainForm
         Application.Exit()
         Application.DoEvents()
         Application.Exit()
+        ' Under Mono the DoEvents after Application.Exit swallows the quit, so End ends the program.
+        End
 
 
     End Sub
@@ -187,6 +189,8 @@ Partial Public Class MainForm
         Application.Exit()
         Application.DoEvents()
         Application.Exit()
+        ' Under Mono the DoEvents after Application.Exit swallows the quit, so End ends the program.
+        End
     End Sub
 
     Public Sub docopy(ByVal tdat As String)
@@ -269,6 +273,7 @@ Partial Public Class MainForm
         Application.Exit()
         Application.DoEvents()
         Application.Exit()
+        End
     End Sub
 
     Private Sub MiInstructions_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MiInstructions.Click

@@ -1,0 +1,64 @@
+Imports System.Collections.Generic
+Imports System.Linq
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' Runs scripts the way the program does: the image is written into the runtime's own exe, MainForm
+''' is shown, and loadrun reads the image and runs it, as Timer1_Tick does.
+''' </summary>
+Public Module Harness
+
+    Public ReadOnly Header As String() = {"menu 0", "globals 10 10 10", "owner www.zeusmaker.example"}
+
+    Public Function RunScript(ParamArray lines() As String) As MainForm
+        Return RunImage(Header.Concat(lines))
+    End Function
+
+    Public Function RunImage(ByVal lines As IEnumerable(Of String)) As MainForm
+        MakeImage.WriteImage(GetType(MainForm).Assembly.Location, lines)
+        Engine.StopEngine = 0
+        EngineObj.progdata.lasterrorflag = 0
+        EngineObj.progdata.lasterrorproc = 2
+        For Each open As Form In Application.OpenForms.Cast(Of Form).ToList()
+            open.Dispose()
+        Next
+        Dim form As New MainForm
+        form.Show()
+        form.Timer1.Enabled = False
+        Engine.loadrun(EngineObj.prog)
+        Return form
+    End Function
+
+    ''' <summary>
+    ''' Runs action while a timer watches for a dialog (any form but MainForm); the dialog's caption
+    ''' and text are returned, and answer closes it (by default with Cancel).
+    ''' </summary>
+    Public Function WithDialog(ByVal action As Action, Optional ByVal answer As Action(Of Form) = Nothing) As String
+        Dim seen As String = Nothing
+        Dim watch As New Timer With {.Interval = 100}
+        AddHandler watch.Tick, Sub()
+                                   For Each open As Form In Application.OpenForms
+                                       If TypeOf open Is MainForm OrElse Not open.Visible Then Continue For
+                                       watch.Stop()
+                                       Dim field = open.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+                                       seen = open.Text & "|" & If(field Is Nothing, "", CStr(field.GetValue(open)))
+                                       If answer Is Nothing Then
+                                           open.DialogResult = DialogResult.Cancel
+                                       Else
+                                           answer(open)
+                                       End If
+                                       Exit For
+                                   Next
+                               End Sub
+        watch.Start()
+        action()
+        watch.Dispose()
+        Return seen
+    End Function
+
+    Public Function ConsoleText() As String
+        Return Engine.Output.Text
+    End Function
+
+End Module
