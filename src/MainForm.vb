@@ -140,6 +140,7 @@ Partial Public Class MainForm
     ''' The fields mirror the native process information block and must keep this order. As a class
     ''' it is passed by reference, so CreateProcess fills it in.
     ''' </summary>
+    <StructLayout(LayoutKind.Sequential)>
     Class ProcessInfo
         Public Process As Int32
         Public Thread As Int32

@@ -9,6 +9,7 @@ Module Module1
     ''' Receives the new process from CreateProcess. The four Integer fields mirror the native
     ''' PROCESS_INFORMATION layout in order and size, so they must not be reordered or retyped.
     ''' </summary>
+    <StructLayout(LayoutKind.Sequential)>
     Public Class ProcessInfo
         Public Process As Integer
         Public Thread As Integer

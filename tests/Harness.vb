@@ -1,7 +1,7 @@
 Imports System.Collections.Generic
+Imports System.Diagnostics
+Imports System.IO
 Imports System.Linq
-
-<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
 ''' Runs scripts the way the program does: the image is written into the runtime's own exe, MainForm
@@ -18,6 +18,8 @@ Public Module Harness
     Public Function RunImage(ByVal lines As IEnumerable(Of String)) As MainForm
         MakeImage.WriteImage(GetType(MainForm).Assembly.Location, lines)
         Engine.StopEngine = 0
+        Engine.ConsoleFlag = 0
+        Engine.FormFlag = 0
         EngineObj.progdata.lasterrorflag = 0
         EngineObj.progdata.lasterrorproc = 2
         For Each open As Form In Application.OpenForms.Cast(Of Form).ToList()
@@ -29,6 +31,30 @@ Public Module Harness
         Engine.loadrun(EngineObj.prog)
         Return form
     End Function
+
+    ''' <summary>
+    ''' Writes the script into a copy of the runtime named name.exe and starts it in its own process.
+    ''' </summary>
+    Public Function StartImage(ByVal name As String, ParamArray lines() As String) As Process
+        Dim runtime As String = GetType(MainForm).Assembly.Location
+        Dim target As String = Path.Combine(Path.GetDirectoryName(runtime), name & ".exe")
+        File.Copy(runtime, target, True)
+        File.Copy(runtime & ".config", target & ".config", True)
+        MakeImage.WriteImage(target, Header.Concat(lines))
+        Dim started As Process = Process.Start(New ProcessStartInfo("mono", target) With {.UseShellExecute = False, .RedirectStandardError = True})
+        Threading.Thread.Sleep(4000)
+        Return started
+    End Function
+
+    ''' <summary>
+    ''' Clicks at x, y inside the window titled title (xdotool under Xvfb).
+    ''' </summary>
+    Public Sub Click(ByVal title As String, ByVal x As Integer, ByVal y As Integer)
+        Dim script As String = "eval $(xdotool getwindowgeometry --shell $(xdotool search --name '^" & title & "$' | head -1)); " &
+                               "xdotool mousemove $((X+" & x & ")) $((Y+" & y & ")) click 1"
+        Process.Start("bash", "-c """ & script & """").WaitForExit()
+        Threading.Thread.Sleep(1000)
+    End Sub
 
     ''' <summary>
     ''' Runs action while a timer watches for a dialog (any form but MainForm); the dialog's caption

@@ -1,5 +1,4 @@
 Imports System.Diagnostics
-Imports System.IO
 
 Public Class StartTests
 
@@ -15,18 +14,10 @@ Public Class StartTests
 
     <Fact>
     Public Sub ProgramExitsByItselfWhenTheScriptEnds()
-        Dim runtime As String = GetType(MainForm).Assembly.Location
-        Dim dir As String = Path.GetDirectoryName(runtime)
-        Dim target As String = Path.Combine(dir, "EndsAlone.exe")
-        File.Copy(runtime, target, True)
-        File.Copy(runtime & ".config", target & ".config", True)
-        MakeImage.WriteImage(target, Header.Concat({"string done", "code 23 5 0 0 9 0"}))
-        Dim info As New ProcessStartInfo("mono", target) With {.UseShellExecute = False, .RedirectStandardError = True, .RedirectStandardOutput = True}
-        Using p As Process = Process.Start(info)
-            Dim errors As String = p.StandardError.ReadToEnd()
+        Using p As Process = StartImage("EndsAlone", "string done", "code 23 5 0 0 9 0")
             Assert.True(p.WaitForExit(30000))
             Assert.Equal(0, p.ExitCode)
-            Assert.Equal("", errors)
+            Assert.Equal("", p.StandardError.ReadToEnd())
         End Using
     End Sub
 
