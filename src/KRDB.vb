@@ -321,8 +321,9 @@ Public Class KRDB
 
             RecordWrite.Write(NewRecord)
             ' RecordCount seeks to end of file, which is where the status byte left the position,
-            ' so the field writes below still follow it.
-            TempIndex = RecordCount
+            ' so the field writes below still follow it. The status byte alone does not make a
+            ' whole record, so the count is still that of the records before this one.
+            TempIndex = RecordCount + 1
         End If
 
         ' Fields are written in definition order with no separators; ReadRecord depends on the

@@ -83,6 +83,29 @@ Public Module Harness
         Return seen
     End Function
 
+    ''' <summary>
+    ''' The code words of an expression that is the integer literal v, or the string literal i.
+    ''' </summary>
+    Public Function N(ByVal v As Integer) As String
+        Return "11 " & v & " 0 0"
+    End Function
+
+    Public Function S(ByVal i As Integer) As String
+        Return "5 " & i & " 0 0"
+    End Function
+
+    ''' <summary>
+    ''' Runs action once, after delay milliseconds, while a script runs (its pause pumps messages).
+    ''' </summary>
+    Public Sub Later(ByVal delay As Integer, ByVal action As Action)
+        Dim once As New Timer With {.Interval = delay}
+        AddHandler once.Tick, Sub()
+                                  once.Dispose()
+                                  action()
+                              End Sub
+        once.Start()
+    End Sub
+
     Public Function ConsoleText() As String
         Return Engine.Output.Text
     End Function
