@@ -149,7 +149,7 @@ Partial Module Engine
                 ZWinForm.PolyBrushColor(item) = Color.FromArgb(getvalue(curprog, 0), getvalue(curprog, 0), getvalue(curprog, 0))
             Case 582 'formmenu: item 1 to 20, text
                 item = getvalue(curprog, 0)
-                Dim mi As MenuItem = CType(CallByName(ZeusWindowForm, "MI" & item, CallType.Get), MenuItem)
+                Dim mi As MenuItem = CType(GetType(MainForm).GetProperty("MI" & item, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(ZeusWindowForm), MenuItem)
                 mi.Text = getstringvalue(curprog, 0)
                 If Not ZeusWindowForm.MiYourMenu.MenuItems.Contains(mi) Then ZeusWindowForm.MiYourMenu.MenuItems.Add(mi)
                 ZeusMenuFlags(item) = 1

@@ -395,7 +395,11 @@ Public Class ZeusForm
                 If imageloaded = 1 Then
                     img.Dispose()
                 End If
-                img = New Bitmap(tfile)
+                ' The image is read natively, so the path takes this machine's separator; a 32-bit
+                ' copy lets the colour key make its pixels transparent.
+                Using loaded As New Bitmap(tfile.Replace("\", IO.Path.DirectorySeparatorChar))
+                    img = New Bitmap(loaded)
+                End Using
                 tg = Graphics.FromImage(img)
             Catch ex As Exception
                 imageloaded = 0
