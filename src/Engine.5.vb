@@ -5,8 +5,18 @@ Partial Module Engine
 
     ''' <summary>
     ''' Reads one selector and returns the current time in the chosen form. Each field reads
-    ''' DateTime.Now on its own, so fields are not taken from a single moment.
+    ''' SystemNow on its own, so fields are not taken from a single moment.
     ''' </summary>
+    ''' <summary>
+    ''' The local time of the clock that GetSystemTime reads, so that settime and setdate are read
+    ''' back.
+    ''' </summary>
+    Public Function SystemNow() As DateTime
+        Dim st As New SYSTEMTIME
+        GetSystemTime(st)
+        Return New DateTime(st.wYear, st.wMonth, st.wDay, st.wHour, st.wMinute, st.wSecond, st.wMilliseconds, DateTimeKind.Utc).ToLocalTime
+    End Function
+
     Public Function rungettime(ByVal curprog As EngineObj.progdef) As String
         Dim idx As Integer
         Dim s As String
@@ -34,54 +44,54 @@ Partial Module Engine
             ' Unpadded fields, so 9:05:03 comes out as "9:5:3"; selector 1 pads it to "09:05:03".
             Case 0
                 ReDim tstr(4)
-                tstr(0) = System.DateTime.Now.Hour.ToString
+                tstr(0) = SystemNow().Hour.ToString
                 tstr(1) = ":"
-                tstr(2) = System.DateTime.Now.Minute.ToString
+                tstr(2) = SystemNow().Minute.ToString
                 tstr(3) = ":"
-                tstr(4) = System.DateTime.Now.Second.ToString
+                tstr(4) = SystemNow().Second.ToString
                 Return (String.Concat(tstr))
 
             Case 1
                 ReDim tstr(4)
-                tstr(0) = Format(System.DateTime.Now.Hour, "00").ToString
+                tstr(0) = Format(SystemNow().Hour, "00").ToString
                 tstr(1) = ":"
-                tstr(2) = Format(System.DateTime.Now.Minute, "00").ToString
+                tstr(2) = Format(SystemNow().Minute, "00").ToString
                 tstr(3) = ":"
-                tstr(4) = Format(System.DateTime.Now.Second, "00").ToString
+                tstr(4) = Format(SystemNow().Second, "00").ToString
                 Return (String.Concat(tstr))
 
             Case 2  'Greenwhich Mean Time
-                Return (System.DateTime.UtcNow.ToString)
+                Return (SystemNow().ToUniversalTime.ToString)
 
             Case 3  'Total seconds from midnight
                 ' Seconds since midnight, for example 9:05:03 gives 9*3600 + 5*60 + 3 = 32703.
-                rslt = (System.DateTime.Now.Hour * 3600) + (System.DateTime.Now.Minute * 60) + (System.DateTime.Now.Second)
+                rslt = (SystemNow().Hour * 3600) + (SystemNow().Minute * 60) + (SystemNow().Second)
                 Return (rslt.ToString)
 
             Case 4
-                i = System.DateTime.Now.Hour
+                i = SystemNow().Hour
                 s = i.ToString
                 Return (s)
 
             Case 5
-                i = System.DateTime.Now.Minute
+                i = SystemNow().Minute
                 s = i.ToString
                 Return (s)
 
             Case 6
-                i = System.DateTime.Now.Second
+                i = SystemNow().Second
                 s = i.ToString
                 Return (s)
 
             Case 7
-                i = System.DateTime.Now.Millisecond
+                i = SystemNow().Millisecond
                 s = i.ToString
                 Return (s)
 
             Case Else
                 ' Any selector not listed falls through to TimeOfDay, which includes fractional
                 ' seconds.
-                tspan = System.DateTime.Now.TimeOfDay
+                tspan = SystemNow().TimeOfDay
                 Return (tspan.ToString)
 
         End Select
@@ -103,68 +113,68 @@ Partial Module Engine
 
             Case 0  '2 or 4 digit year
                 ReDim tstr(4)
-                tstr(0) = System.DateTime.Now.Year.ToString
+                tstr(0) = SystemNow().Year.ToString
                 tstr(1) = "-"
-                tstr(2) = System.DateTime.Now.Month.ToString
+                tstr(2) = SystemNow().Month.ToString
                 tstr(3) = "-"
-                tstr(4) = System.DateTime.Now.Day.ToString
+                tstr(4) = SystemNow().Day.ToString
                 Return (String.Concat(tstr))
 
             Case 1
                 ReDim tstr(4)
-                tstr(0) = Format(System.DateTime.Now.Year, "0000").ToString
+                tstr(0) = Format(SystemNow().Year, "0000").ToString
                 tstr(1) = "-"
-                tstr(2) = Format(System.DateTime.Now.Month, "00").ToString
+                tstr(2) = Format(SystemNow().Month, "00").ToString
                 tstr(3) = "-"
-                tstr(4) = Format(System.DateTime.Now.Day, "00").ToString
+                tstr(4) = Format(SystemNow().Day, "00").ToString
                 Return (String.Concat(tstr))
 
             Case 2
                 ReDim tstr(4)
-                tstr(0) = Format(System.DateTime.Now.Month, "00").ToString
+                tstr(0) = Format(SystemNow().Month, "00").ToString
                 tstr(1) = "/"
-                tstr(2) = Format(System.DateTime.Now.Day, "00").ToString
+                tstr(2) = Format(SystemNow().Day, "00").ToString
                 tstr(3) = "/"
                 ' Subtracts 2000 from the year, so this gives two digits only for years 2000 to
                 ' 2099.
-                tstr(4) = Format(System.DateTime.Now.Year - 2000, "00").ToString
+                tstr(4) = Format(SystemNow().Year - 2000, "00").ToString
                 Return (String.Concat(tstr))
 
             Case 3
                 ReDim tstr(4)
-                tstr(0) = Format(System.DateTime.Now.Month, "00").ToString
+                tstr(0) = Format(SystemNow().Month, "00").ToString
                 tstr(1) = "/"
-                tstr(2) = Format(System.DateTime.Now.Day, "00").ToString
+                tstr(2) = Format(SystemNow().Day, "00").ToString
                 tstr(3) = "/"
-                tstr(4) = Format(System.DateTime.Now.Year, "0000").ToString
+                tstr(4) = Format(SystemNow().Year, "0000").ToString
                 Return (String.Concat(tstr))
 
             Case 4
-                i = System.DateTime.Now.Year
+                i = SystemNow().Year
                 s = i.ToString
                 Return (s)
 
             Case 5
-                i = System.DateTime.Now.Month
+                i = SystemNow().Month
                 s = i.ToString
                 Return (s)
 
             Case 6
-                i = System.DateTime.Now.Day
+                i = SystemNow().Day
                 s = i.ToString
                 Return (s)
 
             Case 7
-                Return (System.DateTime.Now.DayOfWeek.ToString)
+                Return (SystemNow().DayOfWeek.ToString)
 
 
             Case 8
-                i = System.DateTime.Now.DayOfYear
+                i = SystemNow().DayOfYear
                 s = i.ToString
                 Return (s)
 
             Case Else
-                Return (DateTime.Now.ToString)
+                Return (SystemNow().ToString)
 
         End Select
 

@@ -11,16 +11,21 @@ Namespace Global.Microsoft.WindowsCE.Forms
     End Class
 
     ''' <summary>
-    ''' Delivers a message to the window its handle names, as the device's SendMessage does.
+    ''' Delivers a message to the edit window its handle names. Mono's text boxes leave WM_COPY and
+    ''' WM_PASTE to the caller, so they are carried out here as the device's edit control does them:
+    ''' the selection goes to the clipboard, or the clipboard's text replaces the selection.
     ''' </summary>
     Public Class MessageWindow
         Public Shared Function SendMessage(ByRef m As System.Windows.Forms.Message) As Integer
-            Dim target As System.Windows.Forms.Control = System.Windows.Forms.Control.FromHandle(m.HWnd)
-            If target Is Nothing Then Return 0
-            Dim args() As Object = {m}
-            GetType(System.Windows.Forms.Control).GetMethod("WndProc", System.Reflection.BindingFlags.NonPublic Or System.Reflection.BindingFlags.Instance).Invoke(target, args)
-            m = CType(args(0), System.Windows.Forms.Message)
-            Return m.Result.ToInt32
+            Dim box As System.Windows.Forms.TextBoxBase = TryCast(System.Windows.Forms.Control.FromHandle(m.HWnd), System.Windows.Forms.TextBoxBase)
+            If box Is Nothing Then Return 0
+            Select Case m.Msg
+                Case &H301
+                    box.Copy()
+                Case &H302
+                    box.Paste()
+            End Select
+            Return 0
         End Function
     End Class
 

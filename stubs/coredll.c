@@ -13,6 +13,16 @@
 
 extern char **environ;
 
+/* Device paths use backslashes; this machine's use slashes. The result lives until the next call. */
+static const char *local_path(const char *path)
+{
+    static char buf[4096];
+    size_t i;
+    for (i = 0; path[i] && i < sizeof buf - 1; i++) buf[i] = path[i] == '\\' ? '/' : path[i];
+    buf[i] = 0;
+    return buf;
+}
+
 typedef struct { uint16_t wYear, wMonth, wDayOfWeek, wDay, wHour, wMinute, wSecond, wMilliseconds; } SYSTEMTIME;
 typedef struct { int32_t Process, Thread, ProcessID, ThreadID; } PROCESSINFO;
 
@@ -69,10 +79,63 @@ int CreateProcess(const char *image, const char *cmdline, void *pa, void *ta, in
                   void *env, void *dir, void *startup, PROCESSINFO *pi)
 {
     pid_t pid;
+    if (image == NULL) return 0;
+    image = local_path(image);
     char *argv[3] = { (char *)image, (char *)cmdline, NULL };
     if (cmdline == NULL || cmdline[0] == 0) argv[1] = NULL;
-    if (image == NULL || posix_spawnp(&pid, image, NULL, NULL, argv, environ) != 0)
+    if (posix_spawnp(&pid, image, NULL, NULL, argv, environ) != 0)
         return 0;
     if (pi) { pi->Process = pid; pi->Thread = pid; pi->ProcessID = pid; pi->ThreadID = pid; }
     return 1;
+}
+
+/* Reads the sound (a file name, or the bytes themselves with SND_MEMORY) as WAV and answers as
+ * PlaySound does: 1 for a sound it can play, 0 otherwise. Nothing is played; where
+ * COREDLL_SOUND_LOG names a file, each good sound's format is written there. */
+#define SND_MEMORY 0x4
+#define SND_FILENAME 0x20000
+
+static uint32_t le32(const unsigned char *p) { return p[0] | p[1] << 8 | p[2] << 16 | (uint32_t)p[3] << 24; }
+static uint16_t le16(const unsigned char *p) { return p[0] | p[1] << 8; }
+
+int PlaySound(const void *sound, void *hmod, int flags)
+{
+    unsigned char *data = NULL;
+    long size = 0;
+    const char *what = "memory";
+    if (sound == NULL) return 0;
+    if (flags & SND_MEMORY) {
+        data = (unsigned char *)sound;
+        if (memcmp(data, "RIFF", 4) != 0) return 0;
+        size = le32(data + 4) + 8;   /* the RIFF size counts what follows its first 8 bytes */
+    } else {
+        FILE *f = fopen(local_path((const char *)sound), "rb");
+        what = (const char *)sound;
+        if (f == NULL) return 0;
+        fseek(f, 0, SEEK_END); size = ftell(f); fseek(f, 0, SEEK_SET);
+        data = malloc(size > 0 ? size : 1);
+        if (fread(data, 1, size, f) != (size_t)size) size = 0;
+        fclose(f);
+    }
+    int ok = 0; uint16_t format = 0, channels = 0, bits = 0; uint32_t rate = 0, length = 0;
+    if (size >= 12 && memcmp(data, "RIFF", 4) == 0 && memcmp(data + 8, "WAVE", 4) == 0) {
+        long pos = 12; int fmt = 0;
+        while (pos + 8 <= size) {
+            uint32_t chunk = le32(data + pos + 4);
+            if (memcmp(data + pos, "fmt ", 4) == 0 && chunk >= 16 && pos + 8 + 16 <= size) {
+                format = le16(data + pos + 8); channels = le16(data + pos + 10);
+                rate = le32(data + pos + 12); bits = le16(data + pos + 22); fmt = 1;
+            } else if (memcmp(data + pos, "data", 4) == 0 && fmt && pos + 8 + (long)chunk <= size) {
+                length = chunk; ok = channels > 0 && rate > 0; break;
+            }
+            pos += 8 + chunk + (chunk & 1);
+        }
+    }
+    const char *log = getenv("COREDLL_SOUND_LOG");
+    if (ok && log != NULL) {
+        FILE *l = fopen(log, "a");
+        if (l) { fprintf(l, "%s format=%u channels=%u rate=%u bits=%u bytes=%u\n", what, format, channels, rate, bits, length); fclose(l); }
+    }
+    if (!(flags & SND_MEMORY)) free(data);
+    return ok;
 }
