@@ -259,7 +259,8 @@ DoFunction:
 					Tempstring = curprog.Passedstrings.ToString
 					GoTo AddToString
 				Case EngineObj.TokenEnum.ZFORMAT
-					Tempstring = Format(getfloatvalue(curprog, 0), getstringvalue(curprog, 0))
+					' Qualified: the file imports System.String, whose Format would take the number as the format.
+					Tempstring = Strings.Format(getfloatvalue(curprog, 0), getstringvalue(curprog, 0))
 					GoTo AddToString
 				Case EngineObj.TokenEnum.ZABS
 					Dim F As Single
@@ -458,7 +459,7 @@ DoFunction:
 					Tempstring = i.ToString
 					GoTo AddToString
 				Case EngineObj.TokenEnum.ZENCLOSEDIN
-					i = runbeginswith(curprog)
+					i = runendswith(curprog)
 					Tempstring = i.ToString
 					GoTo AddToString
 				Case EngineObj.TokenEnum.ZPARSEVALUE

@@ -180,9 +180,17 @@ Partial Module Engine
 
     End Function
 
+    ''' <summary>
+    ''' Returns the program's command-line argument that the operand names: 0 is the program
+    ''' itself, 1 the first argument; "" past the last.
+    ''' </summary>
     Public Function runargs(ByVal curprog As EngineObj.progdef) As String
         Dim idx As Integer
+        Dim args() As String = Environment.GetCommandLineArgs()
 
+        idx = getvalue(curprog, 0)
+        If idx < 0 Or idx >= args.Length Then Return ""
+        Return args(idx)
     End Function
 
     Public Function doruncolorbox(ByVal curprog As EngineObj.progdef) As String

@@ -352,7 +352,7 @@ fgotofunc:      'Handle Functions
                 Case 101
                     ReturnString = runbeginswith(curprog).ToString
                 Case 102
-                    ReturnString = runbeginswith(curprog).ToString
+                    ReturnString = runendswith(curprog).ToString
                 Case 104
                     ReturnString = runparsevalue(curprog)
                 Case 105

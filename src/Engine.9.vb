@@ -283,7 +283,7 @@ Partial Module Engine
                         Case 101
                             f = runbeginswith(curprog)
                         Case 102
-                            f = runbeginswith(curprog)
+                            f = runendswith(curprog)
                         Case 104
                             f = CSng(runparsevalue(curprog))
                         Case 105

@@ -93,7 +93,7 @@ Public Class ConsoleTests
 
     <Fact>
     Public Sub QuitEndsTheRunningProgram()
-        Using p As Process = StartImage("Quits", "code 8 11 100 0 0 2 0")
+        Using p As Process = StartImage("Quits", "", "code 8 11 100 0 0 2 0")
             Click("Quits", 13, 9)
             Click("Quits", 28, 55)
             Assert.True(p.WaitForExit(20000))

@@ -35,13 +35,13 @@ Public Module Harness
     ''' <summary>
     ''' Writes the script into a copy of the runtime named name.exe and starts it in its own process.
     ''' </summary>
-    Public Function StartImage(ByVal name As String, ParamArray lines() As String) As Process
+    Public Function StartImage(ByVal name As String, ByVal args As String, ParamArray lines() As String) As Process
         Dim runtime As String = GetType(MainForm).Assembly.Location
         Dim target As String = Path.Combine(Path.GetDirectoryName(runtime), name & ".exe")
         File.Copy(runtime, target, True)
         File.Copy(runtime & ".config", target & ".config", True)
         MakeImage.WriteImage(target, Header.Concat(lines))
-        Dim started As Process = Process.Start(New ProcessStartInfo("mono", target) With {.UseShellExecute = False, .RedirectStandardError = True})
+        Dim started As Process = Process.Start(New ProcessStartInfo("mono", target & " " & args) With {.UseShellExecute = False, .RedirectStandardError = True})
         Threading.Thread.Sleep(4000)
         Return started
     End Function

@@ -14,7 +14,7 @@ Public Class StartTests
 
     <Fact>
     Public Sub ProgramExitsByItselfWhenTheScriptEnds()
-        Using p As Process = StartImage("EndsAlone", "string done", "code 23 5 0 0 9 0")
+        Using p As Process = StartImage("EndsAlone", "", "string done", "code 23 5 0 0 9 0")
             Assert.True(p.WaitForExit(30000))
             Assert.Equal(0, p.ExitCode)
             Assert.Equal("", p.StandardError.ReadToEnd())

@@ -17,7 +17,7 @@ Public Class SystemTests
     Public Sub ClipboardCarriesTextWithinAndBetweenPrograms()
         RunScript("string copied", "code 127 " & S(0) & "  23 128 0 9  0")
         Assert.Equal("copied" & vbCrLf, ConsoleText())
-        Using other As Process = StartImage("ClipOwner", "string from another program", "code 127 " & S(0) & "  8 " & N(100) & " 2 6")
+        Using other As Process = StartImage("ClipOwner", "", "string from another program", "code 127 " & S(0) & "  8 " & N(100) & " 2 6")
             RunScript("code 23 128 0 9  0")
             Assert.Equal("from another program" & vbCrLf, ConsoleText())
             other.Kill()
