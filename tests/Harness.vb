@@ -28,7 +28,13 @@ Public Module Harness
         Dim form As New MainForm
         form.Show()
         form.Timer1.Enabled = False
+        Dim unexpected As String = Nothing
+        Dim watchdog As New Timer With {.Interval = 5000}
+        AddHandler watchdog.Tick, Sub() If unexpected Is Nothing Then unexpected = Answer(Nothing)
+        watchdog.Start()
         Engine.loadrun(EngineObj.prog)
+        watchdog.Dispose()
+        If unexpected IsNot Nothing Then Throw New Exception("dialog: " & unexpected)
         Return form
     End Function
 
@@ -63,24 +69,25 @@ Public Module Harness
     Public Function WithDialog(ByVal action As Action, Optional ByVal answer As Action(Of Form) = Nothing) As String
         Dim seen As String = Nothing
         Dim watch As New Timer With {.Interval = 100}
-        AddHandler watch.Tick, Sub()
-                                   For Each open As Form In Application.OpenForms
-                                       If TypeOf open Is MainForm OrElse Not open.Visible Then Continue For
-                                       watch.Stop()
-                                       Dim field = open.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
-                                       seen = open.Text & "|" & If(field Is Nothing, "", CStr(field.GetValue(open)))
-                                       If answer Is Nothing Then
-                                           open.DialogResult = DialogResult.Cancel
-                                       Else
-                                           answer(open)
-                                       End If
-                                       Exit For
-                                   Next
-                               End Sub
+        AddHandler watch.Tick, Sub() If seen Is Nothing Then seen = Harness.Answer(answer)
         watch.Start()
         action()
         watch.Dispose()
         Return seen
+    End Function
+
+    ''' <summary>
+    ''' Finds an open dialog, returns its caption and text and closes it with answer, or Nothing.
+    ''' </summary>
+    Private Function Answer(ByVal close As Action(Of Form)) As String
+        For Each open As Form In Application.OpenForms
+            If TypeOf open Is MainForm OrElse Not open.Visible Then Continue For
+            Dim field = open.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+            Dim seen As String = open.Text & "|" & If(field Is Nothing, "", CStr(field.GetValue(open)))
+            If close Is Nothing Then open.DialogResult = DialogResult.Cancel Else close(open)
+            Return seen
+        Next
+        Return Nothing
     End Function
 
     ''' <summary>
@@ -105,6 +112,20 @@ Public Module Harness
                               End Sub
         once.Start()
     End Sub
+
+    ''' <summary>
+    ''' One code line from words with labels: "@name" marks the position of the next word and
+    ''' "#name" stands for that position. The words are the whole code of the script.
+    ''' </summary>
+    Public Function Code(ByVal words As String) As String
+        Dim list() As String = words.Split({" "c, ControlChars.Lf, ControlChars.Cr}, StringSplitOptions.RemoveEmptyEntries)
+        Dim labels As New Dictionary(Of String, Integer)
+        Dim position As Integer = 0
+        For Each word As String In list
+            If word.StartsWith("@") Then labels(word.Substring(1)) = position Else position += 1
+        Next
+        Return "code " & String.Join(" ", list.Where(Function(w) Not w.StartsWith("@")).Select(Function(w) If(w.StartsWith("#"), labels(w.Substring(1)).ToString, w)))
+    End Function
 
     Public Function ConsoleText() As String
         Return Engine.Output.Text
