@@ -31,4 +31,24 @@ Public Class StatementTests
         Assert.Equal(42, ints(9))
     End Sub
 
+    <Fact>
+    Public Sub ControlFlow()
+        RunScript("float 1.5", "float 2", "float 0", "float 1", "float 0.5", "string abc",
+                  Code($"5 #sub  2 #skip  1 0 {N(99)}
+                        @skip 11 #t1 #f1 {N(3)} 2 {N(2)} 0  1 1 {N(1)}  2 #e1  @f1 1 1 {N(2)}  @e1
+                        11 #t2 #f2 {N(1)} 2 {N(2)} 0  1 2 {N(1)}  2 #e2  @f2 1 2 {N(2)}  @e2
+                        14 #t3 #f3 18 0 0 0 1 18 1 0 0 0  1 3 {N(1)}  @f3
+                        66 #t4 #f4 {S(0)} 0 {S(0)} 0  1 4 {N(1)}  @f4
+                        16 {N(1)} @var 6 0 {N(4)} {N(1)} #after  1 5 2 5 0 2 6 1 0  17 #var @after
+                        67 18 2 0 0 @fvar 2 0 18 3 0 0 18 4 0 0 #fafter  125 1 7  68 #fvar @fafter
+                        108 {N(2)}  111 {N(1)} #c2  1 8 {N(1)}  2 #endsel  @c2 111 {N(2)} #c3  1 8 {N(2)}  2 #endsel  @c3 112  1 8 {N(9)}  @endsel
+                        45 {N(1)} #endtable #b0 #b1 @endtable  @b0 1 9 {N(100)} 2 #cont  @b1 1 9 {N(200)}  @cont
+                        52 {N(0)} #endt #g0 @endt  0
+                        @sub 1 0 {N(1)} 6
+                        @g0 1 10 {N(7)} 6
+                        @t1 @t2 @t3 @t4"))
+        Assert.Equal({1, 1, 2, 1, 1, 10, 4, 3, 2, 200, 7}, EngineObj.prog.intvarbs.Take(11).ToArray())
+        Assert.Equal(1, Engine.EndCommandReached)
+    End Sub
+
 End Class
