@@ -51,4 +51,29 @@ Public Class StatementTests
         Assert.Equal(1, Engine.EndCommandReached)
     End Sub
 
+    <Fact>
+    Public Sub FunctionsSubsAndClearing()
+        RunScript("float 1.5", "float 2", "string x", "string <", "string >",
+                  Code($"1 0 70 #fadd #r1 2 {N(3)} 2 {N(4)} 99 @r1 0 0
+                        25 0 71 #ff #r2 19 18 0 0 0 99 @r2 0 0
+                        32 0 72 #fs #r3 23 {S(0)} 99 @r3 0 0
+                        21 #fsub #r4 2 {N(1)} 23 {S(0)} 19 18 0 0 0 99 @r4
+                        23 2 0 0 19 0 1 23 0 1 2 1000001 1 2 1000002 1 9
+                        1 5 {N(5)}  44  1 6 2 5 0 11 1 1 0  1 1000003 {N(3)}  55  1 7 2 1000003 0 11 1 1 0  23 2 6 0 2 7 1 9
+                        1 1000003 {N(3)}  56  23 2 6 0 2 1000003 1 9  0
+                        @fadd 18 3 1 1  1 2 2 0 0 2 1 1 0  20 2 2 0 0
+                        @ff 18 1 2 1  25 1 19 0 0 18 1 3 0  20 19 1 0 0
+                        @fs 18 1 1 2  32 1 5 1 0 23 0 1 5 2 1 0  20 23 1 0 0
+                        @fsub 18 1 1 1  1 1000001 41 36 0 0  1 1000002 41 43 0 0  20 0"))
+        Assert.Equal("73<x>31|11|00|", ConsoleText().Replace(vbCrLf, "|"))
+    End Sub
+
+    <Fact>
+    Public Sub OnErrorGoesToTheScriptsHandler()
+        RunScript(Code($"31 1 #handler  1 0 11 1 0 11 0 10 0  1 2 {N(2)}  0  @handler 1 1 {N(1)}  0"))
+        Assert.Equal({1, 1, 0}, EngineObj.prog.intvarbs.Take(3).ToArray())
+        Assert.Equal(11, EngineObj.progdata.lasterrornum)
+        Assert.Contains("zero", EngineObj.progdata.lasterrormsg)
+    End Sub
+
 End Class
