@@ -105,15 +105,16 @@ Public Class Socksc
     ''' on its next pass.
     ''' </summary>
     Public Sub SockConnect(ByVal address As String, ByVal port As Integer)
-        If ConnectThreadStat = 0 Then
-            ConnectThread = New Thread(New ThreadStart(AddressOf ConnectProc))
-            ConnectThread.Start()
-            State = 1
-        End If
         LastError = 0
         RemName = address
         RemPort = port
         StateCommand = 1
+        ' The thread starts after the command and state are set, so its loop sees them.
+        If ConnectThreadStat = 0 Then
+            State = 1
+            ConnectThread = New Thread(New ThreadStart(AddressOf ConnectProc))
+            ConnectThread.Start()
+        End If
     End Sub
 
     ''' <summary>
