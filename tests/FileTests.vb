@@ -1,0 +1,32 @@
+Imports System.IO
+
+Public Class FileTests
+
+    Private ReadOnly Folder As String = Path.GetDirectoryName(GetType(MainForm).Assembly.Location)
+
+    <Fact>
+    Public Sub TextAndBinaryFilesAreWrittenAndReadBack()
+        File.Delete(Path.Combine(Folder, "f.txt"))
+        RunScript("string .f.txt", "string one", "string two", "string three", "string .b.bin", "string AB",
+                  $"code 160 620 1 {S(0)} 1  160 622 1 {S(1)}  160 622 1 {S(2)}  160 621 1  160 620 1 {S(0)} 2  160 622 1 {S(3)}  160 621 1",
+                  $"code 160 620 2 {S(0)} 0  23 159 623 2 1 9  23 160 625 2 1 9  23 160 624 2 1 9  160 621 2",
+                  $"code 23 159 629 {S(0)} 1 9  23 159 641 {S(0)} 1 9  23 159 638 {S(0)} {N(1)} 1 9",
+                  $"code 160 620 3 {S(4)} 6  160 628 3 {S(5)}  23 160 639 3 1 9  160 626 3 {N(1)}  23 160 627 3 1 9  160 621 3  0")
+        Dim expected As String = "one|116|0|one|one" & vbLf & "two" & vbLf & "three" & vbLf & "|14|2|66|"
+        Assert.Equal(expected, ConsoleText().Replace(vbCrLf, "|"))
+    End Sub
+
+    <Fact>
+    Public Sub FilesAndFoldersAreCopiedMovedDeletedAndChanged()
+        Dim current As String = Directory.GetCurrentDirectory()
+        File.WriteAllText(Path.Combine(Folder, "c.txt"), "x")
+        File.Delete(Path.Combine(Folder, "moved.txt"))
+        RunScript("string .c.txt", "string .copy.txt", "string .moved.txt", "string .sub", "string +sub",
+                  $"code 23 160 634 {S(0)} {S(1)} 1 160 633 {S(1)} {S(2)} 1 160 632 {S(0)} 1 9",
+                  $"code 23 159 638 {S(0)} {N(2)} 1 159 638 {S(2)} {N(2)} 1 9",
+                  $"code 23 160 643 {S(3)} 1 160 644 {S(4)} 1 9  23 159 645 1 9  23 160 642 {S(4)} 1 9  0")
+        Directory.SetCurrentDirectory(current)
+        Assert.Equal("111|FalseTrue|11|" & Path.Combine(Folder, "sub") & "|1|", ConsoleText().Replace(vbCrLf, "|"))
+    End Sub
+
+End Class
