@@ -123,6 +123,8 @@ Partial Public Class FileDialog
         loadfolders(mPath)
         loadfiles(mPath)
         DPath.Text = mPath
+        ' The caller's default file name is offered in the name box.
+        FName.Text = mFileName
 
     End Sub
     Sub loadfiles(ByVal xPath As String)

@@ -197,7 +197,7 @@ Module Module1
     End Function
 
     ''' <summary>
-    ''' Returns dat up to and including its last backslash, or "" when there is none. Example:
+    ''' Returns dat up to and including its last backslash (or slash, this machine's separator), or "" when there is none. Example:
     ''' "\My Documents\a.txt" gives "\My Documents\".
     ''' </summary>
     Public Function getdir(ByVal dat As String) As String
@@ -207,7 +207,7 @@ Module Module1
 
         On Error GoTo errout
         For rc = rb To 1 Step -1
-            If Mid(dat, rc, 1) = "\" Then
+            If Mid(dat, rc, 1) = "\" Or Mid(dat, rc, 1) = "/" Then
                 Return Mid(dat, 1, rc)
             End If
         Next
@@ -677,7 +677,7 @@ errout:
     End Function
 
     ''' <summary>
-    ''' Returns the part after the last backslash, or "" when there is none. A bare "a.txt"
+    ''' Returns the part after the last backslash (or slash, this machine's separator), or "" when there is none. A bare "a.txt"
     ''' therefore gives "", as does a path ending in "\". Example: "\My Documents\a.txt" gives
     ''' "a.txt".
     ''' </summary>
@@ -688,7 +688,7 @@ errout:
 
         On Error GoTo errout
         For rc = rb To 1 Step -1
-            If Mid(dat, rc, 1) = "\" Then
+            If Mid(dat, rc, 1) = "\" Or Mid(dat, rc, 1) = "/" Then
                 ' A length of 999 stands for the rest of the string. A longer file name is cut
                 ' to 999 characters.
                 Return Mid(dat, rc + 1, 999)

@@ -1,4 +1,5 @@
 Imports System.IO
+Imports System.Linq
 
 Public Class FileTests
 
@@ -27,6 +28,28 @@ Public Class FileTests
                   $"code 23 160 643 {S(3)} 1 160 644 {S(4)} 1 9  23 159 645 1 9  23 160 642 {S(4)} 1 9  0")
         Directory.SetCurrentDirectory(current)
         Assert.Equal("111|FalseTrue|11|" & Path.Combine(Folder, "sub") & "|1|", ConsoleText().Replace(vbCrLf, "|"))
+    End Sub
+
+    <Fact>
+    Public Sub FileDialogListsTheFolderAndReturnsTheChoice()
+        Directory.CreateDirectory(Path.Combine(Folder, "dlg", "inner"))
+        File.WriteAllText(Path.Combine(Folder, "dlg", "a.txt"), "a")
+        Dim listed As String = ""
+        WithDialog(Sub() RunScript("string .dlg\", "string Pick one", "string ", $"code 23 159 637 {N(1)} {S(0)} {S(1)} {S(2)} 1 9  0"),
+                   Sub(box)
+                       Dim dialog As PocketZeusRunTime.KR.FileDialog = CType(box, PocketZeusRunTime.KR.FileDialog)
+                       listed = String.Join(",", dialog.Files.Items.Cast(Of ListViewItem).Select(Function(i) i.Text)) & "|" & dialog.MSG.Text
+                       dialog.Files.Items.Cast(Of ListViewItem).First(Function(i) i.Text = "a.txt").Selected = True
+                       dialog.ButAction.PerformClick()
+                   End Sub)
+        Assert.Equal("..,inner,a.txt|Pick one", listed)
+        Assert.Equal("a", File.ReadAllText(ConsoleText().Replace(vbCrLf, "")))
+        WithDialog(Sub() RunScript("string .dlg\", "string Save as", "string new.txt", $"code 23 159 637 {N(2)} {S(0)} {S(1)} {S(2)} 1 9  0"),
+                   Sub(box) CType(box, PocketZeusRunTime.KR.FileDialog).ButAction.PerformClick())
+        Assert.Equal(Path.Combine(Folder, "dlg", "new.txt"), Path.GetFullPath(ConsoleText().Replace(vbCrLf, "").Replace("\", "/")))
+        WithDialog(Sub() RunScript("string .dlg\", "string Save as", "string new.txt", $"code 23 159 637 {N(2)} {S(0)} {S(1)} {S(2)} 1 9  0"),
+                   Sub(box) CType(box, PocketZeusRunTime.KR.FileDialog).Button1.PerformClick())
+        Assert.Equal(vbCrLf, ConsoleText())
     End Sub
 
 End Class
