@@ -139,3 +139,156 @@ int PlaySound(const void *sound, void *hmod, int flags)
     if (!(flags & SND_MEMORY)) free(data);
     return ok;
 }
+
+/* Serial ports: "COMn:" opens the terminal device that COREDLL_COMn names; a handle is its file
+ * descriptor. Settings go through termios, modem lines through the terminal's ioctls; a device
+ * without lines (a pseudo-terminal) answers as a port whose lines are low. */
+#include <fcntl.h>
+#include <errno.h>
+#include <poll.h>
+#include <termios.h>
+#include <sys/ioctl.h>
+
+typedef struct { int32_t DCBlength, BaudRate, Bits; int16_t wReserved, XonLim, XoffLim;
+                 uint8_t ByteSize, Parity, StopBits; char XonChar, XoffChar, ErrorChar, EofChar, EvtChar;
+                 int16_t wReserved1; } DCB;
+typedef struct { int32_t ReadIntervalTimeout, ReadTotalTimeoutMultiplier, ReadTotalTimeoutConstant,
+                 WriteTotalTimeoutMultiplier, WriteTotalTimeoutConstant; } COMMTIMEOUTS;
+typedef struct { int32_t fBitFields, cbInQue, cbOutQue; } COMSTAT;
+
+static int read_timeout[1024];
+
+int CreateFile(const char *name, int access, int share, int sec, int disposition, int flags, int tmpl)
+{
+    char key[32];
+    if (strncmp(name, "COM", 3) != 0) return -1;
+    snprintf(key, sizeof key, "COREDLL_COM%d", atoi(name + 3));
+    const char *device = getenv(key);
+    if (device == NULL) return -1;
+    int fd = open(device, O_RDWR | O_NOCTTY);
+    if (fd < 0 || fd >= 1024) return -1;
+    struct termios t;
+    if (tcgetattr(fd, &t) == 0) { cfmakeraw(&t); tcsetattr(fd, TCSANOW, &t); }
+    read_timeout[fd] = 0;
+    return fd;
+}
+
+int CloseHandle(int fd) { return close(fd) == 0; }
+
+static const struct { int rate; speed_t speed; } speeds[] = {
+    {1200, B1200}, {2400, B2400}, {4800, B4800}, {9600, B9600}, {19200, B19200},
+    {38400, B38400}, {57600, B57600}, {115200, B115200}, {230400, B230400} };
+
+int GetCommState(int fd, DCB *dcb)
+{
+    struct termios t;
+    if (tcgetattr(fd, &t) != 0) return 0;
+    speed_t s = cfgetospeed(&t);
+    for (size_t i = 0; i < sizeof speeds / sizeof speeds[0]; i++) if (speeds[i].speed == s) dcb->BaudRate = speeds[i].rate;
+    dcb->ByteSize = (t.c_cflag & CSIZE) == CS5 ? 5 : (t.c_cflag & CSIZE) == CS6 ? 6 : (t.c_cflag & CSIZE) == CS7 ? 7 : 8;
+    dcb->Parity = !(t.c_cflag & PARENB) ? 0 : (t.c_cflag & PARODD) ? 1 : 2;
+    dcb->StopBits = (t.c_cflag & CSTOPB) ? 2 : 0;
+    return 1;
+}
+
+int SetCommState(int fd, DCB *dcb)
+{
+    struct termios t;
+    if (tcgetattr(fd, &t) != 0) return 0;
+    for (size_t i = 0; i < sizeof speeds / sizeof speeds[0]; i++) if (speeds[i].rate == dcb->BaudRate) cfsetspeed(&t, speeds[i].speed);
+    t.c_cflag &= ~(CSIZE | PARENB | PARODD | CSTOPB);
+    t.c_cflag |= dcb->ByteSize == 5 ? CS5 : dcb->ByteSize == 6 ? CS6 : dcb->ByteSize == 7 ? CS7 : CS8;
+    if (dcb->Parity == 1) t.c_cflag |= PARENB | PARODD;
+    if (dcb->Parity == 2) t.c_cflag |= PARENB;
+    if (dcb->StopBits == 2) t.c_cflag |= CSTOPB;
+    return tcsetattr(fd, TCSANOW, &t) == 0;
+}
+
+int SetCommTimeouts(int fd, COMMTIMEOUTS *timeouts)
+{
+    if (fd < 0 || fd >= 1024) return 0;
+    read_timeout[fd] = timeouts->ReadTotalTimeoutConstant;
+    return 1;
+}
+
+int SetupComm(int fd, int inqueue, int outqueue) { return fcntl(fd, F_GETFD) != -1; }
+
+int PurgeComm(int fd, int flags)
+{
+    if (flags & 8) tcflush(fd, TCIFLUSH);
+    if (flags & 4) tcflush(fd, TCOFLUSH);
+    return 1;
+}
+
+/* A device without modem lines or break refuses the ioctl; it then acts as lines left low. */
+static int line_call(int fd, unsigned long request, int bits)
+{
+    int r = bits ? ioctl(fd, request, &bits) : ioctl(fd, request);
+    return r == 0 || errno == ENOTTY || errno == EINVAL || errno == EIO;
+}
+
+int EscapeCommFunction(int fd, int func)
+{
+    switch (func) {
+    case 3: return line_call(fd, TIOCMBIS, TIOCM_RTS);
+    case 4: return line_call(fd, TIOCMBIC, TIOCM_RTS);
+    case 5: return line_call(fd, TIOCMBIS, TIOCM_DTR);
+    case 6: return line_call(fd, TIOCMBIC, TIOCM_DTR);
+    case 8: return line_call(fd, TIOCSBRK, 0);
+    case 9: return line_call(fd, TIOCCBRK, 0);
+    }
+    return 0;
+}
+
+int GetCommModemStatus(int fd, int *status)
+{
+    int lines = 0;
+    *status = 0;
+    if (ioctl(fd, TIOCMGET, &lines) != 0) return 1;
+    if (lines & TIOCM_CTS) *status |= 0x10;
+    if (lines & TIOCM_DSR) *status |= 0x20;
+    if (lines & TIOCM_RI) *status |= 0x40;
+    if (lines & TIOCM_CD) *status |= 0x80;
+    return 1;
+}
+
+int ClearCommError(int fd, int *errors, COMSTAT *stat)
+{
+    int waiting = 0, queued = 0;
+    *errors = 0;
+    ioctl(fd, FIONREAD, &waiting);
+    ioctl(fd, TIOCOUTQ, &queued);
+    stat->fBitFields = 0; stat->cbInQue = waiting; stat->cbOutQue = queued;
+    return 1;
+}
+
+/* Returns when n bytes have been read or the read timeout has passed, as the device does. */
+int ReadFile(int fd, unsigned char *buffer, int n, int *done, void *overlapped)
+{
+    struct timespec start, now;
+    int timeout = (fd >= 0 && fd < 1024) ? read_timeout[fd] : 0;
+    *done = 0;
+    clock_gettime(CLOCK_MONOTONIC, &start);
+    while (*done < n) {
+        clock_gettime(CLOCK_MONOTONIC, &now);
+        long left = timeout - ((now.tv_sec - start.tv_sec) * 1000 + (now.tv_nsec - start.tv_nsec) / 1000000);
+        if (left < 0) left = 0;
+        struct pollfd p = { fd, POLLIN, 0 };
+        if (poll(&p, 1, (int)left) <= 0) break;
+        ssize_t got = read(fd, buffer + *done, n - *done);
+        if (got <= 0) return got == 0 || errno == EAGAIN;
+        *done += got;
+    }
+    return 1;
+}
+
+int WriteFile(int fd, const unsigned char *buffer, int n, int *done, void *overlapped)
+{
+    *done = 0;
+    while (*done < n) {
+        ssize_t put = write(fd, buffer + *done, n - *done);
+        if (put < 0) return 0;
+        *done += put;
+    }
+    return 1;
+}

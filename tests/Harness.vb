@@ -18,6 +18,7 @@ Public Module Harness
     Public Function RunImage(ByVal lines As IEnumerable(Of String)) As MainForm
         MakeImage.WriteImage(GetType(MainForm).Assembly.Location, lines)
         Engine.StopEngine = 0
+        EngineObj.prog = New EngineObj.progdef
         Engine.ConsoleFlag = 0
         Engine.FormFlag = 0
         EngineObj.progdata.lasterrorflag = 0

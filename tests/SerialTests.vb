@@ -1,0 +1,74 @@
+Imports System.Runtime.InteropServices
+Imports System.Text
+
+''' <summary>
+''' The serial port is one end of a pseudo-terminal pair; the test plays the device on the other.
+''' </summary>
+Public Class SerialTests
+
+    <DllImport("libc")> Private Shared Function posix_openpt(ByVal flags As Integer) As Integer
+    End Function
+    <DllImport("libc")> Private Shared Function grantpt(ByVal fd As Integer) As Integer
+    End Function
+    <DllImport("libc")> Private Shared Function unlockpt(ByVal fd As Integer) As Integer
+    End Function
+    <DllImport("libc")> Private Shared Function ptsname(ByVal fd As Integer) As IntPtr
+    End Function
+    <DllImport("libc")> Private Shared Function write(ByVal fd As Integer, ByVal data() As Byte, ByVal count As IntPtr) As IntPtr
+    End Function
+    <DllImport("libc")> Private Shared Function read(ByVal fd As Integer, ByVal data() As Byte, ByVal count As IntPtr) As IntPtr
+    End Function
+    <DllImport("libc")> Private Shared Function close(ByVal fd As Integer) As Integer
+    End Function
+
+    Private ReadOnly Device As Integer
+
+    Public Sub New()
+        Device = posix_openpt(&H102)
+        grantpt(Device)
+        unlockpt(Device)
+        Environment.SetEnvironmentVariable("COREDLL_COM1", Marshal.PtrToStringAnsi(ptsname(Device)))
+    End Sub
+
+    Private Sub Send(ByVal text As String)
+        write(Device, Encoding.ASCII.GetBytes(text), New IntPtr(text.Length))
+    End Sub
+
+    Private Function Receive() As String
+        Dim buffer(99) As Byte
+        Return Encoding.ASCII.GetString(buffer, 0, read(Device, buffer, New IntPtr(100)).ToInt32)
+    End Function
+
+    Private Const Open As String = "code 145 500 11 1 0 0 1 11 1 0 0 0"
+
+    <Fact>
+    Public Sub PortSendsReceivesWaitsAndSetsItsLines()
+        Dim received As String = ""
+        Later(800, Sub()
+                       received = Receive()
+                       Send("xyz")
+                   End Sub)
+        Threading.Tasks.Task.Run(Sub()
+                                     Threading.Thread.Sleep(2600)
+                                     Send("Q")
+                                 End Sub)
+        RunScript("string hi", Open, $"code 145 511 {N(1)} {S(0)}  8 {N(1500)}",
+                  $"code 23 145 502 {N(1)} 1 9  23 145 516 {N(1)} 1 9  23 145 503 {N(1)} 1 9  23 145 513 {N(1)} {N(200)} 1 9  23 145 513 {N(1)} {N(3000)} 1 9",
+                  $"code 145 520 {N(1)} {N(10)}  23 145 509 {N(1)} {N(1)} 1 145 510 {N(1)} {N(1)} 1 145 505 {N(1)} 1 145 506 {N(1)} 1 9  145 501 {N(1)}  0")
+        close(Device)
+        Assert.Equal("hi", received)
+        Assert.Equal("3|120|yz|-1|81|1100|", ConsoleText().Replace(vbCrLf, "|"))
+    End Sub
+
+    <Fact>
+    Public Sub GpsSentencesReadFromThePortGiveTheFix()
+        Later(800, Sub() Send("$GPRMC,123519,A,4807.038,N,01131.000,E,022.4,084.4,230394,003.1,W*6A" & vbCrLf &
+                              "$GPGGA,123519,4807.038,N,01131.000,E,1,08,0.9,545.4,M,46.9,M,,*47" & vbCrLf))
+        RunScript(Open, $"code 8 {N(1500)}  151 526 145 503 {N(1)} 0 0  145 501 {N(1)}",
+                  "code 23 151 525 1 151 529 1 151 532 1 151 530 1 151 531 1 9  23 151 527 1 151 528 1 151 535 1 151 536 1 151 537 1 151 538 1 9",
+                  "code 23 151 541 1 151 542 1 9  0")
+        close(Device)
+        Assert.StartsWith("14807.038N01131.000E|12351923039408545.4084.4022.4|", ConsoleText().Replace(vbCrLf, "|"))
+    End Sub
+
+End Class
