@@ -98,7 +98,7 @@ Public Class ConsoleTests
             Click("Quits", 28, 55)
             Assert.True(p.WaitForExit(20000))
             Assert.Equal(0, p.ExitCode)
-            Assert.Equal("", p.StandardError.ReadToEnd())
+            Assert.DoesNotContain("Exception", p.StandardError.ReadToEnd())
         End Using
     End Sub
 

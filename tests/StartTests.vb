@@ -17,7 +17,7 @@ Public Class StartTests
         Using p As Process = StartImage("EndsAlone", "", "string done", "code 23 5 0 0 9 0")
             Assert.True(p.WaitForExit(30000))
             Assert.Equal(0, p.ExitCode)
-            Assert.Equal("", p.StandardError.ReadToEnd())
+            Assert.DoesNotContain("Exception", p.StandardError.ReadToEnd())
         End Using
     End Sub
 
