@@ -51,17 +51,18 @@ Public Class SerialTests
         Threading.Tasks.Task.Run(Sub()
                                      Threading.Thread.Sleep(2600)
                                      Send("Q")
+                                     If Receive() = "?" Then Send("!")
                                      Threading.Thread.Sleep(500)
                                      Send("ABC")
                                  End Sub)
-        RunScript("string hi", Code($"145 500 {N(1)} 1 {N(1)} 0  145 511 {N(1)} {S(0)}  8 {N(1500)}
-                  23 145 502 {N(1)} 1 9  23 145 516 {N(1)} 1 9  23 145 503 {N(1)} 1 9  23 145 513 {N(1)} {N(200)} 1 9  23 145 513 {N(1)} {N(3000)} 1 9
+        RunScript("string hi", "string ?", Code($"145 500 {N(1)} 1 {N(1)} 0  145 511 {N(1)} {S(0)}  8 {N(1500)}
+                  23 145 502 {N(1)} 1 9  23 145 516 {N(1)} 1 9  23 145 503 {N(1)} 1 9  145 515 {N(1)} {N(0)}  8 {N(300)}  23 145 513 {N(1)} {N(200)} 1 9  23 145 513 {N(1)} {N(3000)} 1 9  23 145 518 {N(1)} {S(1)} {N(3000)} 1 9
                   145 520 {N(1)} {N(10)}  23 145 509 {N(1)} {N(1)} 1 145 510 {N(1)} {N(1)} 1 145 505 {N(1)} 1 145 506 {N(1)} 1 9
-                  1 13 {N(-1)}  @packet 145 517 {N(1)} #packet #packet {N(0)} 0 13 1 10 1 11 1 12 0  23 2 10 0 2 11 1 2 12 1 9
+                  145 515 {N(1)} {N(1)}  1 13 {N(-1)}  @packet 145 517 {N(1)} #packet #packet {N(0)} 0 13 1 10 1 11 1 12 0  23 2 10 0 2 11 1 2 12 1 9
                   145 501 {N(1)}  0"))
         close(Device)
         Assert.Equal("hi", received)
-        Assert.Equal("3|120|yz|-1|81|1100|656667|", ConsoleText().Replace(vbCrLf, "|"))
+        Assert.Equal("3|120|yz|-1|81|33|1100|656667|", ConsoleText().Replace(vbCrLf, "|"))
     End Sub
 
     <Fact>
