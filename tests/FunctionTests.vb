@@ -26,6 +26,14 @@ Public Class FunctionTests
     End Sub
 
     <Fact>
+    Public Sub LookupTables()
+        RunScript("string none", "string a", "string B", "string c",
+                  Code($"23 41 13 {S(0)} {N(1)} #e1 5 1 0 0 5 2 0 0 5 3 0 10 @e1 1 41 13 {S(0)} {N(5)} #e2 5 1 0 0 5 3 0 10 @e2 1 9
+                         23 41 46 {N(99)} {N(2)} #e3 11 10 0 0 11 20 0 0 11 30 0 10 @e3 1 41 15 {N(-1)} {N(1)} 5 2 0 0 #e4 5 1 0 0 5 3 0 0 5 2 0 10 @e4 1 9  0"))
+        Assert.Equal("Bnone|302|", ConsoleText().Replace(vbCrLf, "|"))
+    End Sub
+
+    <Fact>
     Public Sub NumberFunctions()
         RunScript("float -2.7", "float 16", "float 2", "float 10", "float 2.5", "float 0",
                   Fn(73, F(0)), Fn(93, F(1)), Fn(87, F(2), F(3)), Fn(85, F(2), F(3)), Fn(86, F(2), F(3)), Fn(88, F(4)),
