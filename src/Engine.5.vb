@@ -4,10 +4,6 @@ Partial Module Engine
 
 
     ''' <summary>
-    ''' Reads one selector and returns the current time in the chosen form. Each field reads
-    ''' SystemNow on its own, so fields are not taken from a single moment.
-    ''' </summary>
-    ''' <summary>
     ''' The local time of the clock that GetSystemTime reads, so that settime and setdate are read
     ''' back.
     ''' </summary>
@@ -17,6 +13,10 @@ Partial Module Engine
         Return New DateTime(st.wYear, st.wMonth, st.wDay, st.wHour, st.wMinute, st.wSecond, st.wMilliseconds, DateTimeKind.Utc).ToLocalTime
     End Function
 
+    ''' <summary>
+    ''' Reads one selector and returns the current time in the chosen form. Each field reads
+    ''' SystemNow on its own, so fields are not taken from a single moment.
+    ''' </summary>
     Public Function rungettime(ByVal curprog As EngineObj.progdef) As String
         Dim idx As Integer
         Dim s As String

@@ -56,7 +56,7 @@ Partial Public Class MainForm
 
         ' The help page is help\<program>.htm under apppath(), lower-cased with the _ppc and .exe
         ' suffixes dropped. For example, Game_PPC.exe gives help\game.htm.
-        helpname = apppath() + "help\" + LCase(System.IO.Path.GetFileName(Reflection.Assembly.GetExecutingAssembly.Location)).Replace("_ppc.exe", "").Replace(".exe", "") + ".htm"
+        helpname = apppath() + "help\" + LCase(getfile(Reflection.Assembly.GetExecutingAssembly.Location)).Replace("_ppc.exe", "").Replace(".exe", "") + ".htm"
         ' An empty helpname means there is no help page, and MiInstructions then shows
         ' Engine.Vinstructions instead.
         If System.IO.File.Exists(helpname) = False Then
@@ -73,7 +73,7 @@ Partial Public Class MainForm
 
         globaltics = GetMegaTicks(1)
         Dim hwndToRestore As IntPtr
-        Dim tname As String = System.IO.Path.GetFileName(Reflection.Assembly.GetExecutingAssembly.Location)
+        Dim tname As String = getfile(Reflection.Assembly.GetExecutingAssembly.Location)
         ' This name is not lower-cased, so only the exact "_PPc.exe" casing is stripped from the
         ' title. Game_PPc.exe shows as "Game".
         tname = Replace(tname, "_PPc.exe", "")
