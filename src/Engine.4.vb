@@ -31,7 +31,7 @@ Partial Module Engine
                     runfile2 = 1
                 Else
                     ' Modes: 0 read text, 1 create or overwrite text, 2 append text, 5 open an
-                    ' existing binary file, 6 create or truncate binary, 7 passes FileMode.Append.
+                    ' existing binary file, 6 create or truncate binary, 7 open or create binary and write at its end.
                     Select Case b
                         Case 0
                             Try
@@ -79,7 +79,8 @@ Partial Module Engine
                             End Try
                         Case 7
                             Try
-                                FileIO(t).ST = System.IO.File.Open(tstr, IO.FileMode.Append)
+                                FileIO(t).ST = System.IO.File.Open(tstr, IO.FileMode.OpenOrCreate)
+                                FileIO(t).ST.Seek(0, IO.SeekOrigin.End)
                                 FileIO(t).BR = New System.IO.BinaryReader(FileIO(t).ST)
                                 FileIO(t).BW = New System.IO.BinaryWriter(FileIO(t).ST)
                                 FileIO(t).Status = 3
@@ -201,8 +202,10 @@ Partial Module Engine
                     If FileIO(t).Status = 1 Then
                         ' The position is an absolute offset from the start of the file.
                         FileIO(t).SR.BaseStream.Seek(iPos, IO.SeekOrigin.Begin)
+                        FileIO(t).SR.DiscardBufferedData()
                     End If
                     If FileIO(t).Status = 2 Then
+                        FileIO(t).SW.Flush()
                         FileIO(t).SW.BaseStream.Seek(iPos, IO.SeekOrigin.Begin)
                     End If
                     If FileIO(t).Status = 3 Then

@@ -10,13 +10,15 @@ Public Class FileTests
         File.Delete(Path.Combine(Folder, "f.txt"))
         RunScript("string .f.txt", "string one", "string two", "string three", "string .b.bin", "string AB",
                   $"code 160 620 1 {S(0)} 1  160 622 1 {S(1)}  160 622 1 {S(2)}  160 621 1  160 620 1 {S(0)} 2  160 622 1 {S(3)}  160 621 1",
-                  $"code 160 620 2 {S(0)} 0  23 159 623 2 1 9  23 160 625 2 1 9  23 160 624 2 1 9  160 621 2",
+                  $"code 160 620 2 {S(0)} 0  23 159 623 2 1 9  23 160 625 2 1 9  23 160 624 2 1 9  160 626 2 {N(0)}  23 159 623 2 1 9  160 621 2",
                   $"code 23 159 629 {S(0)} 1 9  23 159 641 {S(0)} 1 9  23 159 638 {S(0)} {N(1)} 1 9",
                   $"code 160 620 3 {S(4)} 6  160 628 3 {S(5)}  23 160 639 3 1 9  160 626 3 {N(1)}  23 160 627 3 1 9  160 621 3",
                   "string .q.txt", "string a", "string b", "string .r.txt", "string xyz", "string PocketZeusRunTimeKR.Tests", "string beep.wav",
                   $"code 160 630 {S(6)} {S(7)}  160 631 {S(6)} {S(8)}  160 640 {S(9)} {S(10)}  23 159 641 {S(6)} 1 159 641 {S(9)} 1 9",
+                  $"code 160 620 4 {S(9)} 1  160 628 4 {S(5)}  160 626 4 {N(0)}  160 628 4 {S(7)}  160 621 4  23 159 641 {S(9)} 1 160 620 3 {S(4)} 7 1 9",
+                  $"code 160 628 3 {S(7)}  160 621 3  23 159 641 {S(4)} 1 9",
                   $"code 23 41 64 159 647 {S(11)} {S(12)} 0 0 1 9  0")
-        Dim expected As String = "one|116|0|one|one" & vbLf & "two" & vbLf & "three" & vbLf & "|14|2|66|a" & vbLf & "b" & vbLf & "xyz|60|"
+        Dim expected As String = "one|116|0|one|one|one" & vbLf & "two" & vbLf & "three" & vbLf & "|14|2|66|a" & vbLf & "b" & vbLf & "xyz|aB1|ABa|60|"
         Assert.Equal(expected, ConsoleText().Replace(vbCrLf, "|"))
     End Sub
 
