@@ -436,13 +436,13 @@ Partial Module Engine
             bufferinc = bufferinc + 1
             curprog.setintvarbvalue(lengthloc, bufferinc)
             ' When the length is reached, the second byte received (at lengthloc+2) must equal
-            ' matchto. Otherwise execution goes back to startpp instead of continuing.
+            ' matchto. Otherwise the packet is dropped (length -1) and execution goes back to startpp.
             If headinc = bufferinc Then
                 matchstar = curprog.getintvarbvalue(lengthloc + 2)
                 If matchto = matchstar Then
                     'matched
                 Else
-                    bufferinc = -1
+                    curprog.setintvarbvalue(lengthloc, -1)
                     curprog.codepos = startpp
                 End If
                 Exit Do

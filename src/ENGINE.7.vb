@@ -371,8 +371,8 @@ DoFunction:
 					F = Math.Sqrt(getfloatvalue(curprog, 0))
 					Tempstring = F.ToString
 					GoTo AddToString
-				Case EngineObj.TokenEnum.ZE
-					Tempstring = Math.E.ToString
+				Case EngineObj.TokenEnum.ZPLATFORM
+					Tempstring = "3"
 					GoTo AddToString
 				Case EngineObj.TokenEnum.ZRANDOM
 					i = runrandom(curprog)

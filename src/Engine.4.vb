@@ -724,7 +724,7 @@ Partial Module Engine
         ' ipos now points, 1-based, at the first character after the match. Example: "a=5&b=6"
         ' searching "b=" finds 5, so ipos is 7, the "6".
         ipos = ipos + searchstr.Length
-        If ipos >= tstr.Length Then
+        If ipos > tstr.Length Then
             Return ""
         End If
         ' A value that begins with one of the lookahead delimiters is treated as empty.

@@ -519,7 +519,7 @@ Module EngineObj
         ZTAN = 91
         ZTANH = 92
         ZSQRT = 93
-        ZE = 94
+        ZPLATFORM = 94
         ZGETWORD = 95
         ZUCASE = 96
         ZLCASE = 97

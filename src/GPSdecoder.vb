@@ -8,8 +8,8 @@ Public Class GPSdecoder
     Public Delegate Sub GPSDecodedEventHandler(ByVal Status As Boolean)
     Public Event GPSDecoded As GPSDecodedEventHandler
 
-    Private m_Latitude As String
-    Private m_Longitude As String
+    Private m_Latitude As String = ""
+    Private m_Longitude As String = ""
     Private m_UTCTime As String
     Private m_LatitudeHemisphere As String
     Private m_LongitudeHemisphere As String

@@ -530,6 +530,7 @@ Public Class Socksc
                     Catch
                         LastError = 3
                         StateCommand = 0
+                        Exit Select
                     End Try
                     clientSocket = New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
                     State = 3

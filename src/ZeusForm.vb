@@ -616,7 +616,6 @@ Public Class ZeusForm
         ZeusImageArray(myitem).targHeight = targH
         ZeusImageArray(myitem).targWidth = targW
         ZeusImageArray(myitem).Visible = False
-        ZeusImageArray(myitem).imageloaded = 1
         ZeusAddBitmap = myitem
     End Function
 
@@ -648,7 +647,6 @@ Public Class ZeusForm
         ZeusImageArray(myitem).targHeight = targH
         ZeusImageArray(myitem).targWidth = targW
         ZeusImageArray(myitem).Visible = False
-        ZeusImageArray(myitem).imageloaded = 1
         ZeusAddBitmap = myitem
     End Function
 

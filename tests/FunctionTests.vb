@@ -16,12 +16,12 @@ Public Class FunctionTests
     <Fact>
     Public Sub StringFunctions()
         RunScript("string abcdef", "string X", "string XY", "string c", "string a-b-c", "string -", "string +", "string  pad ",
-                  "string ", "string hello world", "string X4", "string ab", "string ef", "string 0.00", "float 2.5",
+                  "string ", "string hello world", "string X4", "string ab", "string ef", "string 0.00", "float 2.5", "string name=ann&id=7", "string id=", "string &",
                   Fn(61, S(0), N(2), N(3)), Fn(62, S(0), N(2)), Fn(63, S(0), N(2)), Fn(60, S(0), N(1), S(3)), Fn(64, S(0)),
                   Fn(65, S(4), S(5), S(6), "0"), Fn(98, S(7), S(8)), Fn(99, S(7), S(8)), Fn(100, S(7), S(8)),
                   Fn(96, S(9)), Fn(97, S(1)), Fn(103, S(9)), Fn(105, S(0), N(2), S(1)), Fn(106, S(0), N(2), N(0), S(2)),
-                  Fn(101, S(0), S(11)), Fn(102, S(0), S(12)), Fn(102, S(0), S(11)), Fn(130, N(255), S(10)), Fn(42, F(0), S(13)), "code 0")
-        Assert.Equal("bcd|ab|ef|3|6|a+b+c|pad| pad|pad |HELLO WORLD|x|Hello world|aXbcdef|aXYdef|1|1|0|00FF|2.50|",
+                  Fn(101, S(0), S(11)), Fn(102, S(0), S(12)), Fn(102, S(0), S(11)), Fn(130, N(255), S(10)), Fn(42, F(0), S(13)), Fn(104, S(14), N(1), S(15), S(16)), "code 0")
+        Assert.Equal("bcd|ab|ef|3|6|a+b+c|pad| pad|pad |HELLO WORLD|x|Hello world|aXbcdef|aXYdef|1|1|0|00FF|2.50|7|",
                      ConsoleText().Replace(vbCrLf, "|"))
     End Sub
 
@@ -37,8 +37,8 @@ Public Class FunctionTests
     Public Sub NumberFunctions()
         RunScript("float -2.7", "float 16", "float 2", "float 10", "float 2.5", "float 0",
                   Fn(73, F(0)), Fn(93, F(1)), Fn(87, F(2), F(3)), Fn(85, F(2), F(3)), Fn(86, F(2), F(3)), Fn(88, F(4)),
-                  Fn(82, F(0)), Fn(78, F(0)), Fn(134, F(0)), Fn(79, F(5)), Fn(57, N(4), N(4)), Fn(84, F(3)), "code 0")
-        Assert.Equal("2.7|4|1024|10|2|2|-3|-2|-2|1|4|1|", ConsoleText().Replace(vbCrLf, "|"))
+                  Fn(82, F(0)), Fn(78, F(0)), Fn(134, F(0)), Fn(79, F(5)), Fn(57, N(4), N(4)), Fn(84, F(3)), Fn(94), "code 0")
+        Assert.Equal("2.7|4|1024|10|2|2|-3|-2|-2|1|4|1|3|", ConsoleText().Replace(vbCrLf, "|"))
     End Sub
 
     <Fact>

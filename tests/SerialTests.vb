@@ -54,26 +54,29 @@ Public Class SerialTests
                                      If Receive() = "?" Then Send("!")
                                      Threading.Thread.Sleep(500)
                                      Send("ABC")
+                                     Threading.Thread.Sleep(500)
+                                     Send(ChrW(3) & "U" & ChrW(1) & ChrW(3) & "B" & ChrW(2))
                                  End Sub)
         RunScript("string hi", "string ?", Code($"145 500 {N(1)} 1 {N(1)} 0  145 511 {N(1)} {S(0)}  8 {N(1500)}
                   23 145 502 {N(1)} 1 9  23 145 516 {N(1)} 1 9  23 145 503 {N(1)} 1 9  145 515 {N(1)} {N(0)}  8 {N(300)}  23 145 513 {N(1)} {N(200)} 1 9  23 145 513 {N(1)} {N(3000)} 1 9  23 145 518 {N(1)} {S(1)} {N(3000)} 1 9
                   145 520 {N(1)} {N(10)}  23 145 509 {N(1)} {N(1)} 1 145 510 {N(1)} {N(1)} 1 145 505 {N(1)} 1 145 506 {N(1)} 1 9
                   145 515 {N(1)} {N(1)}  1 13 {N(-1)}  @packet 145 517 {N(1)} #packet #packet {N(0)} 0 13 1 10 1 11 1 12 0  23 2 10 0 2 11 1 2 12 1 9
+                  1 4 {N(-1)}  @id 145 522 {N(1)} #id #idx {N(3000)} 0 4 {N(66)}  @idx 23 2 4 1 2 5 1 2 6 1 2 7 1 9
                   145 501 {N(1)}  0"))
         close(Device)
         Assert.Equal("hi", received)
-        Assert.Equal("3|120|yz|-1|81|33|1100|656667|", ConsoleText().Replace(vbCrLf, "|"))
+        Assert.Equal("3|120|yz|-1|81|33|1100|656667|33662|", ConsoleText().Replace(vbCrLf, "|"))
     End Sub
 
     <Fact>
     Public Sub GpsSentencesReadFromThePortGiveTheFix()
         Later(800, Sub() Send("$GPRMC,123519,A,4807.038,N,01131.000,E,022.4,084.4,230394,003.1,W*6A" & vbCrLf &
                               "$GPGGA,123519,4807.038,N,01131.000,E,1,08,0.9,545.4,M,46.9,M,,*47" & vbCrLf))
-        RunScript(Open, $"code 8 {N(1500)}  151 526 145 503 {N(1)} 0 0  145 501 {N(1)}",
+        RunScript(Open, $"code 23 151 541 1 9  8 {N(1500)}  151 526 145 503 {N(1)} 0 0  145 501 {N(1)}",
                   "code 23 151 525 1 151 529 1 151 532 1 151 530 1 151 531 1 9  23 151 527 1 151 528 1 151 535 1 151 536 1 151 537 1 151 538 1 9",
                   "code 23 151 541 1 151 542 1 9  0")
         close(Device)
-        Assert.StartsWith("14807.038N01131.000E|12351923039408545.4084.4022.4|", ConsoleText().Replace(vbCrLf, "|"))
+        Assert.StartsWith("0|14807.038N01131.000E|12351923039408545.4084.4022.4|", ConsoleText().Replace(vbCrLf, "|"))
     End Sub
 
 End Class

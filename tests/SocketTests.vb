@@ -43,10 +43,11 @@ Public Class SocketTests
         RunScript("string 127.0.0.1", "string hello",
                   Code($"165 660 {N(1)} {S(0)} {N(port)} " & WaitFor("c", 666, 1, 0, 4) & $"165 664 {N(1)} {S(1)} " & WaitFor("r", 667, 1, 2, 4) &
                        $"23 165 668 {N(1)} 1 9  23 165 663 {N(1)} 6 1 9  165 662 {N(1)}
+                         165 660 {N(1)} {S(0)} {N(70000)}  8 {N(500)}  23 165 663 {N(1)} 5 1 9
                          165 660 {N(2)} {S(0)} {N(FreePort())} " & WaitFor("e", 665, 2, 0, 2) &
                        $"23 165 663 {N(2)} 5 1 9  165 669 {N(2)}  23 165 665 {N(2)} 1 9  0"))
         Assert.Equal("hello", peer.Result)
-        Assert.Equal("world|Connection Made, Receive State Pending|Unable to Connect|0|", ConsoleText().Replace(vbCrLf, "|"))
+        Assert.Equal("world|Connection Made, Receive State Pending|End Point Error|Unable to Connect|0|", ConsoleText().Replace(vbCrLf, "|"))
         server.Stop()
     End Sub
 

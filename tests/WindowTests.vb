@@ -12,7 +12,7 @@ Public Class WindowTests
 
     <Fact>
     Public Sub ShapesTextBitmapsAndPolygonsAreDrawnAndSaved()
-        RunScript("string .win.bmp", "string .tile.bmp", "string Hi",
+        RunScript("string .win.bmp", "string .tile.bmp", "string Hi", "string .none.bmp",
                   $"code 155 597 {N(100)} {N(80)}  155 557 {N(0)} {N(0)} {N(255)}  155 552",
                   $"code 155 566 {N(255)} {N(0)} {N(0)}  155 562 {N(10)} {N(10)} {N(20)} {N(20)}",
                   $"code 155 565 {N(0)} {N(255)} {N(0)}  155 560 {N(0)} {N(50)} {N(60)} {N(50)}  155 563 {N(0)} {N(60)} {N(20)} {N(10)}",
@@ -22,7 +22,8 @@ Public Class WindowTests
                   $"code 155 571 {N(2)} {S(1)}  155 573 {N(2)} {N(255)} {N(255)} {N(0)}  155 572 {N(2)} {N(70)} {N(20)}",
                   $"code 155 601 {N(1)}  155 602 {N(1)} {N(40)} {N(0)}  155 602 {N(1)} {N(60)} {N(0)}  155 602 {N(1)} {N(50)} {N(20)}",
                   $"code 155 608 {N(1)} {N(255)} {N(255)} {N(255)}  155 604 {N(1)}",
-                  $"code 155 599 {N(-1)} {S(0)} {N(0)}  0")
+                  $"code 155 580 {N(3)} {N(0)} {N(0)} {N(9)} {N(9)} {S(3)}  155 572 {N(3)} {N(0)} {N(0)}  155 599 {N(-1)} {S(0)} {N(0)}  0")
+        Assert.Equal("", ConsoleText())
         Using window As Bitmap = Saved("win.bmp")
             Assert.Equal(New Size(100, 80), window.Size)
             Assert.Equal(Color.FromArgb(255, 0, 0).ToArgb, window.GetPixel(15, 15).ToArgb)
