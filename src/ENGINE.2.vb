@@ -70,12 +70,11 @@ Partial Module Engine
         varloc = curprog.getcodeinc()
         Select Case vartype
             Case 1 : t = curprog.getintvarbvalue(varloc) : t += 1 : curprog.setintvarbvalue(varloc, t) : runinc = t
-            ' Convert.ToInt16 rounds half to even (2.5 gives 2) and throws for results outside
-            ' -32768 to 32767. Nothing here catches it.
-            Case 2 : s = curprog.getfloatvarbvalue(varloc) : s += 1 : curprog.setfloatvarbvalue(varloc, s) : Return Convert.ToInt16(s)
+            ' Convert.ToInt32 rounds half to even (2.5 gives 2).
+            Case 2 : s = curprog.getfloatvarbvalue(varloc) : s += 1 : curprog.setfloatvarbvalue(varloc, s) : Return Convert.ToInt32(s)
             ' The text is parsed and rewritten with the current culture: "4.5" becomes "5.5".
             ' Empty or non-numeric text throws FormatException to the caller.
-            Case 3 : ds = curprog.getstringvarbvalue(varloc) : d = Convert.ToDouble(ds) : d += 1 : ds = d.ToString : curprog.setstringvarbvalue(varloc, ds) : Return Convert.ToInt16(ds)
+            Case 3 : ds = curprog.getstringvarbvalue(varloc) : d = Convert.ToDouble(ds) : d += 1 : ds = d.ToString : curprog.setstringvarbvalue(varloc, ds) : Return Convert.ToInt32(d)
         End Select
     End Function
     Function runincF(ByVal curprog As EngineObj.progdef) As Single 'increases an intvarb.
@@ -122,8 +121,8 @@ Partial Module Engine
         varloc = curprog.getcodeinc()
         Select Case vartype
             Case 1 : t = curprog.getintvarbvalue(varloc) : t -= 1 : curprog.setintvarbvalue(varloc, t) : rundec = t
-            Case 2 : s = curprog.getfloatvarbvalue(varloc) : s -= 1 : curprog.setfloatvarbvalue(varloc, s) : Return 0
-            Case 3 : ds = curprog.getstringvarbvalue(varloc) : d = Convert.ToDouble(ds) : d -= 1 : ds = d.ToString : curprog.setstringvarbvalue(varloc, ds)
+            Case 2 : s = curprog.getfloatvarbvalue(varloc) : s -= 1 : curprog.setfloatvarbvalue(varloc, s) : Return Convert.ToInt32(s)
+            Case 3 : ds = curprog.getstringvarbvalue(varloc) : d = Convert.ToDouble(ds) : d -= 1 : ds = d.ToString : curprog.setstringvarbvalue(varloc, ds) : Return Convert.ToInt32(d)
         End Select
     End Function
     Function rundecS(ByVal curprog As EngineObj.progdef) As String 'decreases an intvarb.
@@ -178,9 +177,8 @@ Partial Module Engine
             If bitpos > 30 Then bitpos = 30
             shiftint = CInt(2 ^ bitpos)
             If fd = 0 Then
-                ' The mask is built from Integer.MaxValue, whose bit 31 is clear, so clearing any
-                ' bit also clears the sign bit: -1 with bit 0 cleared gives 2147483646.
-                theint = theint And (shiftint Xor Integer.MaxValue) 'this clears a bit
+                ' Only the one bit is cleared: -1 with bit 0 cleared gives -2.
+                theint = theint And (Not shiftint) 'this clears a bit
             Else
                 ' Setting: 5 with bit 1 set gives 7.
                 theint = theint Or shiftint
@@ -193,7 +191,7 @@ Partial Module Engine
             If bitpos > 30 Then bitpos = 30
             shiftint = CInt(2 ^ bitpos)
             If fd = 0 Then
-                theint = theint And (shiftint Xor Integer.MaxValue) 'this clears a bit
+                theint = theint And (Not shiftint) 'this clears a bit
             Else
                 theint = theint Or shiftint
             End If

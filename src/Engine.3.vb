@@ -164,14 +164,13 @@ ErrorRln:
                         Exit Function
                     End If
                     ' ReDim takes an upper bound, so this allocates ik + 1 bytes. The loop below
-                    ' stops at Length - 2 to cover exactly ik bytes, for example length 10 gives
-                    ' indices 0..9.
+                    ' covers the bytesin bytes the read gave, for example 10 gives indices 0..9.
                     ReDim bytesout(ik)
                     Try
                         bytesin = CInt(FileIO(fileid).BR.Read(bytesout, 0, ik).ToString)
                         stemp = ""
                         textout = New System.Text.StringBuilder
-                        For i = 0 To bytesout.Length - 2
+                        For i = 0 To bytesin - 1
                             ' Each byte becomes one Char on its own, with no text decoding.
                             textout.Append(Chr(bytesout(i)))
                         Next
@@ -270,9 +269,10 @@ ErrorRln:
                     tdisable = RunTimeStuff.tmainform.INP.Enabled
                     If brtave = 1 Then DGB.AutoFolders = False
                     md = DGB.ShowDialog
-                    ' Cancel returns "", and the dialog is not disposed on this path.
+                    ' Cancel returns "" and disposes the dialog.
                     If md = Windows.Forms.DialogResult.Cancel Then
                         RunTimeStuff.tmainform.INP.Enabled = tdisable
+                        DGB.Dispose()
                         runfile = ""
                         Exit Function
                     End If
@@ -288,6 +288,7 @@ ErrorRln:
                     md = DGB.ShowDialog
                     If md = Windows.Forms.DialogResult.Cancel Then
                         RunTimeStuff.tmainform.INP.Enabled = tdisable
+                        DGB.Dispose()
                         runfile = ""
                         Exit Function
                     End If

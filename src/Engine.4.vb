@@ -196,7 +196,7 @@ Partial Module Engine
                 t = curprog.getcodeinc
                 iPos = getvalue(curprog, 0)
                 If FileIO(t) Is Nothing Then
-                    runfile2 = ""
+                    runfile2 = 0
                 ElseIf FileIO(t).Status = 0 Then
                 Else
                     If FileIO(t).Status = 1 Then
@@ -528,9 +528,10 @@ Partial Module Engine
         addstr = getstringvalue(curprog, 0)
         Try
             ' Scripts use 1-based positions and String.Insert is zero-based. Example: "abc", 2,
-            ' "X" gives "aXbc". A position past the end throws and returns the input unchanged.
+            ' "X" gives "aXbc". A position of 0 or below inserts at the start. A position past the
+            ' end throws and returns the input unchanged.
             iindex = iindex - 1
-            If iindex < 0 Then iindex = 1
+            If iindex < 0 Then iindex = 0
 
             runinsert = (tstr.Insert(iindex, addstr))
         Catch

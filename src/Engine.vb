@@ -737,9 +737,10 @@ jbypass:
         If sockport > SocketIndex Then
             ReDim Preserve SocketUsed(sockport)
             ReDim Preserve SocketsC(sockport)
-            For lindex100 = SocketIndex To sockport
+            For lindex100 = SocketIndex + 1 To sockport
                 SocketUsed(lindex100) = 0
             Next
+            SocketIndex = sockport
         End If
 
         ' A socket object is created the first time its number is used.
@@ -784,17 +785,19 @@ jbypass:
                     ReDim Preserve SocketsC(sock1)
                     ReDim Preserve SocketUsed(sock1)
 
-                    For lindex100 = SocketIndex To sock1
+                    For lindex100 = SocketIndex + 1 To sock1
                         SocketUsed(lindex100) = 0
                     Next
+                    SocketIndex = sock1
                 End If
                 If sock4 > SocketIndex Then
                     ReDim Preserve SocketsC(sock4)
                     ReDim Preserve SocketUsed(sock4)
 
-                    For lindex100 = SocketIndex To sock4
+                    For lindex100 = SocketIndex + 1 To sock4
                         SocketUsed(lindex100) = 0
                     Next
+                    SocketIndex = sock4
                 End If
 
 
@@ -973,9 +976,10 @@ sockerror:
         bitnum = getvalue(curprog, 0)
         ' Tests one bit; for example varb 10 and bitnum 1 give mask 2, and 10 And 2 = 2, so the
         ' result is 1.
-        mask = Math.Pow(2, bitnum)
+        ' Bit 31 is the sign bit, so its mask is Integer.MinValue and a set bit gives a negative And.
+        mask = If(bitnum = 31, Integer.MinValue, Math.Pow(2, bitnum))
         varb = varb And mask
-        If varb > 0 Then
+        If varb <> 0 Then
             rval = 1
         Else
             rval = 0

@@ -146,9 +146,9 @@ Module EngineObj
             Else
 
 
-                ' A local index at or above intvarbsindex is not stored. Only a console warning is
-                ' written and no exception is raised.
-                If varbindex >= intvarbsindex Then
+                ' A local index above intvarbsindex, the array's upper bound, is not stored. Only a
+                ' console warning is written and no exception is raised.
+                If varbindex > intvarbsindex Then
                     Engine.ConsoleWriteLine(Me, "!!! Warning !!! Passing unhandled integer data to function")
                 Else
                     intvarbs(varbindex) = tvalue
@@ -227,7 +227,7 @@ Module EngineObj
             Else
 
 
-                If varbindex >= floatvarbsindex Then
+                If varbindex > floatvarbsindex Then
                     Engine.ConsoleWriteLine(Me, "!!! Warning !!! Passing unhandled float data to function")
                 Else
                     floatvarbs(varbindex) = tvalue
@@ -315,7 +315,7 @@ Module EngineObj
             Else
 
 
-                If varbindex >= stringvarbsindex Then
+                If varbindex > stringvarbsindex Then
                     Engine.ConsoleWriteLine(Me, "!!! Warning !!! Passing unhandledstring data to function")
                 Else
                     stringvarbs(varbindex) = tvalue

@@ -336,12 +336,15 @@ DoneError:
                 If irslt = MsgBoxResult.No Then Exit Sub
             End If
         Else
+            ' A name typed over the selection, or offered with no selection, is opened in the
+            ' listed folder, joined as in the save branch.
+            If FName.Text <> "" And (FName.Text <> mFileName Or mFullPath = "") Then mFullPath = DPath.Text & FName.Text : mFileName = FName.Text
             If mZeusOnly Then
                 If FName.Text = "" Then
                     MsgBox("You must select or enter valid Zeus file OR hit Cancel")
                     Exit Sub
                 End If
-                ' Outside ZeusOnly, mFileName keeps whatever updatefiles last set.
+                ' Outside ZeusOnly, mFileName is the selection's or the typed name.
                 mFileName = FName.Text
             ElseIf mAutoFolders Then
                 If FName.Text = "" Then

@@ -37,7 +37,7 @@ Public Class GPSdecoder
         Get
             Dim x As Double
             SyncLock Me
-                If m_Latitude.Length > 7 And m_Longitude.Length > 9 Then
+                If m_Latitude.Length > 7 And m_Longitude.Length > 8 Then
                     Dim DDegree As String
                     Dim Dminutes As String
                     Dim deg As Double
@@ -61,7 +61,7 @@ Public Class GPSdecoder
         Get
             Dim x As Double
             SyncLock Me
-                If m_Longitude.Length > 9 Then
+                If m_Longitude.Length > 8 Then
                     Dim DDegree As String
                     Dim Dminutes As String
                     Dim deg As Double
@@ -84,7 +84,7 @@ Public Class GPSdecoder
     Public ReadOnly Property GPSunitlat() As Integer
         Get
             SyncLock Me
-                If m_Latitude.Length > 7 And m_Longitude.Length > 9 Then
+                If m_Latitude.Length > 7 And m_Longitude.Length > 8 Then
                     Dim DDegree As String
                     Dim Dminutes As String
                     Dim Ddegree2 As String
@@ -418,9 +418,9 @@ Public Class GPSdecoder
             GPSBuffer = ""
         Else
             ' Caps growth while no complete pair has arrived: above 3000 characters, only the
-            ' first 2000 are kept.
+            ' last 2000 are kept.
             If GPSBuffer.Length() > 3000 Then
-                GPSBuffer = Left(GPSBuffer, 2000)
+                GPSBuffer = Right(GPSBuffer, 2000)
             End If
         End If
     End Sub

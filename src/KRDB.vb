@@ -89,12 +89,14 @@ Public Class KRDB
         ' Check that it isnt already open
         If FileOpen = 1 Then Exit Function
         ' tmode is cast to System.IO.FileMode, where 1 to 6 are CreateNew, Create, Open,
-        ' OpenOrCreate, Truncate and Append. Out of range, or already open, returns 0 and leaves
-        ' the current file alone.
+        ' OpenOrCreate, Truncate and Append; Append opens or creates the file for reading and
+        ' writing at its end. Out of range, or already open, returns 0 and leaves the current
+        ' file alone.
         If tmode <= 0 Or tmode > 6 Then Exit Function
         Try
             ' Open the file in the requested mode
-            KRDBFileSystem = New System.IO.FileStream(fname, CType(tmode, System.IO.FileMode))
+            KRDBFileSystem = New System.IO.FileStream(fname, If(tmode = 6, System.IO.FileMode.OpenOrCreate, CType(tmode, System.IO.FileMode)))
+            If tmode = 6 Then KRDBFileSystem.Seek(0, System.IO.SeekOrigin.End)
 
         Catch
             FileOpen = 0
@@ -119,7 +121,8 @@ Public Class KRDB
         If tmode <= 0 Or tmode > 6 Then Exit Function
         Try
             ' Open the file in the requested mode
-            IDXFileSystem = New System.IO.FileStream(fname, CType(tmode, System.IO.FileMode))
+            IDXFileSystem = New System.IO.FileStream(fname, If(tmode = 6, System.IO.FileMode.OpenOrCreate, CType(tmode, System.IO.FileMode)))
+            If tmode = 6 Then IDXFileSystem.Seek(0, System.IO.SeekOrigin.End)
 
         Catch
             IDXFileOpen = 0

@@ -288,7 +288,9 @@ Public Class SerialPort
     ''' </summary>
     Sub Purge()
         If m_Handle = INVALID_HANDLE_VALUE Then Exit Sub
+        System.Threading.Monitor.Enter(Me)
         m_RxBuffer = Nothing
+        System.Threading.Monitor.Exit(Me)
     End Sub
     Public ReadOnly Property CommID() As Integer
         Get
@@ -379,17 +381,17 @@ Public Class SerialPort
     ''' </summary>
     Public Function InputArray() As Byte() 'Read the serial port returning the data as an array
         If m_RxBuffer Is Nothing Then Exit Function
+        System.Threading.Monitor.Enter(Me)
         Dim Results(m_RxBuffer.Length - 1) As Byte
-        System.Threading.Monitor.Enter(ReadThread)
         m_RxBuffer.CopyTo(Results, 0)
         m_RxBuffer = Nothing
-        System.Threading.Monitor.Exit(ReadThread)
+        System.Threading.Monitor.Exit(Me)
         Return Results
     End Function
     Public Function getbyte() As Integer 'Read one byte from the serial port buffer
         On Error Resume Next
         If (IsNothing(m_RxBuffer) = False) AndAlso (m_RxBuffer.Length > 0) Then
-            System.Threading.Monitor.Enter(ReadThread)
+            System.Threading.Monitor.Enter(Me)
             Dim fbuf() As Byte
             ReDim fbuf(m_RxBuffer.Length - 1)
             m_RxBuffer.CopyTo(fbuf, 0)
@@ -400,7 +402,7 @@ Public Class SerialPort
             For q As Integer = 1 To fbuf.Length - 1
                 m_RxBuffer(q - 1) = fbuf(q)
             Next
-            System.Threading.Monitor.Exit(ReadThread)
+            System.Threading.Monitor.Exit(Me)
             Return fbuf(0)
         End If
         ' -1 means nothing is buffered. Real bytes are always 0 to 255.
@@ -409,12 +411,12 @@ Public Class SerialPort
     Public Function InputString() As String 'Read the serial port returning the data as a string
         On Error Resume Next
         If (IsNothing(m_RxBuffer) = False) AndAlso (m_RxBuffer.Length > 0) Then
-            System.Threading.Monitor.Enter(ReadThread)
+            System.Threading.Monitor.Enter(Me)
             Dim fbuf() As Byte
             ReDim fbuf(m_RxBuffer.Length - 1)
             m_RxBuffer.CopyTo(fbuf, 0)
             m_RxBuffer = Nothing
-            System.Threading.Monitor.Exit(ReadThread)
+            System.Threading.Monitor.Exit(Me)
             Dim res As String = ""
             Dim iw As Integer
             Dim md As New StringBuilder
@@ -502,9 +504,9 @@ Public Class SerialPort
     Public ReadOnly Property InBufferCount() As Integer 'Return the number of bytes in the read buffer
         Get
             If PortOpen And Not IsNothing(m_RxBuffer) Then
-                System.Threading.Monitor.Enter(ReadThread)
+                System.Threading.Monitor.Enter(Me)
                 InBufferCount = m_RxBuffer.Length
-                System.Threading.Monitor.Exit(ReadThread)
+                System.Threading.Monitor.Exit(Me)
             Else
                 InBufferCount = 0
             End If
@@ -790,8 +792,9 @@ Public Class SerialPort
     End Function
     ''' <summary>
     ''' This is the background loop. It reads into a local buffer, appends the bytes to
-    ''' m_RxBuffer under the lock on ReadThread, then records line errors. It ends once m_Handle
-    ''' is INVALID_HANDLE_VALUE, which happens after Close.
+    ''' m_RxBuffer under the lock on this port object, then records line errors. It ends once
+    ''' m_Handle is INVALID_HANDLE_VALUE, which happens after Close, or once ReadThread is no longer
+    ''' this thread, after a close and reopen.
     ''' </summary>
     Private Sub ReadThreadProc()
         Dim res As Integer = -1
@@ -801,7 +804,7 @@ Public Class SerialPort
         Dim OldLength As Integer
         Dim CLength As Integer
         Overlap = New OVERLAPPED
-        While m_Handle <> INVALID_HANDLE_VALUE
+        While m_Handle <> INVALID_HANDLE_VALUE AndAlso ReadThread Is System.Threading.Thread.CurrentThread
             BytesRead = 0
             ' The local buffer grows if MaxInputLen was raised while the port was open, but it
             ' never shrinks.
@@ -814,9 +817,9 @@ Public Class SerialPort
             If ReadMode = 1 Then res = ReadFile(m_Handle, Buffer, m_RXBufferSize, BytesRead, Overlap)
             If BytesRead > 0 Then
                 Try
-                    ' Every reader of m_RxBuffer locks the ReadThread object, so the buffer is
-                    ' never swapped while a copy is in progress.
-                    System.Threading.Monitor.Enter(ReadThread)
+                    ' Every reader of m_RxBuffer locks this port object, so the buffer is never
+                    ' swapped while a copy is in progress.
+                    System.Threading.Monitor.Enter(Me)
                     OldLength = 0
                     If Not IsNothing(m_RxBuffer) Then OldLength = m_RxBuffer.Length
                     CLength = OldLength + BytesRead
@@ -835,9 +838,10 @@ Public Class SerialPort
                         ReDim Preserve m_RxBuffer(OldLength + BytesRead - 1)
                         Array.Copy(Buffer, 0, m_RxBuffer, OldLength, BytesRead)
                     End If
-                    System.Threading.Monitor.Exit(ReadThread)
                 Catch
                     Console.WriteLine("Thread Error")
+                Finally
+                    System.Threading.Monitor.Exit(Me)
                 End Try
             End If
             Dim ComError As Integer
@@ -934,6 +938,7 @@ Public Class SerialPort
         Set(ByVal Value As Boolean)
 
             If m_Handle = INVALID_HANDLE_VALUE Then Exit Property
+            m_RTSEnable = Value
             If Value = True Then
                 EscapeCommFunction(m_Handle, ControlLines.SetRTS)
             Else
@@ -947,6 +952,7 @@ Public Class SerialPort
         End Get
         Set(ByVal Value As Boolean)
             If m_Handle = INVALID_HANDLE_VALUE Then Exit Property
+            m_DTREnable = Value
             If Value = True Then
                 EscapeCommFunction(m_Handle, ControlLines.SetDTR)
             Else
@@ -1026,7 +1032,7 @@ Public Class SerialPort
         If m_Handle <> INVALID_HANDLE_VALUE Then
             ClearCommError(m_Handle, ComError, cs) 'clear any pending errors
             ResultCode = CloseHandle(m_Handle)
-            If ResultCode < 0 Then
+            If ResultCode = 0 Then
                 Throw New Exception("Unable to close serial port.")
             End If
         End If

@@ -296,6 +296,7 @@ Public Class Socksc
 
             listenSocket.Listen(-1)
         Catch
+            listenSocket.Close()
             State = 0
             LastError = 6
             Exit Sub
@@ -351,11 +352,13 @@ Public Class Socksc
                     Catch e As Exception
                     End Try
                     RecieveStart(4, 0)
+                    Monitor.Exit(ListenThread)
                     ListenThreadStat = 0
                     Exit Sub
 
                 Catch
                     LastError = 4
+                    Monitor.Exit(ListenThread)
                     ListenThreadStat = 0
                     State = 0
                     Exit Sub
@@ -547,6 +550,7 @@ Public Class Socksc
                             LastError = 2
                         End If
                     Catch e As Exception
+                        clientSocket.Close()
                         State = 0
                         StateCommand = 0
                         LastError = 2

@@ -390,9 +390,10 @@ Public Class ZeusForm
         Public Sub LoadBitmap(ByVal tfile As String)
             Try
                 tfile = procpath(tfile)
-                ' The previous image is disposed before the new file is opened. If the load then
-                ' fails, imageloaded drops to 0 and the source size becomes 0.
+                ' The previous image and its Graphics are disposed before the new file is opened.
+                ' If the load then fails, imageloaded drops to 0 and the source size becomes 0.
                 If imageloaded = 1 Then
+                    tg.Dispose()
                     img.Dispose()
                 End If
                 ' The image is read natively, so the path takes this machine's separator; a 32-bit
@@ -459,9 +460,13 @@ Public Class ZeusForm
 
 
                 If imageloaded = 1 Then
+                    tg.Dispose()
                     img.Dispose()
                 End If
-                img = New Bitmap(resourceStream)
+                ' A copy is kept, as in LoadBitmap, so the stream can be closed.
+                Using loaded As New Bitmap(resourceStream)
+                    img = New Bitmap(loaded)
+                End Using
                 resourceStream.Close()
                 tg = Graphics.FromImage(img)
             Catch ex As Exception
@@ -477,6 +482,7 @@ Public Class ZeusForm
 
         Public Sub DisposeBitmap(ByVal titem As Int32)
             If imageloaded = 1 Then
+                imageloaded = 0
                 img.Dispose()
             End If
 
@@ -570,6 +576,7 @@ Public Class ZeusForm
         If ZeusImageArray(myitem).imageloaded = 1 Then
             If ZeusImageArray(myitem).img Is Nothing Then
             Else
+                ZeusImageArray(myitem).tg.Dispose()
                 ZeusImageArray(myitem).img.Dispose()
             End If
         End If

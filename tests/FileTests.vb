@@ -17,8 +17,9 @@ Public Class FileTests
                   $"code 160 630 {S(6)} {S(7)}  160 631 {S(6)} {S(8)}  160 640 {S(9)} {S(10)}  23 159 641 {S(6)} 1 159 641 {S(9)} 1 9",
                   $"code 160 620 4 {S(9)} 1  160 628 4 {S(5)}  160 626 4 {N(0)}  160 628 4 {S(7)}  160 621 4  23 159 641 {S(9)} 1 160 620 3 {S(4)} 7 1 9",
                   $"code 160 628 3 {S(7)}  160 621 3  23 159 641 {S(4)} 1 9",
+                  $"code 23 160 626 5 {N(0)} 1 9",
                   $"code 23 41 64 159 647 {S(11)} {S(12)} 0 0 1 9  0")
-        Dim expected As String = "one|116|0|one|one|one" & vbLf & "two" & vbLf & "three" & vbLf & "|14|2|66|a" & vbLf & "b" & vbLf & "xyz|aB1|ABa|60|"
+        Dim expected As String = "one|116|0|one|one|one" & vbLf & "two" & vbLf & "three" & vbLf & "|14|2|66|a" & vbLf & "b" & vbLf & "xyz|aB1|ABa|0|60|"
         Assert.Equal(expected, ConsoleText().Replace(vbCrLf, "|"))
     End Sub
 
@@ -39,6 +40,7 @@ Public Class FileTests
     Public Sub FileDialogListsTheFolderAndReturnsTheChoice()
         Directory.CreateDirectory(Path.Combine(Folder, "dlg", "inner"))
         File.WriteAllText(Path.Combine(Folder, "dlg", "a.txt"), "a")
+        File.Delete(Path.Combine(Folder, "dlg", "b.txt"))
         Dim listed As String = ""
         WithDialog(Sub() RunScript("string .dlg\", "string Pick one", "string ", $"code 23 159 637 {N(1)} {S(0)} {S(1)} {S(2)} 1 9  0"),
                    Sub(box)
@@ -49,6 +51,15 @@ Public Class FileTests
                    End Sub)
         Assert.Equal("..,inner,a.txt|Pick one", listed)
         Assert.Equal("a", File.ReadAllText(ConsoleText().Replace(vbCrLf, "")))
+        File.WriteAllText(Path.Combine(Folder, "dlg", "b.txt"), "b")
+        WithDialog(Sub() RunScript("string .dlg\", "string Pick one", "string ", $"code 23 159 637 {N(1)} {S(0)} {S(1)} {S(2)} 1 9  0"),
+                   Sub(box)
+                       Dim dialog As PocketZeusRunTime.KR.FileDialog = CType(box, PocketZeusRunTime.KR.FileDialog)
+                       dialog.Files.Items.Cast(Of ListViewItem).First(Function(i) i.Text = "a.txt").Selected = True
+                       dialog.FName.Text = "b.txt"
+                       dialog.ButAction.PerformClick()
+                   End Sub)
+        Assert.Equal("b", File.ReadAllText(ConsoleText().Replace(vbCrLf, "")))
         WithDialog(Sub() RunScript("string .dlg\", "string Save as", "string new.txt", $"code 23 159 637 {N(2)} {S(0)} {S(1)} {S(2)} 1 9  0"),
                    Sub(box) CType(box, PocketZeusRunTime.KR.FileDialog).ButAction.PerformClick())
         Assert.Equal(Path.Combine(Folder, "dlg", "new.txt"), Path.GetFullPath(ConsoleText().Replace(vbCrLf, "").Replace("\", "/")))

@@ -28,6 +28,10 @@ Public Class KRDBTests
 
         RunScript(Open.Concat({PrintRecord(3), "code 23 162 653 " & N(1) & " 0 9", "code 0"}).ToArray())
         Assert.Equal("1cy93.5|3|".Replace("|", vbCrLf), ConsoleText())
+
+        RunScript(Open.Select(Function(line) line.Replace($"{S(0)} {N(4)}", $"{S(0)} {N(6)}")).Concat({"string dee", "string 10", "string 4.5",
+                  Fields(1, 2, 3), "code 23 162 654 " & N(1) & " 0 9", PrintRecord(4), "code 0"}).ToArray())
+        Assert.Equal("4|1dee104.5|".Replace("|", vbCrLf), ConsoleText())
     End Sub
 
     <Fact>

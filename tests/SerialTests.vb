@@ -1,3 +1,4 @@
+Imports System.Linq
 Imports System.Runtime.InteropServices
 Imports System.Text
 
@@ -74,9 +75,12 @@ Public Class SerialTests
                               "$GPGGA,123519,4807.038,N,01131.000,E,1,08,0.9,545.4,M,46.9,M,,*47" & vbCrLf))
         RunScript(Open, $"code 23 151 541 1 9  8 {N(1500)}  151 526 145 503 {N(1)} 0 0  145 501 {N(1)}",
                   "code 23 151 525 1 151 529 1 151 532 1 151 530 1 151 531 1 9  23 151 527 1 151 528 1 151 535 1 151 536 1 151 537 1 151 538 1 9",
-                  "code 23 151 541 1 151 542 1 9  0")
+                  "code 23 151 541 1 151 542 1 9",
+                  "string $GPRMC,010101,A,1111.111,N,02222.222,E,0,0,010101,,*00\n", "string " & String.Concat(Enumerable.Repeat("$GPGSV,1,1,00*79\n", 190)),
+                  "string $GPRMC,020202,A,5000.000,N,00800.000,E,0,0,020202,,*00\n$GPGGA,020202,5000.000,N,00800.000,E,1,05,0.9,10.0,M,46.9,M,,*00\n",
+                  $"code 151 526 {S(0)}  151 526 {S(1)}  151 526 {S(2)}  23 151 530 1 9  0")
         close(Device)
-        Assert.StartsWith("0|14807.038N01131.000E|12351923039408545.4084.4022.4|", ConsoleText().Replace(vbCrLf, "|"))
+        Assert.StartsWith("0|14807.038N01131.000E|12351923039408545.4084.4022.4|4811730011516667|00800.000|", ConsoleText().Replace(vbCrLf, "|"))
     End Sub
 
 End Class

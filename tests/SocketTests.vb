@@ -64,11 +64,11 @@ Public Class SocketTests
                                                       Return reply
                                                   End Function)
         RunScript("string pong",
-                  Code($"165 661 {N(3)} {N(one)} {N(-1)} {N(-1)}  165 661 {N(4)} {N(range)} {N(5)} {N(6)} " & WaitFor("a", 667, 3, 2, 3) &
-                       $"23 165 671 {N(3)} 1 9  23 165 668 {N(3)} 1 9  165 664 {N(3)} {S(0)} " & WaitFor("b", 667, 5, 2, 1) &
-                       $"23 165 670 {N(3)} 1 9  23 165 668 {N(5)} 1 9  8 {N(300)}  0"))
+                  Code($"165 661 {N(12)} {N(one)} {N(-1)} {N(-1)}  165 661 {N(4)} {N(range)} {N(10)} {N(11)} " & WaitFor("a", 667, 12, 2, 3) &
+                       $"23 165 671 {N(12)} 1 9  23 165 668 {N(12)} 1 9  165 664 {N(12)} {S(0)} " & WaitFor("b", 667, 10, 2, 1) &
+                       $"23 165 670 {N(4)} 1 9  23 165 668 {N(10)} 1 9  8 {N(300)}  0"))
         Assert.Equal("pong", answers.Result)
-        Assert.Equal("112|ing|5|hi|", ConsoleText().Replace(vbCrLf, "|"))
+        Assert.Equal("112|ing|10|hi|", ConsoleText().Replace(vbCrLf, "|"))
         Assert.NotEqual(5, Engine.SocketsC(4).State)
     End Sub
 

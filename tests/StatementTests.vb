@@ -7,19 +7,22 @@ Public Class StatementTests
         RunScript("float 1.5", "float 2", "float 3", "string ab", "string cd",
                   "code 1 0 11 2 0 11 3 1 11 4 3 0  1 1 11 7 0 11 2 4 0  1 2 11 7 0 11 2 10 0  1 3 11 7 0 11 3 8 0",
                   "code 1 4 11 12 0 11 10 5 11 1 6 11 3 7 0  25 0 18 0 0 18 1 1 18 2 3 0  32 0 5 0 0 5 1 1 0",
-                  $"code 39 5 {N(2)} {N(77)}  33 8 3 {N(1)} {N(2)} {N(99)}  1 1000001 {N(5)}  1 6 21 5 {N(2)} 0 45 8 3 {N(1)} {N(2)} 1 2 1000001 1 0  0")
+                  $"code 39 5 {N(2)} {N(77)}  33 8 3 {N(1)} {N(2)} {N(99)}  1 1000001 {N(5)}  1 6 21 5 {N(2)} 0 45 8 3 {N(1)} {N(2)} 1 2 1000001 1 0",
+                  $"code 1 16 {N(7)}  25 16 18 0 0 0  32 16 {S(0)}  0")
         Dim ints() As Integer = EngineObj.prog.intvarbs
         Assert.Equal({20, 4, 3, 1, 10, 0, 181, 77}, ints.Take(8).ToArray())
         Assert.Equal(99, ints(15))
         Assert.Equal(5, EngineObj.globintvarbs(1))
         Assert.Equal(10.5F, EngineObj.prog.floatvarbs(0))
         Assert.Equal("abcd", EngineObj.prog.stringvarbs(0))
+        Assert.Equal({7, 1.5F, "ab"}, {ints(16), EngineObj.prog.floatvarbs(16), EngineObj.prog.stringvarbs(16)})
     End Sub
 
     <Fact>
     Public Sub IncDecBitsFloatsPeekAndPoke()
-        RunScript("float 1.5", "string 9",
+        RunScript("float 1.5", "string 9", "float 40000", "string 4.5",
                   Code($"1 0 {N(5)}  25 0 18 0 0 0  32 0 {S(0)}  125 1 0  125 2 0  125 3 0  126 1 0  126 2 0  126 2 0
+                        25 2 18 1 0 0  125 2 2  32 1 {S(1)}  125 3 1
                         123 1 {N(4)} {N(1)}  131 2 {N(9)} {N(1)}  1 3 124 {N(5)} {N(2)} 0 132 2 {N(9)} 1 0
                         25 1 139 {N(0)} {N(0)} {N(192)} {N(63)} 0 0  140 18 0 0 0 1 5 1 6 1 7 1 8
                         51 11 #spot 0 0 {N(42)}  1 9 41 50 11 #spot 0 0 0 0  0 @spot 0"))
@@ -27,6 +30,7 @@ Public Class StatementTests
         Assert.Equal({5, 16, 0, 2}, ints.Take(4).ToArray())
         Assert.Equal({0.5F, 1.5F}, EngineObj.prog.floatvarbs.Take(2).ToArray())
         Assert.Equal("10", EngineObj.prog.stringvarbs(0))
+        Assert.Equal({40001.0F, 5.5F}, {EngineObj.prog.floatvarbs(2), CSng(EngineObj.prog.stringvarbs(1))})
         Assert.Equal(BitConverter.GetBytes(1.5F).Select(Function(b) CInt(b)).ToArray(), ints.Skip(5).Take(4).ToArray())
         Assert.Equal(42, ints(9))
     End Sub
