@@ -4,8 +4,6 @@ Imports System.Runtime.InteropServices
 Imports System.Data
 Imports System.Data.SqlClient
 Imports System.Math
-Imports PocketZeusRunTime.KR.ProgData
-Imports PocketZeusRunTime.KR.win32
 Imports System.Runtime.CompilerServices
 Partial Module Engine
 
