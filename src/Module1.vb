@@ -107,7 +107,7 @@ Module Module1
     Public GErrfile As Integer
     Public Gerrloc As Integer
     ''' <summary>
-    ''' A Windows virtual-key code that look_up2 also returns as opcode 37.
+    ''' A Windows virtual-key code, as are the VK_ constants below.
     ''' </summary>
     Const VK_LEFT As Integer = 37
 
@@ -1016,10 +1016,7 @@ errout:
             Case "getargs"
                 Return 36
             Case "getargsint"
-                ' VK_LEFT is used here only for its value 37. The same holds for VK_ALT (18),
-                ' VK_RETURN (13) and VK_I (73) below, so editing those constants changes these
-                ' opcodes.
-                Return VK_LEFT
+                Return 37
             Case "getargsfloat"
                 Return 38
             Case "getargsstring"
@@ -1032,11 +1029,11 @@ errout:
             Case "gosub"
                 Return 5
             Case "func"
-                Return VK_ALT
+                Return 18
             Case "function"
-                Return VK_ALT
+                Return 18
             Case "sub"
-                Return VK_ALT
+                Return 18
 
             Case "if"
                 Return 11
@@ -1085,7 +1082,7 @@ errout:
                 Return 249
 
             Case "strlookup"
-                Return VK_RETURN
+                Return 13
             Case "strlookdown"
                 Return 15
             Case "lookup"
@@ -1177,7 +1174,7 @@ errout:
             Case "random"
                 Return 57
             Case "abs"
-                Return VK_I
+                Return 73
             Case "acos"
                 Return 74
             Case "asin"
