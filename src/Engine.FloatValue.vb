@@ -31,18 +31,18 @@ Partial Module Engine
             v += 1
             Select Case c
 
-                Case 141
+                Case EngineObj.TokenEnum.ZSTRING
                     s = ""
-                Case 135
+                Case EngineObj.TokenEnum.ZRUNTIMER
                     f = doruntimer(curprog)
-                Case 132
+                Case EngineObj.TokenEnum.ZREADBIT
                     f = runreadbit(curprog)
 
-                Case 131
+                Case EngineObj.TokenEnum.ZWRITEBIT
                     f = runwritebit(curprog)
-                Case 128
+                Case EngineObj.TokenEnum.ZCLIPGET
                     f = runclipget(curprog)
-                Case 170
+                Case EngineObj.TokenEnum.ZREGISTRYFUNC
                     c = curprog.getcodeinc
                     Select Case c
                         Case 680
@@ -60,21 +60,21 @@ Partial Module Engine
                         Case Else
                             Continue Do
                     End Select
-                Case 125
+                Case EngineObj.TokenEnum.ZINCS
                     f = runincF(curprog)
-                Case 126
+                Case EngineObj.TokenEnum.ZDECS
                     f = rundecF(curprog)
-                Case 139
+                Case EngineObj.TokenEnum.ZTOFLOAT
                     f = runtofloat(curprog)
-                Case 140
+                Case EngineObj.TokenEnum.ZFROMFLOAT
                     f = runfromfloat(curprog)
-                Case 124
+                Case EngineObj.TokenEnum.ZBITGET
                     f = runbitget(curprog)
-                Case 116
+                Case EngineObj.TokenEnum.ZKEYSTATE
                     f = runkeystate(getvalue(curprog, 0))
-                Case 117
+                Case EngineObj.TokenEnum.ZKEYDOWN
                     f = runkeydown(getvalue(curprog, 0))
-                Case 165
+                Case EngineObj.TokenEnum.ZSOCK
                     c = curprog.getcodeinc
                     Select Case c
                         Case 663
@@ -115,13 +115,13 @@ Partial Module Engine
                         Case Else
                             Continue Do
                     End Select
-                Case 162
+                Case EngineObj.TokenEnum.ZKRDB
                     f = Val(runKRDB(curprog))
-                Case 159
+                Case EngineObj.TokenEnum.ZFILE
                     f = Val(runfile(curprog))
-                Case 160
+                Case EngineObj.TokenEnum.ZFILE2
                     f = runfile2(curprog)
-                Case 151
+                Case EngineObj.TokenEnum.ZGPSFUNC
                     c = curprog.getcodeinc
                     Select Case c
                         Case 525
@@ -161,107 +161,107 @@ Partial Module Engine
                         Case Else
                             Continue Do
                     End Select
-                Case 145
+                Case EngineObj.TokenEnum.ZCOM
 
                     f = runcomS(curprog)
 
-                Case 41
+                Case EngineObj.TokenEnum.ZFUNCTION
                     c = curprog.getcodeinc
                     Select Case c
-                        Case 13
+                        Case EngineObj.TokenEnum.ZSTRLOOKUP
                             f = CSng(runstrlookup(curprog))
-                        Case 15
+                        Case EngineObj.TokenEnum.ZSTRLOOKDOWN
                             f = runstrlookdown(curprog)
-                        Case 36
+                        Case EngineObj.TokenEnum.ZARGSPASSED
                             ' Total count of passed strings, integers and floats.
                             f = curprog.Passedstrings + curprog.Passedints + curprog.Passedfloats
-                        Case 37
+                        Case EngineObj.TokenEnum.ZARGSPASSEDINT
                             f = curprog.Passedints
-                        Case 38
+                        Case EngineObj.TokenEnum.ZARGSPASSEDFLOAT
                             f = curprog.Passedfloats
-                        Case 43
+                        Case EngineObj.TokenEnum.ZARGSPASSEDSTRING
                             f = curprog.Passedstrings
-                        Case 42
+                        Case EngineObj.TokenEnum.ZFORMAT
                             ' The number is read before the format string, then the formatted text
                             ' is parsed back with Val.
                             f = Val(Format(getfloatvalue(curprog), getstringvalue(curprog, 0)))
-                        Case 73
+                        Case EngineObj.TokenEnum.ZABS
                             f = Math.Abs(getfloatvalue(curprog))
-                        Case 74
+                        Case EngineObj.TokenEnum.ZACOS
                             f = Math.Acos(getfloatvalue(curprog))
-                        Case 75
+                        Case EngineObj.TokenEnum.ZASIN
                             f = Math.Asin(getfloatvalue(curprog))
-                        Case 76
+                        Case EngineObj.TokenEnum.ZATAN
                             f = Math.Atan(getfloatvalue(curprog))
-                        Case 77
+                        Case EngineObj.TokenEnum.ZATAN2
                             ' Arguments are read left to right, so the first expression is y for
                             ' Atan2 and the base for Pow.
                             f = Math.Atan2(getfloatvalue(curprog), getfloatvalue(curprog))
-                        Case 78
+                        Case EngineObj.TokenEnum.ZCEILING
                             f = Math.Ceiling(getfloatvalue(curprog))
-                        Case 79
+                        Case EngineObj.TokenEnum.ZCOS
                             f = Math.Cos(getfloatvalue(curprog))
-                        Case 80
+                        Case EngineObj.TokenEnum.ZCOSH
                             f = Math.Cosh(getfloatvalue(curprog))
-                        Case 81
+                        Case EngineObj.TokenEnum.ZEXP
                             f = Math.Exp(getfloatvalue(curprog))
-                        Case 82
+                        Case EngineObj.TokenEnum.ZFLOOR
                             f = Math.Floor(getfloatvalue(curprog))
-                        Case 83
+                        Case EngineObj.TokenEnum.ZLOG
                             f = Math.Log(getfloatvalue(curprog))
-                        Case 84
+                        Case EngineObj.TokenEnum.ZLOG10
                             f = Math.Log10(getfloatvalue(curprog))
-                        Case 85
+                        Case EngineObj.TokenEnum.ZMAX
                             f = Math.Max(getfloatvalue(curprog), getfloatvalue(curprog))
-                        Case 86
+                        Case EngineObj.TokenEnum.ZMIN
                             f = Math.Min(getfloatvalue(curprog), getfloatvalue(curprog))
-                        Case 87
+                        Case EngineObj.TokenEnum.ZPOW
                             f = Math.Pow(getfloatvalue(curprog), getfloatvalue(curprog))
-                        Case 88
+                        Case EngineObj.TokenEnum.ZROUND
                             f = Math.Round(getfloatvalue(curprog))
-                        Case 89
+                        Case EngineObj.TokenEnum.ZSIN
                             f = Math.Sin(getfloatvalue(curprog))
-                        Case 90
+                        Case EngineObj.TokenEnum.ZSINH
                             f = Math.Sinh(getfloatvalue(curprog))
-                        Case 91
+                        Case EngineObj.TokenEnum.ZTAN
                             f = Math.Tan(getfloatvalue(curprog))
-                        Case 92
+                        Case EngineObj.TokenEnum.ZTANH
                             f = Math.Tanh(getfloatvalue(curprog))
-                        Case 93
+                        Case EngineObj.TokenEnum.ZSQRT
                             f = Math.Sqrt(getfloatvalue(curprog))
-                        Case 94
+                        Case EngineObj.TokenEnum.ZPLATFORM
                             f = 3
-                        Case 57
+                        Case EngineObj.TokenEnum.ZRANDOM
                             f = runrandom(curprog)
-                        Case 46
+                        Case EngineObj.TokenEnum.ZLOOKUP
                             f = runlookup(curprog)
-                        Case 47
+                        Case EngineObj.TokenEnum.ZLOOKDOWN
                             f = runlookdown(curprog)
-                        Case 54
+                        Case EngineObj.TokenEnum.ZGETTICS
                             f = rungettics(curprog)
-                        Case 50
+                        Case EngineObj.TokenEnum.ZPEEK
                             f = runpeek(curprog)
-                        Case 53
+                        Case EngineObj.TokenEnum.ZGETLABEL
                             f = rungetlabel(curprog)
-                        Case 61
+                        Case EngineObj.TokenEnum.ZMID
                             f = Val(runmid(curprog))
-                        Case 62
+                        Case EngineObj.TokenEnum.ZLEFT
                             f = Val(runleft(curprog))
-                        Case 63
+                        Case EngineObj.TokenEnum.ZRIGHT
                             f = Val(runright(curprog))
-                        Case 64
+                        Case EngineObj.TokenEnum.ZLEN
                             f = runlen(curprog)
-                        Case 65
+                        Case EngineObj.TokenEnum.ZREPLACE
                             f = Val(runreplace(curprog))
-                        Case 60
+                        Case EngineObj.TokenEnum.ZINSTR
                             f = runinstr(curprog)
-                        Case 95
+                        Case EngineObj.TokenEnum.ZGETWORD
                             f = CSng(rungetword(curprog))
-                        Case 96
+                        Case EngineObj.TokenEnum.ZUCASE
                             f = CSng(getstringvalue(curprog, 0).ToUpper)
-                        Case 97
+                        Case EngineObj.TokenEnum.ZLCASE
                             f = CSng(getstringvalue(curprog, 0).ToLower)
-                        Case 103
+                        Case EngineObj.TokenEnum.ZPROPER
                             s = getstringvalue(curprog, 0)
                             ' An empty string reaches CSng unchanged, which raises.
                             If s.Length > 0 Then
@@ -270,77 +270,77 @@ Partial Module Engine
                                 s = ""
                             End If
                             f = CSng(s)
-                        Case 114
+                        Case EngineObj.TokenEnum.ZSHUNT
                             f = CSng(Module1.GetRPN(getstringvalue(curprog, 0), getstringvalue(curprog, 0)))
-                        Case 115
+                        Case EngineObj.TokenEnum.ZGETOWNER
                             f = CSng(Module1.getowner())
-                        Case 98
+                        Case EngineObj.TokenEnum.ZTRIM
                             f = CSng(runtrim(curprog, 0))
-                        Case 99
+                        Case EngineObj.TokenEnum.ZRTRIM
                             f = CSng(runtrim(curprog, 1))
-                        Case 100
+                        Case EngineObj.TokenEnum.ZLTRIM
                             f = CSng(runtrim(curprog, 2))
-                        Case 101
+                        Case EngineObj.TokenEnum.ZBEGINSWITH
                             f = runbeginswith(curprog)
-                        Case 102
+                        Case EngineObj.TokenEnum.ZENCLOSEDIN
                             f = runendswith(curprog)
-                        Case 104
+                        Case EngineObj.TokenEnum.ZPARSEVALUE
                             f = CSng(runparsevalue(curprog))
-                        Case 105
+                        Case EngineObj.TokenEnum.ZINSERT
                             f = CSng(runinsert(curprog))
-                        Case 106
+                        Case EngineObj.TokenEnum.ZOVERLAY
                             f = CSng(runoverlay(curprog))
-                        Case 137
+                        Case EngineObj.TokenEnum.ZCOLORBOX
                             f = CSng(doruncolorbox(curprog))
-                        Case 138
+                        Case EngineObj.TokenEnum.ZAPPINFO
                             f = CSng(dorunappinfo(curprog))
-                        Case 59
+                        Case EngineObj.TokenEnum.ZINPUTBOX
                             f = Val(runinputbox(curprog))
-                        Case 58
+                        Case EngineObj.TokenEnum.ZMSGBOX
                             f = runmsgbox(curprog)
-                        Case 24
+                        Case EngineObj.TokenEnum.ZARGS
                             f = Val(runargs(curprog))
-                        Case 28
+                        Case EngineObj.TokenEnum.ZGETTIME
                             f = CSng(rungettime(curprog))
-                        Case 27
+                        Case EngineObj.TokenEnum.ZGETDATE
                             f = CSng(rungetdate(curprog))
-                        Case 129
+                        Case EngineObj.TokenEnum.ZWILD
                             f = runwild(curprog)
-                        Case 130
+                        Case EngineObj.TokenEnum.ZHEX
                             f = CSng(runhex(curprog))
-                        Case 134
+                        Case EngineObj.TokenEnum.ZINT
                             f = Fix(getfloatvalue(curprog))
-                        Case 142
+                        Case EngineObj.TokenEnum.ZFUZZY
                             f = runfuzzy(curprog)
                         Case Else
                             Continue Do
                     End Select
-                Case 44
+                Case EngineObj.TokenEnum.ZFORMFUNC
                     c = curprog.getcodeinc
                     Select Case c
-                        Case 5
+                        Case EngineObj.TokenEnum.ZFIELDSELECT
                             ' Returns the button's current count; a second value other than -1
                             ' replaces it afterwards.
                             idx = getvalue(curprog, 0)
                             f = ZWinForm.ZeusButtonArray(idx).counts
                             nv = getvalue(curprog, 0)
                             If nv <> -1 Then ZWinForm.ZeusButtonArray(idx).counts = nv
-                        Case 6
+                        Case EngineObj.TokenEnum.ZTEXTGET
                             idx = getvalue(curprog, 0)
                             f = Val(ZWinForm.ZeusTextBoxArray(idx).Text)
-                        Case 27
+                        Case EngineObj.TokenEnum.ZGETMOUSEDOWN
                             f = ZWinForm.MDownFlag
-                        Case 46
+                        Case EngineObj.TokenEnum.ZGETMOUSEMOVE
                             f = ZWinForm.MMoveFlag
-                        Case 43
+                        Case EngineObj.TokenEnum.ZMOUSEMOVEX
                             f = ZWinForm.tMMX
-                        Case 44
+                        Case EngineObj.TokenEnum.ZMOUSEMOVEY
                             f = ZWinForm.tMMY
-                        Case 28
+                        Case EngineObj.TokenEnum.ZMOUSEX
                             f = ZWinForm.MX
-                        Case 29
+                        Case EngineObj.TokenEnum.ZMOUSEY
                             f = ZWinForm.MY
-                        Case 33
+                        Case EngineObj.TokenEnum.ZGETMENU
                             idx = getvalue(curprog, 0)
                             nv = getvalue(curprog, 0)
                             ' Menu 0 picks the first enabled menu, 1 to 25, with a positive item
@@ -365,7 +365,7 @@ Partial Module Engine
                                 f = MenuItems(idx)
                                 If nv <> -1 Then MenuItems(idx) = nv
                             End If
-                        Case 21
+                        Case EngineObj.TokenEnum.ZADDBITMAP
                             s = getstringvalue(curprog, 0)
                             ' Reuses the first slot whose ZeusImages entry is 0. When none is free
                             ' the image goes at index ZeusImageArray.Length. The slot number is
@@ -380,7 +380,7 @@ Partial Module Engine
                             k = ZWinForm.ZeusImageArray.Length
                             ZWinForm.ZeusAddBitmap(k, s)
                             f = k
-                        Case 41
+                        Case EngineObj.TokenEnum.ZCREATEBITMAP
                             idx = getvalue(curprog, 0)
                             nv = getvalue(curprog, 0)
                             ' Same slot search as above.
@@ -394,87 +394,87 @@ Partial Module Engine
                             k = ZWinForm.ZeusImageArray.Length
                             ZWinForm.ZeusCreateBitMap(k, idx, nv)
                             f = k
-                        Case 47
+                        Case EngineObj.TokenEnum.ZGETALLBUTTONS
                             ' Read and clear: a second read returns 0 until AllButtons is set
                             ' again.
                             f = AllButtons
                             AllButtons = 0
-                        Case 51
+                        Case EngineObj.TokenEnum.ZGETSELECTEDTEXT
                             idx = getvalue(curprog, 0)
                             f = Val(ZWinForm.ZeusTextBoxArray(idx).SelectedText)
-                        Case 72
+                        Case EngineObj.TokenEnum.ZGETTEXTH
                             f = ZWinForm.GetTextHeight(getstringvalue(curprog, 0))
-                        Case 71
+                        Case EngineObj.TokenEnum.ZGETTEXTW
                             f = ZWinForm.GetTextWidth(getstringvalue(curprog, 0))
                         Case Else
                             Continue Do
                     End Select
-                Case 5
+                Case EngineObj.TokenEnum.ZQUOTE
                     f = Val(curprog.readstringliteralvalue)
-                Case 0
+                Case EngineObj.TokenEnum.ZEOL
                     curprog.cmdstat = 0
                     Return r
-                Case 11
+                Case EngineObj.TokenEnum.ZINTLITERAL
                     ' The next code word is itself the value.
                     f = curprog.getcodeinc
-                Case 18
+                Case EngineObj.TokenEnum.ZFLOATLITERAL
                     f = curprog.readfloatliteralvalue
-                Case 19
+                Case EngineObj.TokenEnum.ZFLOATVARB
                     f = curprog.readfloatvarbvalue(0)
-                Case 23
+                Case EngineObj.TokenEnum.ZSTRINGVARB
                     f = Val(curprog.readstringvarbvalue(0))
-                Case 2
+                Case EngineObj.TokenEnum.ZINTVARB
                     f = curprog.readintvarbvalue(0)
-                Case 8
+                Case EngineObj.TokenEnum.ZEOLCRLF
                     curprog.cmdstat = 8
                     Return r
-                Case 28
+                Case EngineObj.TokenEnum.ZCR
                     curprog.cmdstat = 28
                     Return r
 
 
                 ' Tokens 36 to 43 only pick how the next token 33 reads its operand. Continue Do
                 ' skips ProcOp, so no operator token follows them.
-                Case 36
+                Case EngineObj.TokenEnum.ZCASEINT
                     m = 1
                     Continue Do
-                Case 37
+                Case EngineObj.TokenEnum.ZCASEFLOAT
                     m = 0
                     Continue Do
-                Case 38
+                Case EngineObj.TokenEnum.ZCASECHR
                     m = 2
                     Continue Do
-                Case 39
+                Case EngineObj.TokenEnum.ZCASEVAL
                     m = 3
                     Continue Do
-                Case 40
+                Case EngineObj.TokenEnum.ZCASEASC
                     m = 4
                     Continue Do
-                Case 43
+                Case EngineObj.TokenEnum.ZCASESTRING
                     m = 5
                     Continue Do
-                Case 22
+                Case EngineObj.TokenEnum.ZFLOATVARBA
                     f = curprog.readfloatvarbvalue(1)
-                Case 21
+                Case EngineObj.TokenEnum.ZINTVARBA
                     f = curprog.readintvarbvalue(1)
-                Case 42
+                Case EngineObj.TokenEnum.ZSTRINGVARBA
                     f = Val(curprog.readstringvarbvalue(1))
-                Case 45
+                Case EngineObj.TokenEnum.ZMINTVARBA
                     f = curprog.readintmvarbvalue
-                Case 46
+                Case EngineObj.TokenEnum.ZMFLOATVARBA
                     f = curprog.readfloatmvarbvalue
-                Case 47
+                Case EngineObj.TokenEnum.ZMSTRINGVARBA
                     f = Val(curprog.readstringmvarbvalue)
-                Case 70
+                Case EngineObj.TokenEnum.ZINTFUNC
                     f = runcallintfunc(curprog)
-                Case 71
+                Case EngineObj.TokenEnum.ZFLOATFUNC
                     f = runcallfloatfunc(curprog)
-                Case 72
+                Case EngineObj.TokenEnum.ZSTRINGFUNC
                     f = Val(runcallstringfunc(curprog))
-                Case 9
+                Case EngineObj.TokenEnum.ZEOLCRLF2
                     curprog.cmdstat = 9
                     Return r
-                Case 10
+                Case EngineObj.TokenEnum.ZSUB
                     ' Token 10 ends the expression and is consumed when it is the first token of
                     ' this call or mode is 0. Otherwise codepos is stepped back so the caller
                     ' reads token 10 itself, and cmdstat stays 0.
@@ -487,14 +487,14 @@ Partial Module Engine
                         curprog.codepos -= 1 'backup one
                         Return r
                     End If
-                Case 35
+                Case EngineObj.TokenEnum.ZENDSUB
                     ' Token 35 is consumed only when it is the first token; after an operand it is
                     ' always left for the caller.
                     If v = 1 Then curprog.cmdstat = 35 : Return r
                     curprog.cmdstat = 0 : curprog.codepos -= 1 'backup one
                     Return r
 
-                Case 33
+                Case EngineObj.TokenEnum.ZLEFTSHIFT
                     ' m is 0, a nested float expression, when no mode token came before.
                     Select Case m
                         Case 0
@@ -523,7 +523,7 @@ Partial Module Engine
 
                 ' cmdstat is not set here, so it keeps whatever the calls made for this expression
                 ' left in it, or 0.
-                Case 34
+                Case EngineObj.TokenEnum.ZRIGHTSHIFT
                     Return r
                 Case Else
                     ' Cancel returns 2 and sets StopEngine. This loop does not test the flag, so

@@ -24,143 +24,143 @@ Partial Module Engine
             cmd = curprog.getcodeinc
             k = k + 1
             Select Case cmd
-                Case 141
+                Case EngineObj.TokenEnum.ZSTRING
                     tstring = ""
                     GoTo doneop
-                Case 135
+                Case EngineObj.TokenEnum.ZRUNTIMER
                     lastop = doruntimer(curprog)
                     GoTo doneop
-                Case 132
+                Case EngineObj.TokenEnum.ZREADBIT
                     lastop = runreadbit(curprog)
                     GoTo doneop
-                Case 131
+                Case EngineObj.TokenEnum.ZWRITEBIT
                     lastop = runwritebit(curprog)
                     GoTo doneop
-                Case 128
+                Case EngineObj.TokenEnum.ZCLIPGET
                     lastop = runclipget(curprog)
                     GoTo doneop
-                Case 170
+                Case EngineObj.TokenEnum.ZREGISTRYFUNC
                     GoTo dowinlistcmd
-                Case 125
+                Case EngineObj.TokenEnum.ZINCS
                     lastop = runinc(curprog)
                     GoTo doneop
-                Case 126
+                Case EngineObj.TokenEnum.ZDECS
                     lastop = rundec(curprog)
                     GoTo doneop
-                Case 139
+                Case EngineObj.TokenEnum.ZTOFLOAT
                     lastop = runtofloat(curprog)
                     GoTo doneop
-                Case 140
+                Case EngineObj.TokenEnum.ZFROMFLOAT
                     lastop = runfromfloat(curprog)
                     GoTo doneop
                 Case 123
                     lastop = runbitset(curprog, 1)
                     GoTo doneop
-                Case 124
+                Case EngineObj.TokenEnum.ZBITGET
                     lastop = runbitget(curprog)
                     GoTo doneop
-                Case 116
+                Case EngineObj.TokenEnum.ZKEYSTATE
                     lastop = runkeystate(getvalue(curprog))
                     GoTo doneop
-                Case 117
+                Case EngineObj.TokenEnum.ZKEYDOWN
                     lastop = runkeydown(getvalue(curprog))
                     GoTo doneop
-                Case 165
+                Case EngineObj.TokenEnum.ZSOCK
                     GoTo dousbcmd
-                Case 162
+                Case EngineObj.TokenEnum.ZKRDB
                     lastop = Val(runKRDB(curprog))
                     GoTo doneop
-                Case 159
+                Case EngineObj.TokenEnum.ZFILE
                     lastop = Val(runfile(curprog))
                     GoTo doneop
-                Case 160
+                Case EngineObj.TokenEnum.ZFILE2
                     lastop = runfile2(curprog)
                     GoTo doneop
-                Case 151
+                Case EngineObj.TokenEnum.ZGPSFUNC
                     GoTo dogpscmd
-                Case 145
+                Case EngineObj.TokenEnum.ZCOM
                     lastop = runcomI(curprog)
                     GoTo doneop
-                Case 41
+                Case EngineObj.TokenEnum.ZFUNCTION
                     GoTo doneone
-                Case 44
+                Case EngineObj.TokenEnum.ZFORMFUNC
                     GoTo dosocketR
-                Case 5
+                Case EngineObj.TokenEnum.ZQUOTE
                     ' String literals go through Val, so non-numeric text counts as 0.
                     lastop = Val(curprog.readstringliteralvalue)
                     GoTo doneop
                 ' Token 0 ends the expression with the total built so far.
-                Case 0
+                Case EngineObj.TokenEnum.ZEOL
                     curprog.cmdstat = 0
                     getvalue = totint
                     Exit Function
-                Case 11
+                Case EngineObj.TokenEnum.ZINTLITERAL
                     lastop = curprog.getcodeinc
                     GoTo doneop
-                Case 18
+                Case EngineObj.TokenEnum.ZFLOATLITERAL
                     lastop = curprog.readfloatliteralvalue
                     GoTo doneop
-                Case 19
+                Case EngineObj.TokenEnum.ZFLOATVARB
                     lastop = curprog.readfloatvarbvalue(0)
                     GoTo doneop
-                Case 23
+                Case EngineObj.TokenEnum.ZSTRINGVARB
                     lastop = Val(curprog.readstringvarbvalue(0))
                     GoTo doneop
-                Case 2
+                Case EngineObj.TokenEnum.ZINTVARB
                     lastop = CInt(curprog.readintvarbvalue(0))
                     GoTo doneop
-                Case 8
+                Case EngineObj.TokenEnum.ZEOLCRLF
                     curprog.cmdstat = 8
                     getvalue = totint
                     Exit Function
-                Case 28
+                Case EngineObj.TokenEnum.ZCR
                     curprog.cmdstat = 28
                     getvalue = totint
                     Exit Function
-                Case 36
+                Case EngineObj.TokenEnum.ZCASEINT
                     valtype = 1
-                Case 37
+                Case EngineObj.TokenEnum.ZCASEFLOAT
                     valtype = 0
-                Case 38
+                Case EngineObj.TokenEnum.ZCASECHR
                     valtype = 2
-                Case 39
+                Case EngineObj.TokenEnum.ZCASEVAL
                     valtype = 3
-                Case 40
+                Case EngineObj.TokenEnum.ZCASEASC
                     valtype = 4
-                Case 43
+                Case EngineObj.TokenEnum.ZCASESTRING
                     valtype = 5
-                Case 22
+                Case EngineObj.TokenEnum.ZFLOATVARBA
                     lastop = curprog.readfloatvarbvalue(1)
                     GoTo doneop
-                Case 21
+                Case EngineObj.TokenEnum.ZINTVARBA
                     lastop = curprog.readintvarbvalue(1)
                     GoTo doneop
-                Case 42
+                Case EngineObj.TokenEnum.ZSTRINGVARBA
                     lastop = Val(curprog.readstringvarbvalue(1))
                     GoTo doneop
-                Case 45
+                Case EngineObj.TokenEnum.ZMINTVARBA
                     lastop = curprog.readintmvarbvalue()
                     GoTo doneop
-                Case 46
+                Case EngineObj.TokenEnum.ZMFLOATVARBA
                     lastop = curprog.readfloatmvarbvalue()
                     GoTo doneop
-                Case 47
+                Case EngineObj.TokenEnum.ZMSTRINGVARBA
                     lastop = Val(curprog.readstringmvarbvalue)
                     GoTo doneop
-                Case 70
+                Case EngineObj.TokenEnum.ZINTFUNC
                     lastop = runcallintfunc(curprog)
                     GoTo doneop
-                Case 71
+                Case EngineObj.TokenEnum.ZFLOATFUNC
                     lastop = runcallfloatfunc(curprog)
                     GoTo doneop
-                Case 72
+                Case EngineObj.TokenEnum.ZSTRINGFUNC
                     lastop = Val(runcallstringfunc(curprog))
                     GoTo doneop
-                Case 9
+                Case EngineObj.TokenEnum.ZEOLCRLF2
                     curprog.cmdstat = 9
                     getvalue = totint
                     Exit Function
-                Case 10
+                Case EngineObj.TokenEnum.ZSUB
                     ' Token 10 ends the expression with cmdstat 10 when it is the first token read
                     ' or when mode is 0. Otherwise codepos is stepped back one so the caller reads
                     ' the same token 10 again as the end of the enclosing call.
@@ -175,7 +175,7 @@ Partial Module Engine
                         getvalue = totint
                         Exit Function
                     End If
-                Case 35
+                Case EngineObj.TokenEnum.ZENDSUB
                     ' Token 35 follows the same rule as token 10, but only by position: as the
                     ' first token it is reported through cmdstat, and anywhere later it is pushed
                     ' back for the caller.
@@ -192,7 +192,7 @@ Partial Module Engine
                 ' Token 33 evaluates a nested value in the type chosen by the last of tokens 36 to
                 ' 43. The type goes back to integer afterwards, so each type token covers only one
                 ' nested value.
-                Case 33
+                Case EngineObj.TokenEnum.ZLEFTSHIFT
                     Select Case valtype
                         Case 0
                             lastop = getfloatvalue(curprog, 0)
@@ -216,7 +216,7 @@ Partial Module Engine
                     End Select
                     valtype = 1
                     GoTo doneop
-                Case 34
+                Case EngineObj.TokenEnum.ZRIGHTSHIFT
                     Return totint
                 ' Pressing Cancel (result 2) sets StopEngine. Either way the unknown token is
                 ' skipped and reading continues with the next token.
@@ -266,144 +266,144 @@ doneop:
 doneone:
             cmd = curprog.getcodeinc
             Select Case cmd
-                Case 13
+                Case EngineObj.TokenEnum.ZSTRLOOKUP
                     lastop = runstrlookup(curprog)
                     GoTo doneop
-                Case 15
+                Case EngineObj.TokenEnum.ZSTRLOOKDOWN
                     lastop = runstrlookdown(curprog)
                     GoTo doneop
-                Case 36
+                Case EngineObj.TokenEnum.ZARGSPASSED
                     lastop = curprog.Passedstrings + curprog.Passedints + curprog.Passedfloats
                     GoTo doneop
-                Case 37
+                Case EngineObj.TokenEnum.ZARGSPASSEDINT
                     lastop = curprog.Passedints
                     GoTo doneop
-                Case 38
+                Case EngineObj.TokenEnum.ZARGSPASSEDFLOAT
                     lastop = curprog.Passedfloats
                     GoTo doneop
-                Case 43
+                Case EngineObj.TokenEnum.ZARGSPASSEDSTRING
                     lastop = curprog.Passedstrings
                     GoTo doneop
-                Case 42
+                Case EngineObj.TokenEnum.ZFORMAT
                     lastop = Val(Format(getfloatvalue(curprog, 0), getstringvalue(curprog, 0)))
                     GoTo doneop
-                Case 73
+                Case EngineObj.TokenEnum.ZABS
                     lastop = Math.Abs(getvalue(curprog))
                     GoTo doneop
-                Case 74
+                Case EngineObj.TokenEnum.ZACOS
                     lastop = Math.Acos(getvalue(curprog))
                     GoTo doneop
-                Case 75
+                Case EngineObj.TokenEnum.ZASIN
                     lastop = Math.Asin(getvalue(curprog))
                     GoTo doneop
-                Case 76
+                Case EngineObj.TokenEnum.ZATAN
                     lastop = Math.Atan(getvalue(curprog))
                     GoTo doneop
-                Case 77
+                Case EngineObj.TokenEnum.ZATAN2
                     ' Arguments are read in order, so the first value read is y and the second is
                     ' x. Every Math result is converted back to Integer, so Sqrt of 10 gives 3.
                     lastop = Math.Atan2(getvalue(curprog), getvalue(curprog))
                     GoTo doneop
-                Case 78
+                Case EngineObj.TokenEnum.ZCEILING
                     lastop = Math.Ceiling(getvalue(curprog))
                     GoTo doneop
-                Case 79
+                Case EngineObj.TokenEnum.ZCOS
                     lastop = Math.Cos(getvalue(curprog))
                     GoTo doneop
-                Case 80
+                Case EngineObj.TokenEnum.ZCOSH
                     lastop = Math.Cosh(getvalue(curprog))
                     GoTo doneop
-                Case 81
+                Case EngineObj.TokenEnum.ZEXP
                     lastop = Math.Exp(getvalue(curprog))
                     GoTo doneop
-                Case 82
+                Case EngineObj.TokenEnum.ZFLOOR
                     lastop = Math.Floor(getvalue(curprog))
                     GoTo doneop
-                Case 83
+                Case EngineObj.TokenEnum.ZLOG
                     lastop = Math.Log(getvalue(curprog))
                     GoTo doneop
-                Case 84
+                Case EngineObj.TokenEnum.ZLOG10
                     lastop = Math.Log10(getvalue(curprog))
                     GoTo doneop
-                Case 85
+                Case EngineObj.TokenEnum.ZMAX
                     lastop = Math.Max(getvalue(curprog), getvalue(curprog))
                     GoTo doneop
-                Case 86
+                Case EngineObj.TokenEnum.ZMIN
                     lastop = Math.Min(getvalue(curprog), getvalue(curprog))
                     GoTo doneop
-                Case 87
+                Case EngineObj.TokenEnum.ZPOW
                     lastop = Math.Pow(getvalue(curprog), getvalue(curprog))
                     GoTo doneop
-                Case 88
+                Case EngineObj.TokenEnum.ZROUND
                     lastop = Math.Round(CDec(getvalue(curprog)))
                     GoTo doneop
-                Case 89
+                Case EngineObj.TokenEnum.ZSIN
                     lastop = Math.Sin(getvalue(curprog))
                     GoTo doneop
-                Case 90
+                Case EngineObj.TokenEnum.ZSINH
                     lastop = Math.Sinh(getvalue(curprog))
                     GoTo doneop
-                Case 91
+                Case EngineObj.TokenEnum.ZTAN
                     lastop = Math.Tan(getvalue(curprog))
                     GoTo doneop
-                Case 92
+                Case EngineObj.TokenEnum.ZTANH
                     lastop = Math.Tanh(getvalue(curprog))
                     GoTo doneop
-                Case 93
+                Case EngineObj.TokenEnum.ZSQRT
                     lastop = Math.Sqrt(getvalue(curprog))
                     GoTo doneop
-                Case 94
+                Case EngineObj.TokenEnum.ZPLATFORM
                     lastop = 3
                     GoTo doneop
-                Case 57
+                Case EngineObj.TokenEnum.ZRANDOM
                     lastop = runrandom(curprog)
                     GoTo doneop
-                Case 46
+                Case EngineObj.TokenEnum.ZLOOKUP
                     lastop = runlookup(curprog)
                     GoTo doneop
-                Case 47
+                Case EngineObj.TokenEnum.ZLOOKDOWN
                     lastop = runlookdown(curprog)
                     GoTo doneop
-                Case 54
+                Case EngineObj.TokenEnum.ZGETTICS
                     lastop = rungettics(curprog)
                     GoTo doneop
-                Case 50
+                Case EngineObj.TokenEnum.ZPEEK
                     lastop = runpeek(curprog)
                     GoTo doneop
-                Case 53
+                Case EngineObj.TokenEnum.ZGETLABEL
                     lastop = rungetlabel(curprog)
                     GoTo doneop
-                Case 61
+                Case EngineObj.TokenEnum.ZMID
                     lastop = Val(runmid(curprog))
                     GoTo doneop
-                Case 62
+                Case EngineObj.TokenEnum.ZLEFT
                     lastop = Val(runleft(curprog))
                     GoTo doneop
-                Case 63
+                Case EngineObj.TokenEnum.ZRIGHT
                     lastop = Val(runright(curprog))
                     GoTo doneop
-                Case 64
+                Case EngineObj.TokenEnum.ZLEN
                     lastop = runlen(curprog)
                     GoTo doneop
-                Case 65
+                Case EngineObj.TokenEnum.ZREPLACE
                     lastop = Val(runreplace(curprog))
                     GoTo doneop
-                Case 60
+                Case EngineObj.TokenEnum.ZINSTR
                     lastop = runinstr(curprog)
                     GoTo doneop
-                Case 95
+                Case EngineObj.TokenEnum.ZGETWORD
                     lastop = rungetword(curprog)
                     GoTo doneop
-                Case 96
+                Case EngineObj.TokenEnum.ZUCASE
                     ' Assigning a string to the Integer lastop needs a numeric string. Any other
                     ' text raises a conversion error and goes to ErrOut, unlike the Val calls
                     ' elsewhere, where "12ab" gives 12 and "ab" gives 0.
                     lastop = getstringvalue(curprog, 0).ToUpper
                     GoTo doneop
-                Case 97
+                Case EngineObj.TokenEnum.ZLCASE
                     lastop = getstringvalue(curprog, 0).ToLower
                     GoTo doneop
-                Case 103
+                Case EngineObj.TokenEnum.ZPROPER
                     tstring = getstringvalue(curprog, 0)
                     If tstring.Length > 0 Then
                         Mid(tstring, 1, 1) = Mid(tstring, 1, 1).ToUpper
@@ -412,67 +412,67 @@ doneone:
                     End If
                     lastop = tstring
                     GoTo doneop
-                Case 114
+                Case EngineObj.TokenEnum.ZSHUNT
                     lastop = GetRPN(getstringvalue(curprog, 0), getstringvalue(curprog, 0))
                     GoTo doneop
-                Case 115
+                Case EngineObj.TokenEnum.ZGETOWNER
                     lastop = getowner()
                     GoTo doneop
-                Case 98
+                Case EngineObj.TokenEnum.ZTRIM
                     lastop = runtrim(curprog, 0)
                     GoTo doneop
-                Case 99
+                Case EngineObj.TokenEnum.ZRTRIM
                     lastop = runtrim(curprog, 1)
                     GoTo doneop
-                Case 100
+                Case EngineObj.TokenEnum.ZLTRIM
                     lastop = runtrim(curprog, 2)
                     GoTo doneop
-                Case 101
+                Case EngineObj.TokenEnum.ZBEGINSWITH
                     lastop = runbeginswith(curprog)
                     GoTo doneop
-                Case 102
+                Case EngineObj.TokenEnum.ZENCLOSEDIN
                     lastop = runendswith(curprog)
                     GoTo doneop
-                Case 104
+                Case EngineObj.TokenEnum.ZPARSEVALUE
                     lastop = runparsevalue(curprog)
                     GoTo doneop
-                Case 105
+                Case EngineObj.TokenEnum.ZINSERT
                     lastop = runinsert(curprog)
                     GoTo doneop
-                Case 106
+                Case EngineObj.TokenEnum.ZOVERLAY
                     lastop = runoverlay(curprog)
                     GoTo doneop
-                Case 137
+                Case EngineObj.TokenEnum.ZCOLORBOX
                     lastop = doruncolorbox(curprog)
                     GoTo doneop
-                Case 138
+                Case EngineObj.TokenEnum.ZAPPINFO
                     lastop = dorunappinfo(curprog)
                     GoTo doneop
-                Case 59
+                Case EngineObj.TokenEnum.ZINPUTBOX
                     lastop = Val(runinputbox(curprog))
                     GoTo doneop
-                Case 58
+                Case EngineObj.TokenEnum.ZMSGBOX
                     lastop = runmsgbox(curprog)
                     GoTo doneop
-                Case 24
+                Case EngineObj.TokenEnum.ZARGS
                     lastop = Val(runargs(curprog))
                     GoTo doneop
-                Case 28
+                Case EngineObj.TokenEnum.ZGETTIME
                     lastop = rungettime(curprog)
                     GoTo doneop
-                Case 27
+                Case EngineObj.TokenEnum.ZGETDATE
                     lastop = rungetdate(curprog)
                     GoTo doneop
-                Case 129
+                Case EngineObj.TokenEnum.ZWILD
                     lastop = runwild(curprog)
                     GoTo doneop
-                Case 130
+                Case EngineObj.TokenEnum.ZHEX
                     lastop = runhex(curprog)
                     GoTo doneop
-                Case 134
+                Case EngineObj.TokenEnum.ZINT
                     lastop = Fix(getfloatvalue(curprog, 0))
                     GoTo doneop
-                Case 142
+                Case EngineObj.TokenEnum.ZFUZZY
                     lastop = runfuzzy(curprog)
                     GoTo doneop
                 Case Else
@@ -482,39 +482,39 @@ doneone:
 dosocketR:
             pcmd = curprog.getcodeinc
             Select Case pcmd
-                Case 5
+                Case EngineObj.TokenEnum.ZFIELDSELECT
                     cmd = getvalue(curprog)
                     ' The old count is returned even when a new count is stored.
                     lastop = ZWinForm.ZeusButtonArray(cmd).counts
                     pcmd = getvalue(curprog)
                     If pcmd <> -1 Then ZWinForm.ZeusButtonArray(cmd).counts = pcmd
                     GoTo doneop
-                Case 6
+                Case EngineObj.TokenEnum.ZTEXTGET
                     cmd = getvalue(curprog)
                     lastop = Val(ZWinForm.ZeusTextBoxArray(cmd).Text)
                     GoTo doneop
                 Case 45
                     lastop = ZWinForm.MUpFlag
                     GoTo doneop
-                Case 46
+                Case EngineObj.TokenEnum.ZGETMOUSEMOVE
                     lastop = ZWinForm.MMoveFlag
                     GoTo doneop
-                Case 27
+                Case EngineObj.TokenEnum.ZGETMOUSEDOWN
                     lastop = ZWinForm.MDownFlag
                     GoTo doneop
-                Case 43
+                Case EngineObj.TokenEnum.ZMOUSEMOVEX
                     lastop = ZWinForm.tMMX
                     GoTo doneop
-                Case 44
+                Case EngineObj.TokenEnum.ZMOUSEMOVEY
                     lastop = ZWinForm.tMMY
                     GoTo doneop
-                Case 28
+                Case EngineObj.TokenEnum.ZMOUSEX
                     lastop = ZWinForm.MX
                     GoTo doneop
-                Case 29
+                Case EngineObj.TokenEnum.ZMOUSEY
                     lastop = ZWinForm.MY
                     GoTo doneop
-                Case 33
+                Case EngineObj.TokenEnum.ZGETMENU
                     Dim j As Integer
                     cmd = getvalue(curprog)
                     pcmd = getvalue(curprog)
@@ -546,7 +546,7 @@ dosocketR:
                     ' convention applies to button counts in case 5.
                     If pcmd <> -1 Then MenuItems(cmd) = pcmd
                     GoTo doneop
-                Case 21
+                Case EngineObj.TokenEnum.ZADDBITMAP
                     Dim ct As String
                     ct = getstringvalue(curprog, 0)
                     ' Reuses the first image slot whose ZeusImages entry is 0. Only when every
@@ -563,7 +563,7 @@ dosocketR:
                     lastop = pcmd
                     GoTo doneop
 
-                Case 41
+                Case EngineObj.TokenEnum.ZCREATEBITMAP
                     Dim mm, ww As Integer
                     mm = getvalue(curprog)
                     ww = getvalue(curprog)
@@ -578,19 +578,19 @@ dosocketR:
                     ZWinForm.ZeusCreateBitMap(pcmd, mm, ww)
                     lastop = pcmd
                     GoTo doneop
-                Case 47
+                Case EngineObj.TokenEnum.ZGETALLBUTTONS
                     ' Read and clear, so each collection of button presses is reported once.
                     lastop = AllButtons
                     AllButtons = 0
                     GoTo doneop
-                Case 51
+                Case EngineObj.TokenEnum.ZGETSELECTEDTEXT
                     cmd = getvalue(curprog)
                     lastop = Val(ZWinForm.ZeusTextBoxArray(cmd).SelectedText)
                     GoTo doneop
-                Case 72
+                Case EngineObj.TokenEnum.ZGETTEXTH
                     lastop = ZWinForm.GetTextHeight(getstringvalue(curprog, 0))
                     GoTo doneop
-                Case 71
+                Case EngineObj.TokenEnum.ZGETTEXTW
                     lastop = ZWinForm.GetTextWidth(getstringvalue(curprog, 0))
                     GoTo doneop
 

@@ -41,112 +41,112 @@ Partial Module Engine
             ' nothing before it.
             ii += 1
             Select Case Token
-                Case 141
+                Case EngineObj.TokenEnum.ZSTRING
                     ReturnString = ""
-                Case 135
+                Case EngineObj.TokenEnum.ZRUNTIMER
                     ReturnString = doruntimer(curprog).ToString
-                Case 132
+                Case EngineObj.TokenEnum.ZREADBIT
                     ReturnString = runreadbit(curprog).ToString
-                Case 131
+                Case EngineObj.TokenEnum.ZWRITEBIT
                     ReturnString = runwritebit(curprog).ToString
-                Case 128
+                Case EngineObj.TokenEnum.ZCLIPGET
                     ReturnString = runclipget(curprog)
-                Case 170
+                Case EngineObj.TokenEnum.ZREGISTRYFUNC
                     GoTo fgoregget
-                Case 125
+                Case EngineObj.TokenEnum.ZINCS
                     ReturnString = runincS(curprog)
-                Case 126
+                Case EngineObj.TokenEnum.ZDECS
                     ReturnString = rundecS(curprog)
-                Case 139
+                Case EngineObj.TokenEnum.ZTOFLOAT
                     ReturnString = runtofloat(curprog).ToString
-                Case 140
+                Case EngineObj.TokenEnum.ZFROMFLOAT
                     ReturnString = runfromfloat(curprog).ToString
-                Case 124 'Bitget...
+                Case EngineObj.TokenEnum.ZBITGET 'Bitget...
                     ReturnString = runbitget(curprog).ToString
-                Case 116 'Keystate...
+                Case EngineObj.TokenEnum.ZKEYSTATE 'Keystate...
                     ReturnString = runkeystate(getvalue(curprog, 0)).ToString
-                Case 117 'Keydown...
+                Case EngineObj.TokenEnum.ZKEYDOWN 'Keydown...
                     ReturnString = runkeydown(getvalue(curprog, 0)).ToString
-                Case 165 'Socket...
+                Case EngineObj.TokenEnum.ZSOCK 'Socket...
                     GoTo fgotosock
-                Case 162
+                Case EngineObj.TokenEnum.ZKRDB
                     ReturnString = runKRDB(curprog)
-                Case 159
+                Case EngineObj.TokenEnum.ZFILE
                     ReturnString = runfile(curprog)
-                Case 160
+                Case EngineObj.TokenEnum.ZFILE2
                     ReturnString = runfile2(curprog).ToString
-                Case 151 'GPS...
+                Case EngineObj.TokenEnum.ZGPSFUNC 'GPS...
                     GoTo fgotogps
-                Case 145
+                Case EngineObj.TokenEnum.ZCOM
                     ReturnString = runcomS(curprog)
-                Case 41
+                Case EngineObj.TokenEnum.ZFUNCTION
                     GoTo fgotofunc
-                Case 44
+                Case EngineObj.TokenEnum.ZFORMFUNC
                     GoTo fgotobutt
-                Case 5
+                Case EngineObj.TokenEnum.ZQUOTE
                     ReturnString = curprog.readstringliteralvalue
-                Case 0
+                Case EngineObj.TokenEnum.ZEOL
                     curprog.cmdstat = 0
                     Return TokenString
-                Case 11
+                Case EngineObj.TokenEnum.ZINTLITERAL
                     ' The next code word itself is the integer value.
                     ReturnString = curprog.getcodeinc.ToString
-                Case 18
+                Case EngineObj.TokenEnum.ZFLOATLITERAL
                     ReturnString = curprog.readfloatliteralvalue.ToString
-                Case 19
+                Case EngineObj.TokenEnum.ZFLOATVARB
                     ReturnString = curprog.readfloatvarbvalue(0).ToString
-                Case 23
+                Case EngineObj.TokenEnum.ZSTRINGVARB
                     ReturnString = curprog.readstringvarbvalue(0)
-                Case 2
+                Case EngineObj.TokenEnum.ZINTVARB
                     ReturnString = curprog.readintvarbvalue(0).ToString
-                Case 8
+                Case EngineObj.TokenEnum.ZEOLCRLF
                     curprog.cmdstat = 8
                     Return TokenString
-                Case 28
+                Case EngineObj.TokenEnum.ZCR
                     curprog.cmdstat = 28
                     Return TokenString
                 ' Cast tokens only set GetMode and jump to repeat, skipping the operator read, so
                 ' the mode waits for the next 33 group.
-                Case 36
+                Case EngineObj.TokenEnum.ZCASEINT
                     GetMode = 1
                     GoTo repeat
-                Case 37
+                Case EngineObj.TokenEnum.ZCASEFLOAT
                     GetMode = 0
                     GoTo repeat
-                Case 38
+                Case EngineObj.TokenEnum.ZCASECHR
                     GetMode = 2
                     GoTo repeat
-                Case 39
+                Case EngineObj.TokenEnum.ZCASEVAL
                     GetMode = 3
                     GoTo repeat
-                Case 40
+                Case EngineObj.TokenEnum.ZCASEASC
                     GetMode = 4
                     GoTo repeat
-                Case 43 'no typedef defaults back to mode 5
+                Case EngineObj.TokenEnum.ZCASESTRING 'no typedef defaults back to mode 5
                     GetMode = 5
                     GoTo repeat
-                Case 22
+                Case EngineObj.TokenEnum.ZFLOATVARBA
                     ReturnString = curprog.readfloatvarbvalue(1).ToString
-                Case 21
+                Case EngineObj.TokenEnum.ZINTVARBA
                     ReturnString = curprog.readintvarbvalue(1).ToString
-                Case 42
+                Case EngineObj.TokenEnum.ZSTRINGVARBA
                     ReturnString = curprog.readstringvarbvalue(1)
-                Case 45
+                Case EngineObj.TokenEnum.ZMINTVARBA
                     ReturnString = curprog.readintmvarbvalue.ToString
-                Case 46
+                Case EngineObj.TokenEnum.ZMFLOATVARBA
                     ReturnString = curprog.readfloatmvarbvalue.ToString
-                Case 47
+                Case EngineObj.TokenEnum.ZMSTRINGVARBA
                     ReturnString = curprog.readstringmvarbvalue
-                Case 70
+                Case EngineObj.TokenEnum.ZINTFUNC
                     ReturnString = runcallintfunc(curprog).ToString()
-                Case 71
+                Case EngineObj.TokenEnum.ZFLOATFUNC
                     ReturnString = runcallfloatfunc(curprog).ToString()
-                Case 72
+                Case EngineObj.TokenEnum.ZSTRINGFUNC
                     ReturnString = runcallstringfunc(curprog)
-                Case 9
+                Case EngineObj.TokenEnum.ZEOLCRLF2
                     curprog.cmdstat = 9
                     Return TokenString
-                Case 10
+                Case EngineObj.TokenEnum.ZSUB
                     If ii = 1 Or mode = 0 Then
                         curprog.cmdstat = 10
                         Return TokenString
@@ -160,7 +160,7 @@ Partial Module Engine
                     End If
                 ' Unlike 10, a 35 after an operand is consumed, not pushed back, and cmdstat comes
                 ' back as 0.
-                Case 35
+                Case EngineObj.TokenEnum.ZENDSUB
                     If ii = 1 Then
                         curprog.cmdstat = 35
                         Return TokenString
@@ -168,7 +168,7 @@ Partial Module Engine
                         curprog.cmdstat = 0
                         Return TokenString
                     End If
-                Case 33
+                Case EngineObj.TokenEnum.ZLEFTSHIFT
                     Select Case GetMode
                         Case 0
                             ReturnString = getfloatvalue(curprog, 0).ToString
@@ -199,7 +199,7 @@ Partial Module Engine
                     GetMode = 5
                 ' Returns with cmdstat as it stands; it was cleared on entry, but nested calls
                 ' made while reading operands may have changed it.
-                Case 34
+                Case EngineObj.TokenEnum.ZRIGHTSHIFT
                     Return TokenString
                 Case Else
                     Dim rrr As Integer
@@ -234,99 +234,99 @@ fgotofunc:      'Handle Functions
             '****************
             LastToken = curprog.getcodeinc
             Select Case LastToken
-                Case 13
+                Case EngineObj.TokenEnum.ZSTRLOOKUP
                     ReturnString = runstrlookup(curprog)
-                Case 15
+                Case EngineObj.TokenEnum.ZSTRLOOKDOWN
                     ReturnString = runstrlookdown(curprog).ToString
-                Case 36
+                Case EngineObj.TokenEnum.ZARGSPASSED
                     ReturnString = (curprog.Passedstrings + curprog.Passedints + curprog.Passedfloats).ToString
-                Case 37
+                Case EngineObj.TokenEnum.ZARGSPASSEDINT
                     ReturnString = curprog.Passedints.ToString
-                Case 38
+                Case EngineObj.TokenEnum.ZARGSPASSEDFLOAT
                     ReturnString = curprog.Passedfloats.ToString
-                Case 43
+                Case EngineObj.TokenEnum.ZARGSPASSEDSTRING
                     ReturnString = curprog.Passedstrings.ToString
-                Case 42
+                Case EngineObj.TokenEnum.ZFORMAT
                     ' The number is read from the code before the format string.
                     ReturnString = Format(getfloatvalue(curprog, 0), getstringvalue(curprog, 0))
-                Case 73
+                Case EngineObj.TokenEnum.ZABS
                     ReturnString = Math.Abs(getfloatvalue(curprog, 0)).ToString
-                Case 74
+                Case EngineObj.TokenEnum.ZACOS
                     ReturnString = Math.Acos(getfloatvalue(curprog, 0)).ToString
-                Case 75
+                Case EngineObj.TokenEnum.ZASIN
                     ReturnString = Math.Asin(getfloatvalue(curprog, 0)).ToString
-                Case 76
+                Case EngineObj.TokenEnum.ZATAN
                     ReturnString = Math.Atan(getfloatvalue(curprog, 0)).ToString
-                Case 77
+                Case EngineObj.TokenEnum.ZATAN2
                     ' VB evaluates arguments left to right, so the first expression read is the
                     ' first argument (y for Atan2, the base for Pow); swapping the reads changes
                     ' the result.
                     ReturnString = Math.Atan2(getfloatvalue(curprog, 0), getfloatvalue(curprog, 0)).ToString
-                Case 78
+                Case EngineObj.TokenEnum.ZCEILING
                     ReturnString = Math.Ceiling(CDbl(getfloatvalue(curprog, 0))).ToString
-                Case 79
+                Case EngineObj.TokenEnum.ZCOS
                     ReturnString = Math.Cos(getfloatvalue(curprog, 0)).ToString
-                Case 80
+                Case EngineObj.TokenEnum.ZCOSH
                     ReturnString = Math.Cosh(getfloatvalue(curprog, 0)).ToString
-                Case 81
+                Case EngineObj.TokenEnum.ZEXP
                     ReturnString = Math.Exp(getfloatvalue(curprog, 0)).ToString
-                Case 82
+                Case EngineObj.TokenEnum.ZFLOOR
                     ReturnString = Math.Floor(CDbl(getfloatvalue(curprog, 0))).ToString
-                Case 83
+                Case EngineObj.TokenEnum.ZLOG
                     ReturnString = Math.Log(getfloatvalue(curprog, 0)).ToString
-                Case 84
+                Case EngineObj.TokenEnum.ZLOG10
                     ReturnString = Math.Log10(getfloatvalue(curprog, 0)).ToString
-                Case 85
+                Case EngineObj.TokenEnum.ZMAX
                     ReturnString = Math.Max(getfloatvalue(curprog, 0), getfloatvalue(curprog, 0)).ToString
-                Case 86
+                Case EngineObj.TokenEnum.ZMIN
                     ReturnString = Math.Min(getfloatvalue(curprog, 0), getfloatvalue(curprog, 0)).ToString
-                Case 87
+                Case EngineObj.TokenEnum.ZPOW
                     ReturnString = Math.Pow(getfloatvalue(curprog, 0), getfloatvalue(curprog, 0)).ToString
-                Case 88
+                Case EngineObj.TokenEnum.ZROUND
                     ReturnString = Math.Round(CDbl(getfloatvalue(curprog, 0))).ToString
-                Case 89
+                Case EngineObj.TokenEnum.ZSIN
                     ReturnString = Math.Sin(getfloatvalue(curprog, 0)).ToString
-                Case 90
+                Case EngineObj.TokenEnum.ZSINH
                     ReturnString = Math.Sinh(getfloatvalue(curprog, 0)).ToString
-                Case 91
+                Case EngineObj.TokenEnum.ZTAN
                     ReturnString = Math.Tan(getfloatvalue(curprog, 0)).ToString
-                Case 92
+                Case EngineObj.TokenEnum.ZTANH
                     ReturnString = Math.Tanh(getfloatvalue(curprog, 0)).ToString
-                Case 94
+                Case EngineObj.TokenEnum.ZPLATFORM
                     ReturnString = "3"
-                Case 93
+                Case EngineObj.TokenEnum.ZSQRT
                     ReturnString = Math.Sqrt(getfloatvalue(curprog, 0)).ToString
-                Case 57
+                Case EngineObj.TokenEnum.ZRANDOM
                     ReturnString = runrandom(curprog).ToString
-                Case 46
+                Case EngineObj.TokenEnum.ZLOOKUP
                     ReturnString = runlookup(curprog).ToString
-                Case 47
+                Case EngineObj.TokenEnum.ZLOOKDOWN
                     ReturnString = runlookdown(curprog).ToString
-                Case 54
+                Case EngineObj.TokenEnum.ZGETTICS
                     ReturnString = rungettics(curprog).ToString
-                Case 50
+                Case EngineObj.TokenEnum.ZPEEK
                     ReturnString = runpeek(curprog).ToString
-                Case 53
+                Case EngineObj.TokenEnum.ZGETLABEL
                     ReturnString = rungetlabel(curprog).ToString
-                Case 61
+                Case EngineObj.TokenEnum.ZMID
                     ReturnString = runmid(curprog)
-                Case 62
+                Case EngineObj.TokenEnum.ZLEFT
                     ReturnString = runleft(curprog)
-                Case 63
+                Case EngineObj.TokenEnum.ZRIGHT
                     ReturnString = runright(curprog)
-                Case 64
+                Case EngineObj.TokenEnum.ZLEN
                     ReturnString = runlen(curprog).ToString
-                Case 65
+                Case EngineObj.TokenEnum.ZREPLACE
                     ReturnString = runreplace(curprog)
-                Case 60
+                Case EngineObj.TokenEnum.ZINSTR
                     ReturnString = runinstr(curprog).ToString
-                Case 95
+                Case EngineObj.TokenEnum.ZGETWORD
                     ReturnString = rungetword(curprog)
-                Case 96
+                Case EngineObj.TokenEnum.ZUCASE
                     ReturnString = getstringvalue(curprog, 0).ToUpper
-                Case 97
+                Case EngineObj.TokenEnum.ZLCASE
                     ReturnString = getstringvalue(curprog, 0).ToLower
-                Case 103
+                Case EngineObj.TokenEnum.ZPROPER
                     Dim MyString As String
                     MyString = getstringvalue(curprog, 0)
                     If MyString.Length > 0 Then
@@ -337,47 +337,47 @@ fgotofunc:      'Handle Functions
                         MyString = ""
                     End If
                     ReturnString = MyString
-                Case 114
+                Case EngineObj.TokenEnum.ZSHUNT
                     ReturnString = CStr(Module1.GetRPN(getstringvalue(curprog, 0), getstringvalue(curprog, 0)))
-                Case 115
+                Case EngineObj.TokenEnum.ZGETOWNER
                     ReturnString = Module1.getowner()
-                Case 98
+                Case EngineObj.TokenEnum.ZTRIM
                     ReturnString = runtrim(curprog, 0)
-                Case 99
+                Case EngineObj.TokenEnum.ZRTRIM
                     ReturnString = runtrim(curprog, 1)
-                Case 100
+                Case EngineObj.TokenEnum.ZLTRIM
                     ReturnString = runtrim(curprog, 2)
-                Case 101
+                Case EngineObj.TokenEnum.ZBEGINSWITH
                     ReturnString = runbeginswith(curprog).ToString
-                Case 102
+                Case EngineObj.TokenEnum.ZENCLOSEDIN
                     ReturnString = runendswith(curprog).ToString
-                Case 104
+                Case EngineObj.TokenEnum.ZPARSEVALUE
                     ReturnString = runparsevalue(curprog)
-                Case 105
+                Case EngineObj.TokenEnum.ZINSERT
                     ReturnString = runinsert(curprog)
-                Case 106
+                Case EngineObj.TokenEnum.ZOVERLAY
                     ReturnString = runoverlay(curprog)
-                Case 59
+                Case EngineObj.TokenEnum.ZINPUTBOX
                     ReturnString = runinputbox(curprog)
-                Case 137
+                Case EngineObj.TokenEnum.ZCOLORBOX
                     ReturnString = doruncolorbox(curprog)
-                Case 138
+                Case EngineObj.TokenEnum.ZAPPINFO
                     ReturnString = dorunappinfo(curprog)
-                Case 58
+                Case EngineObj.TokenEnum.ZMSGBOX
                     ReturnString = runmsgbox(curprog).ToString
-                Case 24
+                Case EngineObj.TokenEnum.ZARGS
                     ReturnString = runargs(curprog)
-                Case 28
+                Case EngineObj.TokenEnum.ZGETTIME
                     ReturnString = rungettime(curprog)
-                Case 27
+                Case EngineObj.TokenEnum.ZGETDATE
                     ReturnString = rungetdate(curprog)
-                Case 129
+                Case EngineObj.TokenEnum.ZWILD
                     ReturnString = runwild(curprog).ToString
-                Case 130
+                Case EngineObj.TokenEnum.ZHEX
                     ReturnString = runhex(curprog)
-                Case 134
+                Case EngineObj.TokenEnum.ZINT
                     ReturnString = Fix(getfloatvalue(curprog, 0)).ToString
-                Case 142
+                Case EngineObj.TokenEnum.ZFUZZY
                     ReturnString = runfuzzy(curprog).ToString
                 ' An unknown function word jumps to repeat and skips the operator read; the
                 ' button, socket, GPS and registry groups do the same.
@@ -391,7 +391,7 @@ fgotobutt:      'Handle Buttons
             '*****************
             LastToken = curprog.getcodeinc
             Select Case LastToken
-                Case 5
+                Case EngineObj.TokenEnum.ZFIELDSELECT
                     Dim MyIndex As Integer
                     Dim NewValue As Integer
                     ' The index, then the new value, are read in that order. The old count is
@@ -402,23 +402,23 @@ fgotobutt:      'Handle Buttons
                     If NewValue <> -1 Then
                         ZWinForm.ZeusButtonArray(MyIndex).counts = NewValue
                     End If
-                Case 6
+                Case EngineObj.TokenEnum.ZTEXTGET
                     Dim MyIndex As Integer
                     MyIndex = getvalue(curprog, 0)
                     ReturnString = ZWinForm.ZeusTextBoxArray(MyIndex).Text
-                Case 27
+                Case EngineObj.TokenEnum.ZGETMOUSEDOWN
                     ReturnString = ZWinForm.MDownFlag.ToString
-                Case 46
+                Case EngineObj.TokenEnum.ZGETMOUSEMOVE
                     ReturnString = ZWinForm.MMoveFlag.ToString
-                Case 43
+                Case EngineObj.TokenEnum.ZMOUSEMOVEX
                     ReturnString = ZWinForm.MMX.ToString
-                Case 44
+                Case EngineObj.TokenEnum.ZMOUSEMOVEY
                     ReturnString = ZWinForm.MMY.ToString
-                Case 28
+                Case EngineObj.TokenEnum.ZMOUSEX
                     ReturnString = ZWinForm.MX.ToString
-                Case 29
+                Case EngineObj.TokenEnum.ZMOUSEY
                     ReturnString = ZWinForm.MY.ToString
-                Case 33
+                Case EngineObj.TokenEnum.ZGETMENU
                     Dim MyIndex As Integer
                     Dim NewValue As Integer
                     Dim ItemIndex As Integer
@@ -451,7 +451,7 @@ fgotobutt:      'Handle Buttons
                     If NewValue <> -1 Then
                         MenuItems(MyIndex) = NewValue
                     End If
-                Case 21
+                Case EngineObj.TokenEnum.ZADDBITMAP
                     'LoadBitmap bitmap from file
                     Dim MyString As String
                     Dim RealRetVal As Integer
@@ -470,7 +470,7 @@ fgotobutt:      'Handle Buttons
                     RealRetVal = ZWinForm.ZeusImageArray.Length
                     ZWinForm.ZeusAddBitmap(RealRetVal, MyString)
                     ReturnString = RealRetVal.ToString
-                Case 41
+                Case EngineObj.TokenEnum.ZCREATEBITMAP
                     Dim MyString1 As Integer
                     Dim MyString2 As Integer
                     Dim RealRetVal As Integer
@@ -486,18 +486,18 @@ fgotobutt:      'Handle Buttons
                     RealRetVal = ZWinForm.ZeusImageArray.Length
                     ZWinForm.ZeusCreateBitMap(RealRetVal, MyString1, MyString2)
                     ReturnString = RealRetVal.ToString
-                Case 47
+                Case EngineObj.TokenEnum.ZGETALLBUTTONS
                     ' Read and clear: each read reports only what gathered in AllButtons since the
                     ' previous read.
                     ReturnString = AllButtons.ToString
                     AllButtons = 0
-                Case 51
+                Case EngineObj.TokenEnum.ZGETSELECTEDTEXT
                     Dim MyIndex As Integer
                     MyIndex = getvalue(curprog, 0)
                     ReturnString = ZWinForm.ZeusTextBoxArray(MyIndex).SelectedText
-                Case 72
+                Case EngineObj.TokenEnum.ZGETTEXTH
                     ReturnString = ZWinForm.GetTextHeight(getstringvalue(curprog, 0)).ToString
-                Case 71
+                Case EngineObj.TokenEnum.ZGETTEXTW
                     ReturnString = ZWinForm.GetTextWidth(getstringvalue(curprog, 0)).ToString
                 Case Else
                     GoTo repeat
