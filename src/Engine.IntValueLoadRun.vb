@@ -40,7 +40,7 @@ Partial Module Engine
                     lastop = runclipget(curprog)
                     GoTo doneop
                 Case EngineObj.TokenEnum.ZREGISTRYFUNC
-                    GoTo dowinlistcmd
+                    GoTo doregistryfunc
                 Case EngineObj.TokenEnum.ZINCS
                     lastop = runinc(curprog)
                     GoTo doneop
@@ -66,7 +66,7 @@ Partial Module Engine
                     lastop = runkeydown(getvalue(curprog))
                     GoTo doneop
                 Case EngineObj.TokenEnum.ZSOCK
-                    GoTo dousbcmd
+                    GoTo dosockcmd
                 Case EngineObj.TokenEnum.ZKRDB
                     lastop = Val(runKRDB(curprog))
                     GoTo doneop
@@ -82,9 +82,9 @@ Partial Module Engine
                     lastop = runcomI(curprog)
                     GoTo doneop
                 Case EngineObj.TokenEnum.ZFUNCTION
-                    GoTo doneone
+                    GoTo dofunction
                 Case EngineObj.TokenEnum.ZFORMFUNC
-                    GoTo dosocketR
+                    GoTo doformfunc
                 Case EngineObj.TokenEnum.ZQUOTE
                     ' String literals go through Val, so non-numeric text counts as 0.
                     lastop = Val(curprog.readstringliteralvalue)
@@ -263,7 +263,7 @@ doneop:
             GoTo CarryOn
 ' Token 41 is followed by a built-in function number. Each function reads its own arguments from
 ' the code stream, in the order its calls appear.
-doneone:
+dofunction:
             cmd = curprog.getcodeinc
             Select Case cmd
                 Case EngineObj.TokenEnum.ZSTRLOOKUP
@@ -479,7 +479,7 @@ doneone:
                     'Error out or potential future modifications
             End Select
             GoTo CarryOn
-dosocketR:
+doformfunc:
             pcmd = curprog.getcodeinc
             Select Case pcmd
                 Case EngineObj.TokenEnum.ZFIELDSELECT
@@ -596,7 +596,7 @@ dosocketR:
 
             End Select
             GoTo CarryOn
-dousbcmd:
+dosockcmd:
             pcmd = curprog.getcodeinc
             Select Case pcmd
                 Case 663
@@ -709,7 +709,7 @@ dogpscmd:
                     GoTo doneop
             End Select
             GoTo CarryOn
-dowinlistcmd:
+doregistryfunc:
             pcmd = curprog.getcodeinc
             Select Case pcmd
                 Case 680

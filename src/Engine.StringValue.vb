@@ -82,7 +82,7 @@ Partial Module Engine
                 Case EngineObj.TokenEnum.ZFUNCTION
                     GoTo fgotofunc
                 Case EngineObj.TokenEnum.ZFORMFUNC
-                    GoTo fgotobutt
+                    GoTo fgotoform
                 Case EngineObj.TokenEnum.ZQUOTE
                     ReturnString = curprog.readstringliteralvalue
                 Case EngineObj.TokenEnum.ZEOL
@@ -387,7 +387,7 @@ fgotofunc:      'Handle Functions
             GoTo fgetoperator
 
             '*****************
-fgotobutt:      'Handle Buttons
+fgotoform:      'Handle Form Functions
             '*****************
             LastToken = curprog.getcodeinc
             Select Case LastToken
