@@ -526,11 +526,11 @@ Partial Module Engine
                 Case EngineObj.TokenEnum.ZRIGHTSHIFT
                     Return r
                 Case Else
-                    ' Cancel returns 2 and sets StopEngine. This loop does not test the flag, so
+                    ' Cancel sets StopEngine. This loop does not test the flag, so
                     ' it takes effect at the next entry to getfloatvalue, nested calls included.
                     ' The unknown token itself is skipped with no operator read.
                     x = MsgBox("Unhandled getfloatvalue token " & c.ToString & " (getvalue)", MsgBoxStyle.OKCancel)
-                    If x = 2 Then
+                    If x = MsgBoxResult.Cancel Then
                         StopEngine = 1
                     End If
                     Continue Do

@@ -218,11 +218,11 @@ Partial Module Engine
                     GoTo doneop
                 Case EngineObj.TokenEnum.ZRIGHTSHIFT
                     Return totint
-                ' Pressing Cancel (result 2) sets StopEngine. Either way the unknown token is
+                ' Pressing Cancel sets StopEngine. Either way the unknown token is
                 ' skipped and reading continues with the next token.
                 Case Else
                     tint = MsgBox("Unhandled getvalue token " & cmd.ToString & " (getvalue)", MsgBoxStyle.OkCancel, Nothing)
-                    If tint = 2 Then StopEngine = 1
+                    If tint = MsgBoxResult.Cancel Then StopEngine = 1
             End Select
             GoTo CarryOn
 ' Every operand is followed by one operator token that folds lastop into totint strictly left to

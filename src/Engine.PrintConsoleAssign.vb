@@ -851,7 +851,7 @@ errorhandler:
 		p_filaneme = getstringvalue(curprog, 0)
 
 		p_filaneme = procpath(p_filaneme)
-		WCE_PlaySound(p_filaneme, System.IntPtr.Zero, &H20001)
+		WCE_PlaySound(p_filaneme, System.IntPtr.Zero, SoundFlags.SND_FILENAME Or SoundFlags.SND_ASYNC)
 	End Sub
 
 	Sub runplaysoundr(ByVal curprog As EngineObj.progdef)
@@ -877,7 +877,7 @@ errorhandler:
 		Catch
 			Exit Sub
 		End Try
-		WCE_PlaySoundBytes(tplaybuffer, System.IntPtr.Zero, 5)
+		WCE_PlaySoundBytes(tplaybuffer, System.IntPtr.Zero, SoundFlags.SND_MEMORY Or SoundFlags.SND_ASYNC)
 	End Sub
 
 	Sub ConsoleCLS(ByVal curprog As EngineObj.progdef)

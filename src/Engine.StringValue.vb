@@ -202,11 +202,11 @@ Partial Module Engine
                 Case EngineObj.TokenEnum.ZRIGHTSHIFT
                     Return TokenString
                 Case Else
-                    Dim rrr As Integer
-                    rrr = MsgBox("Unhandled getstringvalue token " + Token.ToString + " (getvalue)", MsgBoxStyle.OkCancel)
-                    ' 2 is the Cancel result of MsgBox; with StopEngine set, later calls return ""
-                    ' at once. The unknown token is skipped without an operator read.
-                    If rrr = 2 Then
+                    Dim answer As Integer
+                    answer = MsgBox("Unhandled getstringvalue token " + Token.ToString + " (getvalue)", MsgBoxStyle.OkCancel)
+                    ' Cancel sets StopEngine, and later calls return "" at once. The unknown token
+                    ' is skipped without an operator read.
+                    If answer = MsgBoxResult.Cancel Then
                         StopEngine = 1
                     End If
                     GoTo repeat

@@ -366,7 +366,7 @@ jbypass:
                         ' The jump target is the code word that follows the opcode.
                         Dim gotojmp As Integer = curprog.getcode
                         If gotojmp > progdata.code.Length Then
-                            MsgBox("Run Time Error", 1 + 0, "Zeus Error")
+                            MsgBox("Run Time Error", MsgBoxStyle.OkCancel, "Zeus Error")
                             StopEngine = 1
                             Exit Sub
                         End If
@@ -600,16 +600,15 @@ jbypass:
                         runregstuff(curprog)
 
                     Case Else
-                        ' MsgBox style 1 is OK/Cancel; Cancel returns 2 and stops the engine, but
-                        ' this level returns either way.
-                        i = MsgBox("Unhandled Commad " & vinc.ToString & " (runmain)", 1 + 0)
-                        If i = 2 Then StopEngine = 1
+                        ' Cancel stops the engine, but this level returns either way.
+                        i = MsgBox("Unhandled Commad " & vinc.ToString & " (runmain)", MsgBoxStyle.OkCancel)
+                        If i = MsgBoxResult.Cancel Then StopEngine = 1
                         Exit Sub
                 End Select
             Loop
         Catch ex As Exception
             ' Any exception ends this runmain level after the message; StopEngine is not set here.
-            MsgBox("Unhandled Error: " & ex.Message, 0, Nothing)
+            MsgBox("Unhandled Error: " & ex.Message, MsgBoxStyle.OkOnly, Nothing)
 
         End Try
     End Sub

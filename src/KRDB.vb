@@ -309,7 +309,7 @@ Public Class KRDB
             ' GetRecordStatus moves the shared position, so the write below seeks again.
             If GetRecordStatus(i) = 0 Then
                 ' Move file pointer
-                RecordWrite.BaseStream.Seek(RecordLen * i - RecordLen, 0)
+                RecordWrite.BaseStream.Seek(RecordLen * i - RecordLen, System.IO.SeekOrigin.Begin)
                 ' Write the data
                 RecordWrite.Write(NewRecord)
                 TempIndex = i
@@ -320,7 +320,7 @@ Public Class KRDB
         Next
         If TempIndex = 0 Then
             ' Move file pointer
-            RecordWrite.BaseStream.Seek(0, 2)
+            RecordWrite.BaseStream.Seek(0, System.IO.SeekOrigin.End)
 
             RecordWrite.Write(NewRecord)
             ' RecordCount seeks to end of file, which is where the status byte left the position,
@@ -362,7 +362,7 @@ Public Class KRDB
 
         'Used when the IDX exists. This way we can add indexes first before writing the record.
         ' Write the data
-        RecordWrite.BaseStream.Seek(0, 2)
+        RecordWrite.BaseStream.Seek(0, System.IO.SeekOrigin.End)
         RecordWrite.Write(NewRecord)
 
         For TempIndex = 0 To FieldIndex - 1
@@ -391,7 +391,7 @@ Public Class KRDB
         If FileOpen = 0 Then Exit Sub
 
         ' Move file pointer
-        RecordWrite.BaseStream.Seek(RecordLen * Record - RecordLen, 0)
+        RecordWrite.BaseStream.Seek(RecordLen * Record - RecordLen, System.IO.SeekOrigin.Begin)
         ' Write the data
         RecordWrite.Write(NewRecord)
 
@@ -424,7 +424,7 @@ Public Class KRDB
         If Record < 1 Then Exit Function
         If FileOpen = 0 Then Exit Function
         ' Move file pointer
-        RecordRead.BaseStream.Seek(RecordLen * Record - RecordLen, 0)
+        RecordRead.BaseStream.Seek(RecordLen * Record - RecordLen, System.IO.SeekOrigin.Begin)
 
         Try
             ' ReadByte throws past end of file. That case clears the record and returns 0, the
@@ -509,7 +509,7 @@ Public Class KRDB
         If FileOpen = 0 Then GetRecordStatus = 0 : Exit Function
 
         ' Move file pointer
-        RecordRead.BaseStream.Seek(RecordLen * Record - RecordLen, 0)
+        RecordRead.BaseStream.Seek(RecordLen * Record - RecordLen, System.IO.SeekOrigin.Begin)
 
         ' This read is not caught, so a Record past the end throws. Callers keep Record within
         ' RecordCount.
@@ -532,7 +532,7 @@ Public Class KRDB
         If Record < 1 Then Exit Sub
         If FileOpen = 0 Then Exit Sub
         ' Move file pointer
-        RecordWrite.BaseStream.Seek(RecordLen * Record - RecordLen, 0)
+        RecordWrite.BaseStream.Seek(RecordLen * Record - RecordLen, System.IO.SeekOrigin.Begin)
         ' Write the data
         RecordWrite.Write(NewRecord)
 
@@ -546,7 +546,7 @@ Public Class KRDB
         Get
             If FileOpen = 0 Then Exit Property
             ' Move pointer to end of file
-            RecordRead.BaseStream.Seek(0, 2)
+            RecordRead.BaseStream.Seek(0, System.IO.SeekOrigin.End)
             ' Work out record count
             RecordCount = RecordRead.BaseStream.Position / RecordLen
         End Get
@@ -560,12 +560,12 @@ Public Class KRDB
     Property Index(ByVal IDXNum As Integer) As Integer
         Get
             ' Move to index position and read index
-            IDXRead.BaseStream.Seek(4 * IDXNum - 4, 0)
+            IDXRead.BaseStream.Seek(4 * IDXNum - 4, System.IO.SeekOrigin.Begin)
             Index = IDXRead.ReadInt32
         End Get
         Set(ByVal Value As Integer)
             ' Move to index position and write index
-            IDXWrite.BaseStream.Seek(4 * IDXNum - 4, 0)
+            IDXWrite.BaseStream.Seek(4 * IDXNum - 4, System.IO.SeekOrigin.Begin)
             IDXWrite.Write(Value)
 
         End Set
