@@ -16,7 +16,7 @@ Partial Module Engine
         Dim bits As Integer = 8
         Dim parity As Integer = 0
         Dim stopbits As Single = 1
-        On Error GoTo ErrorRln
+        On Error GoTo ErrorHandler
         j = getvalue(curprog, 0)
         ' The channel index is clamped to 1..5, so an out-of-range value reuses the nearest
         ' channel instead of indexing past SerialIO.
@@ -55,7 +55,7 @@ Partial Module Engine
             End Select
         Loop
         Exit Function
-ErrorRln:
+ErrorHandler:
         procerror(curprog)
         ' Rethrows only when lasterrorproc is 3. Otherwise execution resumes at the statement
         ' after the one that failed.
@@ -78,7 +78,7 @@ ErrorRln:
         Dim textout As System.Text.StringBuilder
         Dim fi As System.IO.FileInfo
         Dim md As DialogResult
-        Dim DGB As FileDialog
+        Dim fdialog As FileDialog
         Dim tdisable As Integer
         Dim di As System.IO.DirectoryInfo
         Dim dfiles() As String
@@ -238,65 +238,65 @@ ErrorRln:
                     runfile = "-1"
                 End Try
             Case 637
-                Dim brtave As Integer
-                brtave = 0
+                Dim noautofolders As Integer
+                noautofolders = 0
                 fileid = getvalue(curprog, 0)
                 ' Modes 3 and 4 are the open and save dialogs (1 and 2) with AutoFolders turned
                 ' off.
                 If fileid = 3 Then
                     fileid = 1
-                    brtave = 1
+                    noautofolders = 1
                 End If
                 If fileid = 4 Then
                     fileid = 2
-                    brtave = 1
+                    noautofolders = 1
                 End If
                 ' Arguments in order: start folder, message text, default file name.
                 stemp3 = getstringvalue(curprog, 0)
                 stemp3 = procpath(stemp3)
                 stemp = getstringvalue(curprog, 0)
                 resn = getstringvalue(curprog, 0)
-                DGB = New FileDialog
+                fdialog = New FileDialog
                 If fileid = 1 Then
-                    DGB.Text = "Open File"
-                    DGB.DialogType = PocketZeusRunTime.KR.FileDialog.Type.OpenFile
-                    DGB.FileName = resn
-                    DGB.Path = stemp3
-                    DGB.ZeusOnly = False
-                    DGB.MSG.Text = stemp
+                    fdialog.Text = "Open File"
+                    fdialog.DialogType = PocketZeusRunTime.KR.FileDialog.Type.OpenFile
+                    fdialog.FileName = resn
+                    fdialog.Path = stemp3
+                    fdialog.ZeusOnly = False
+                    fdialog.MSG.Text = stemp
                     ' INP.Enabled is saved so it can be put back when the dialog is cancelled. It
                     ' is restored only on cancel.
                     tdisable = RunTimeStuff.tmainform.INP.Enabled
-                    If brtave = 1 Then DGB.AutoFolders = False
-                    md = DGB.ShowDialog
+                    If noautofolders = 1 Then fdialog.AutoFolders = False
+                    md = fdialog.ShowDialog
                     ' Cancel returns "" and disposes the dialog.
                     If md = Windows.Forms.DialogResult.Cancel Then
                         RunTimeStuff.tmainform.INP.Enabled = tdisable
-                        DGB.Dispose()
+                        fdialog.Dispose()
                         runfile = ""
                         Exit Function
                     End If
                 ElseIf fileid = 2 Then
-                    DGB.Text = "Save File"
-                    DGB.FileName = resn
-                    DGB.DialogType = PocketZeusRunTime.KR.FileDialog.Type.SaveFile
-                    If brtave = 1 Then DGB.AutoFolders = False
-                    DGB.Path = stemp3
-                    DGB.ZeusOnly = False
-                    DGB.MSG.Text = stemp
+                    fdialog.Text = "Save File"
+                    fdialog.FileName = resn
+                    fdialog.DialogType = PocketZeusRunTime.KR.FileDialog.Type.SaveFile
+                    If noautofolders = 1 Then fdialog.AutoFolders = False
+                    fdialog.Path = stemp3
+                    fdialog.ZeusOnly = False
+                    fdialog.MSG.Text = stemp
                     tdisable = RunTimeStuff.tmainform.INP.Enabled
-                    md = DGB.ShowDialog
+                    md = fdialog.ShowDialog
                     If md = Windows.Forms.DialogResult.Cancel Then
                         RunTimeStuff.tmainform.INP.Enabled = tdisable
-                        DGB.Dispose()
+                        fdialog.Dispose()
                         runfile = ""
                         Exit Function
                     End If
                 End If
                 ' For modes other than 1-4 no dialog is shown, and the FullPath of the unshown
                 ' dialog is returned.
-                resn = DGB.FullPath
-                DGB.Dispose()
+                resn = fdialog.FullPath
+                fdialog.Dispose()
                 runfile = resn
             Case 645
                 Try

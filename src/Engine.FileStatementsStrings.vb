@@ -12,7 +12,7 @@ Partial Module Engine
         Dim iPos As Integer
         Dim ch1 As Byte
         Dim b As Integer
-        Dim haschanged As Integer
+        Dim filepos As Integer
         ' The opcode is read first, then each case reads its operands from the code stream in a
         ' fixed order. Unmatched opcodes return 0.
         Select Case curprog.getcodeinc
@@ -428,17 +428,17 @@ Partial Module Engine
             Case 639
                 t = curprog.getcodeinc
                 If FileIO(t) Is Nothing OrElse FileIO(t).Status <> 3 Then
-                    haschanged = -1
+                    filepos = -1
                 Else
                     Try
                         ' Only binary slots report a position. Text slots, closed slots and
                         ' positions too large for an Integer give -1.
-                        haschanged = FileIO(t).BW.BaseStream.Position
+                        filepos = FileIO(t).BW.BaseStream.Position
                     Catch
-                        haschanged = -1
+                        filepos = -1
                     End Try
                 End If
-                runfile2 = haschanged
+                runfile2 = filepos
 
             Case 642
                 tstr = getstringvalue(curprog, 0)

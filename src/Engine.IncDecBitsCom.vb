@@ -202,7 +202,7 @@ Partial Module Engine
         Dim varloc As Integer
         Dim bitpos As Integer
         Dim bytepos As Integer
-        Dim bitino As Integer
+        Dim bitinbyte As Integer
         Dim shiftint As Integer
         Dim intervar As Integer
         Dim res As Integer
@@ -211,9 +211,9 @@ Partial Module Engine
         ' Consecutive int variables from varloc are treated as 8-bit bytes: bit position 10 is bit
         ' 2 of the variable at varloc+1. Bits above 7 in each variable are never addressed.
         bytepos = bitpos \ 8
-        bitino = bitpos - bytepos * 8
+        bitinbyte = bitpos - bytepos * 8
         intervar = curprog.getintvarbvalue(varloc + bytepos)
-        shiftint = CInt(2 ^ bitino)
+        shiftint = CInt(2 ^ bitinbyte)
         res = intervar And shiftint   'this reads a bit
         If res > 0 Then
             runreadbit = 1
@@ -225,17 +225,17 @@ Partial Module Engine
         Dim varloc As Integer
         Dim bitpos As Integer
         Dim bytepos As Integer
-        Dim bitino As Integer
+        Dim bitinbyte As Integer
         Dim shiftint As Integer
         Dim intervar As Integer
         Dim newval As Integer
         varloc = curprog.getcodeinc()
         bitpos = getvalue(curprog, 0)
         bytepos = bitpos \ 8
-        bitino = bitpos - bytepos * 8
+        bitinbyte = bitpos - bytepos * 8
         intervar = curprog.getintvarbvalue(varloc + bytepos)
         newval = getvalue(curprog, 0)
-        shiftint = CInt(2 ^ bitino)
+        shiftint = CInt(2 ^ bitinbyte)
         If newval = 0 Then
             ' Xor with 255 gives a mask of the low 8 bits only, so clearing a bit also clears bits
             ' 8 and up: 511 with bit 0 cleared gives 254. Setting keeps the upper bits.
@@ -254,7 +254,7 @@ Partial Module Engine
         gi.KeyUnReg(keytoun)
     End Sub
     Sub runsetdate(ByVal curprog As EngineObj.progdef)
-        Dim moth As Integer
+        Dim month1 As Integer
         Dim day1 As Integer
         Dim year1 As Integer
         Dim newtime As SYSTEMTIME
@@ -262,14 +262,14 @@ Partial Module Engine
         ' The current time is read first so the time of day is kept and only month, day and year
         ' are replaced. GetSystemTime and SetSystemTime work in UTC.
         GetSystemTime(newtime)
-        moth = getvalue(curprog, 0)
+        month1 = getvalue(curprog, 0)
         day1 = getvalue(curprog, 0)
         year1 = getvalue(curprog, 0)
         ' Convert.ToUInt16 throws for negative values or values above 65535, and the catch then
         ' leaves the clock unchanged. The result of SetSystemTime is ignored, so a date it rejects
         ' leaves the clock as it was.
         Try
-            newtime.wMonth = Convert.ToUInt16(moth)
+            newtime.wMonth = Convert.ToUInt16(month1)
             newtime.wDay = Convert.ToUInt16(day1)
             newtime.wYear = Convert.ToUInt16(year1)
             SetSystemTime(newtime)
@@ -459,7 +459,7 @@ Partial Module Engine
         Dim lengthloc As Integer
         Dim currchar As Integer
         Dim tomatch As Integer
-        Dim doupt As Integer
+        Dim marker As Integer
         Dim outputvar As Integer
         Dim bufferinccount As Integer
         Dim srcport As Integer         'leftout until com string stuff is sorted
@@ -497,16 +497,16 @@ Partial Module Engine
         ' loop reads pairs 0, 1 and 2 and keeps the last variable. If the list ends first, the
         ' byte is dropped and execution continues after the list.
         For bufferinccount = 0 To bufferinc
-            doupt = curprog.getcodeinc()
-            If doupt = 0 Then Exit Function
+            marker = curprog.getcodeinc()
+            If marker = 0 Then Exit Function
             outputvar = curprog.getcodeinc()
         Next
         curprog.setintvarbvalue(outputvar, currchar)
         ' A 0 marker after the stored pair means this was the last byte: execution continues after
         ' the list and the count is not advanced. Otherwise the count grows and execution returns
         ' to startpp for the next byte.
-        doupt = curprog.getcodeinc()
-        If doupt = 0 Then Exit Function
+        marker = curprog.getcodeinc()
+        If marker = 0 Then Exit Function
         bufferinc = bufferinc + 1
         curprog.setintvarbvalue(lengthloc, bufferinc)
         curprog.codepos = startpp

@@ -564,18 +564,18 @@ doformfunc:
                     GoTo doneop
 
                 Case EngineObj.TokenEnum.ZCREATEBITMAP
-                    Dim mm, ww As Integer
-                    mm = getvalue(curprog)
-                    ww = getvalue(curprog)
+                    Dim bmwidth, bmheight As Integer
+                    bmwidth = getvalue(curprog)
+                    bmheight = getvalue(curprog)
                     For pcmd = 0 To ZWinForm.ZeusImageArray.Length - 1
                         If ZWinForm.ZeusImages(pcmd) = 0 Then
-                            ZWinForm.ZeusCreateBitMap(pcmd, mm, ww)
+                            ZWinForm.ZeusCreateBitMap(pcmd, bmwidth, bmheight)
                             lastop = pcmd
                             GoTo doneop
                         End If
                     Next
                     pcmd = ZWinForm.ZeusImageArray.Length
-                    ZWinForm.ZeusCreateBitMap(pcmd, mm, ww)
+                    ZWinForm.ZeusCreateBitMap(pcmd, bmwidth, bmheight)
                     lastop = pcmd
                     GoTo doneop
                 Case EngineObj.TokenEnum.ZGETALLBUTTONS

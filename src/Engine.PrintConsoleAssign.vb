@@ -559,22 +559,22 @@ DoFormFunc:
 				Case EngineObj.TokenEnum.ZGETMENU
 					Dim f As Integer
 					Dim vindex As Integer
-					Dim RetCod As Integer
+					Dim menuidx As Integer
 					f = getvalue(curprog, 0)
 					vindex = getvalue(curprog, 0)
 					' Menu 0 means any menu. The first flagged menu from 1 to 25 with a pending
 					' item is returned, and a second value of 0 clears it so it is reported once.
 					' With nothing pending, f is still 0 and the range check below returns 0.
 					If f = 0 Then
-						For RetCod = 1 To 25
-							If ZeusMenuFlags(RetCod) = 1 And MenuItems(RetCod) > 0 Then
+						For menuidx = 1 To 25
+							If ZeusMenuFlags(menuidx) = 1 And MenuItems(menuidx) > 0 Then
 								If vindex = 0 Then
-									MenuItems(RetCod) = 0
+									MenuItems(menuidx) = 0
 								End If
-								Tempstring = RetCod
+								Tempstring = menuidx
 								GoTo AddToString
 							End If
-						Next RetCod
+						Next menuidx
 					End If
 					If (f < 1) Or (f > 25) Then
 						Tempstring = 0
@@ -847,11 +847,11 @@ errorhandler:
 	End Function
 
 	Sub runplaysound(ByVal curprog As EngineObj.progdef)
-		Dim p_filaneme As String
-		p_filaneme = getstringvalue(curprog, 0)
+		Dim p_filename As String
+		p_filename = getstringvalue(curprog, 0)
 
-		p_filaneme = procpath(p_filaneme)
-		WCE_PlaySound(p_filaneme, System.IntPtr.Zero, SoundFlags.SND_FILENAME Or SoundFlags.SND_ASYNC)
+		p_filename = procpath(p_filename)
+		WCE_PlaySound(p_filename, System.IntPtr.Zero, SoundFlags.SND_FILENAME Or SoundFlags.SND_ASYNC)
 	End Sub
 
 	Sub runplaysoundr(ByVal curprog As EngineObj.progdef)

@@ -352,7 +352,7 @@ toend:          'false
     ''' variable, then performs the first bound check without stepping.
     ''' </summary>
     Public Sub runffor(ByVal curprog As progdef)
-        'varName, start, to, step, stayawake
+        'varName, start, to, step, countdown
 
         Dim tempfval1 As Single
         Dim varbindex As Integer
@@ -371,7 +371,7 @@ toend:          'false
     ''' every pass.
     ''' </summary>
     Public Sub runfnext(ByVal curprog As progdef)
-        'varName, to, step, stayawake
+        'varName, to, step, countdown
         Dim varbindex As Integer
 
         varbindex = curprog.getcodeinc
@@ -388,20 +388,20 @@ toend:          'false
     ''' 10, 7, 4, 1.
     ''' </summary>
     Public Sub procrunffor(ByVal curprog As progdef, ByVal varbindex As Integer, Optional ByVal mode As Integer = 1)
-        'varName, to, step, stayawake
-        Dim stayawake As Integer
+        'varName, to, step, countdown
+        Dim countdown As Integer
         Dim tempostopfval1, tempoststepfval1, curvalfval1 As Single
 
         Dim NextStatementPos As Integer
 
-        stayawake = curprog.getcodeinc
+        countdown = curprog.getcodeinc
 
         tempostopfval1 = getfloatvalue(curprog, 0)
         tempoststepfval1 = getfloatvalue(curprog, 0)
 
         curvalfval1 = curprog.getfloatvarbvalue(varbindex)
 
-        If stayawake = 1 Then
+        If countdown = 1 Then
         Else
             If mode = 1 Then
             Else
@@ -450,7 +450,7 @@ stillvalid:
     ''' Whole-number version of runffor, with the same header layout and rules as procrunffor.
     ''' </summary>
     Public Sub runfor(ByVal curprog As progdef)
-        'varName, start, to, step, stayawake
+        'varName, start, to, step, countdown
         Dim tempval1 As Integer
         Dim varbindex As Integer
 
@@ -463,7 +463,7 @@ stillvalid:
 
     End Sub
     Public Sub runnext(ByVal curprog As progdef)
-        'varName, to, step, stayawake
+        'varName, to, step, countdown
         Dim varbindex As Integer
 
         varbindex = curprog.getcodeinc
@@ -476,19 +476,19 @@ stillvalid:
     ''' so only the body can end such a loop.
     ''' </summary>
     Public Sub procrunfor(ByVal curprog As progdef, ByVal varbindex As Integer, Optional ByVal mode As Integer = 1)
-        'varName, to, step, stayawake
-        Dim stayawake As Integer
+        'varName, to, step, countdown
+        Dim countdown As Integer
         Dim tempostopval1, tempoststepval1, curvalval1 As Integer
 
         Dim NextStatementPos As Integer
 
-        stayawake = curprog.getcodeinc
+        countdown = curprog.getcodeinc
 
         tempostopval1 = getvalue(curprog, 0)
         tempoststepval1 = getvalue(curprog, 0)
         curvalval1 = curprog.getintvarbvalue(varbindex)
 
-        If stayawake = 1 Then
+        If countdown = 1 Then
         Else
             If mode = 1 Then
             Else

@@ -471,20 +471,20 @@ fgotoform:      'Handle Form Functions
                     ZWinForm.ZeusAddBitmap(RealRetVal, MyString)
                     ReturnString = RealRetVal.ToString
                 Case EngineObj.TokenEnum.ZCREATEBITMAP
-                    Dim MyString1 As Integer
-                    Dim MyString2 As Integer
+                    Dim MyWidth As Integer
+                    Dim MyHeight As Integer
                     Dim RealRetVal As Integer
-                    MyString1 = getvalue(curprog, 0)
-                    MyString2 = getvalue(curprog, 0)
+                    MyWidth = getvalue(curprog, 0)
+                    MyHeight = getvalue(curprog, 0)
                     For RealRetVal = 0 To ZWinForm.ZeusImageArray.Length - 1
                         If ZWinForm.ZeusImages(RealRetVal) = 0 Then
-                            ZWinForm.ZeusCreateBitMap(RealRetVal, MyString1, MyString2)
+                            ZWinForm.ZeusCreateBitMap(RealRetVal, MyWidth, MyHeight)
                             ReturnString = RealRetVal
                             GoTo fgetoperator
                         End If
                     Next
                     RealRetVal = ZWinForm.ZeusImageArray.Length
-                    ZWinForm.ZeusCreateBitMap(RealRetVal, MyString1, MyString2)
+                    ZWinForm.ZeusCreateBitMap(RealRetVal, MyWidth, MyHeight)
                     ReturnString = RealRetVal.ToString
                 Case EngineObj.TokenEnum.ZGETALLBUTTONS
                     ' Read and clear: each read reports only what gathered in AllButtons since the

@@ -593,7 +593,7 @@ Partial Module Engine
         Dim testval As String
         Dim mincmd As Integer
         Dim idx As Integer
-        Dim idx2 As String
+        Dim entry As String
         Dim lstat As Integer
         Dim tret As Integer
         Dim origcodepos As Integer
@@ -606,42 +606,42 @@ Partial Module Engine
         mincmd = 0
 
         While 1 = 1
-            idx2 = getstringvalue(curprog, 0)
+            entry = getstringvalue(curprog, 0)
 
             Select Case lstat
 
                 Case 0
-                    If (idx2 = testval) Then
+                    If (entry = testval) Then
                         curprog.codepos = origcodepos
                         Return (mincmd)
                     End If
 
                 Case 1
-                    If (idx2.ToLower = testval.ToLower) Then
+                    If (entry.ToLower = testval.ToLower) Then
                         curprog.codepos = origcodepos
                         Return (mincmd)
                     End If
                 Case 2
                     ' InStr returns 1 when the string searched for is empty, so an empty entry
                     ' always matches in modes 2 and 3.
-                    If (InStr(testval, idx2) > 0) Then
+                    If (InStr(testval, entry) > 0) Then
                         curprog.codepos = origcodepos
                         Return (mincmd)
                     End If
                 Case 3
-                    If (InStr(testval.ToLower, idx2.ToLower) > 0) Then
+                    If (InStr(testval.ToLower, entry.ToLower) > 0) Then
                         curprog.codepos = origcodepos
                         Return (mincmd)
                     End If
 
                 Case 4
-                    If (InStr(idx2, testval) > 0) Then
+                    If (InStr(entry, testval) > 0) Then
                         curprog.codepos = origcodepos
                         Return (mincmd)
                     End If
 
                 Case 5
-                    If (InStr(idx2.ToLower, testval.ToLower) > 0) Then
+                    If (InStr(entry.ToLower, testval.ToLower) > 0) Then
                         curprog.codepos = origcodepos
                         Return (mincmd)
                     End If

@@ -31,7 +31,7 @@ Partial Module Engine
 
         EndCommandReached = 0
 
-        Dim lindex00 As Integer
+        Dim lindex As Integer
 
         ' The upper bound is GintSpace + 1, so indexes 0 to GintSpace + 1 are valid; the same
         ' sizing applies to the float and string stores.
@@ -48,26 +48,26 @@ Partial Module Engine
 
         ' Every timer starts from the current tick count, so elapsed time is measured from the
         ' start of the run.
-        For lindex00 = 1 To 50
-            zeustimers(lindex00) = GetMegaTicks(1)
+        For lindex = 1 To 50
+            zeustimers(lindex) = GetMegaTicks(1)
         Next
 
         ConsoleMode = 0
         AllButtons = 0
         runselectidx = 0
         System.IO.Directory.SetCurrentDirectory(apppath())
-        lindex00 = 0
-        Do Until lindex00 > 25
-            MenuItems(lindex00) = 0
-            lindex00 = lindex00 + 1
+        lindex = 0
+        Do Until lindex > 25
+            MenuItems(lindex) = 0
+            lindex = lindex + 1
         Loop
 
         ' Index 0 of ZeusMenuFlags is left as it is; only that entry decides below whether the
         ' custom menu is removed.
-        lindex00 = 1
-        Do Until lindex00 > 25
-            ZeusMenuFlags(lindex00) = 0
-            lindex00 = lindex00 + 1
+        lindex = 1
+        Do Until lindex > 25
+            ZeusMenuFlags(lindex) = 0
+            lindex = lindex + 1
         Loop
 
         If ZeusMenuFlags(0) = 0 Then ZeusWindowForm.MainMenu1.MenuItems.Remove(ZeusWindowForm.MiYourMenu)
@@ -723,8 +723,8 @@ jbypass:
     ''' array grows the socket tables and keeps existing entries.
     ''' </summary>
     Function dorunsock(ByVal curprog As progdef, ByVal mode As Integer) As Integer
-        Dim vinc, sockport, sock1, sock2, sock4, secured, lindex100 As Integer
-        Dim sock3 As String
+        Dim vinc, sockport, lowslot, tcpport, highslot, secured, lindex As Integer
+        Dim sockstr As String
 
         On Error GoTo sockerror
         vinc = curprog.getcodeinc
@@ -736,8 +736,8 @@ jbypass:
         If sockport > SocketIndex Then
             ReDim Preserve SocketUsed(sockport)
             ReDim Preserve SocketsC(sockport)
-            For lindex100 = SocketIndex + 1 To sockport
-                SocketUsed(lindex100) = 0
+            For lindex = SocketIndex + 1 To sockport
+                SocketUsed(lindex) = 0
             Next
             SocketIndex = sockport
         End If
@@ -750,29 +750,29 @@ jbypass:
 
         Select Case vinc
             Case 660
-                sock3 = getstringvalue(curprog, 0)
-                sock2 = getvalue(curprog, 0)
+                sockstr = getstringvalue(curprog, 0)
+                tcpport = getvalue(curprog, 0)
 
-                SocketsC(sockport).SockConnect(sock3, sock2)
+                SocketsC(sockport).SockConnect(sockstr, tcpport)
 
             Case 662
                 SocketsC(sockport).SockClose()
 
             Case 664
-                sock3 = getstringvalue(curprog, 0)
-                SocketsC(sockport).Output(sock3)
+                sockstr = getstringvalue(curprog, 0)
+                SocketsC(sockport).Output(sockstr)
 
             ' Listen operands are port, first slot and last slot; a reversed range returns without
             ' listening, and a negative bound limits it to this socket's own slot with secured set
             ' to 0.
             Case 661
-                sock2 = getvalue(curprog, 0)
-                sock1 = getvalue(curprog, 0)
-                sock4 = getvalue(curprog, 0)
-                If sock1 > sock4 Then Return 0
-                If sock1 < 0 Or sock4 < 0 Then
-                    sock1 = sockport
-                    sock4 = sockport
+                tcpport = getvalue(curprog, 0)
+                lowslot = getvalue(curprog, 0)
+                highslot = getvalue(curprog, 0)
+                If lowslot > highslot Then Return 0
+                If lowslot < 0 Or highslot < 0 Then
+                    lowslot = sockport
+                    highslot = sockport
                     secured = 0
 
                 Else
@@ -780,35 +780,35 @@ jbypass:
 
                 End If
 
-                If sock1 > SocketIndex Then
-                    ReDim Preserve SocketsC(sock1)
-                    ReDim Preserve SocketUsed(sock1)
+                If lowslot > SocketIndex Then
+                    ReDim Preserve SocketsC(lowslot)
+                    ReDim Preserve SocketUsed(lowslot)
 
-                    For lindex100 = SocketIndex + 1 To sock1
-                        SocketUsed(lindex100) = 0
+                    For lindex = SocketIndex + 1 To lowslot
+                        SocketUsed(lindex) = 0
                     Next
-                    SocketIndex = sock1
+                    SocketIndex = lowslot
                 End If
-                If sock4 > SocketIndex Then
-                    ReDim Preserve SocketsC(sock4)
-                    ReDim Preserve SocketUsed(sock4)
+                If highslot > SocketIndex Then
+                    ReDim Preserve SocketsC(highslot)
+                    ReDim Preserve SocketUsed(highslot)
 
-                    For lindex100 = SocketIndex + 1 To sock4
-                        SocketUsed(lindex100) = 0
+                    For lindex = SocketIndex + 1 To highslot
+                        SocketUsed(lindex) = 0
                     Next
-                    SocketIndex = sock4
+                    SocketIndex = highslot
                 End If
 
 
                 ' Every slot in the listen range gets a socket object before listening starts.
-                For lindex100 = sock1 To sock4
-                    If SocketUsed(lindex100) = 0 Then
-                        SocketsC(lindex100) = New Socksc
-                        SocketUsed(lindex100) = 1
+                For lindex = lowslot To highslot
+                    If SocketUsed(lindex) = 0 Then
+                        SocketsC(lindex) = New Socksc
+                        SocketUsed(lindex) = 1
                     End If
                 Next
 
-                SocketsC(sockport).SockListen(sock2, sock1, sock4, secured)
+                SocketsC(sockport).SockListen(tcpport, lowslot, highslot, secured)
 
             Case 669
                 SocketsC(sockport).LastError = 0
@@ -891,7 +891,7 @@ sockerror:
     End Function
 
     Function procsockdata2(ByVal curprog As progdef, ByVal cmd As Integer) As Integer
-        Dim sockport, sval, lindex100 As Integer
+        Dim sockport, sval, lindex As Integer
 
         sockport = getvalue(curprog, 0)
 
@@ -916,11 +916,11 @@ sockerror:
             ' Returns the lowest socket number, starting at the given one, that is in state 4 and
             ' has received data; -1 if there is none.
             Case 670 'findactivesocket
-                For lindex100 = sockport To SocketUsed.Length - 1
-                    If SocketUsed(lindex100) = 1 Then
-                        If SocketsC(lindex100).State = 4 Then
-                            If SocketsC(lindex100).InBufferCount > 0 Then
-                                Return lindex100
+                For lindex = sockport To SocketUsed.Length - 1
+                    If SocketUsed(lindex) = 1 Then
+                        If SocketsC(lindex).State = 4 Then
+                            If SocketsC(lindex).InBufferCount > 0 Then
+                                Return lindex
                             End If
                         End If
                     End If

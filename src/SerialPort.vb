@@ -554,7 +554,7 @@ Public Class SerialPort
         Overlap = New OVERLAPPED
         Dim tt As Integer
         Dim eres As Integer
-        Dim ttists As Integer
+        Dim nowtics As Integer
 
         Dim writebytes As Integer = 0
         If (m_Handle = INVALID_HANDLE_VALUE) Then Return (-1)
@@ -588,17 +588,17 @@ Public Class SerialPort
             If (BytesRead >= 1) Then
                 Exit Do
             End If
-            ttists = RunTimeStuff.GetMegaTicks(0)
-            Dim rgg As Integer = ttists - tt
+            nowtics = RunTimeStuff.GetMegaTicks(0)
+            Dim elapsed As Integer = nowtics - tt
             ' A negative difference means the tick counter wrapped or went backwards. That
             ' case is treated as a timeout and returns -1.
-            If rgg < 0 Then
+            If elapsed < 0 Then
                 sendwaitbyte = -1
                 Exit Function
             End If
             ' tDelay is measured in the units returned by RunTimeStuff.GetMegaTicks(0), not in
             ' milliseconds.
-            If (ttists - tt) > tDelay Then
+            If (nowtics - tt) > tDelay Then
                 sendwaitbyte = -1
                 Exit Function
             End If
@@ -619,7 +619,7 @@ Public Class SerialPort
         Dim Overlap As OVERLAPPED
         Overlap = New OVERLAPPED
         Dim tt As Integer
-        Dim ttists As Integer
+        Dim nowtics As Integer
 
         tt = RunTimeStuff.GetMegaTicks(0)
         Do
@@ -628,13 +628,13 @@ Public Class SerialPort
             If (BytesRead >= 1) Then
                 Exit Do
             End If
-            ttists = RunTimeStuff.GetMegaTicks(0)
-            Dim rgg As Integer = ttists - tt
-            If rgg < 0 Then
+            nowtics = RunTimeStuff.GetMegaTicks(0)
+            Dim elapsed As Integer = nowtics - tt
+            If elapsed < 0 Then
                 waitbyte = -1
                 Exit Function
             End If
-            If (ttists - tt) > tDelay Then
+            If (nowtics - tt) > tDelay Then
                 waitbyte = -1
                 Exit Function
             End If
@@ -654,7 +654,7 @@ Public Class SerialPort
         Overlap = New OVERLAPPED
         Dim tt As Integer
         Dim eres As Integer
-        Dim ttists As Integer
+        Dim nowtics As Integer
         Dim tres(3) As Integer
         Dim tc As Integer = 0
         Dim writebytes As Integer = 0
@@ -677,13 +677,13 @@ Public Class SerialPort
             If Engine.StopEngine = 1 Then Exit Function
 
             If (BytesRead < 1) Then
-                ttists = RunTimeStuff.GetMegaTicks(0)
-                Dim rgg As Integer = ttists - tt
-                If rgg < 0 Then
+                nowtics = RunTimeStuff.GetMegaTicks(0)
+                Dim elapsed As Integer = nowtics - tt
+                If elapsed < 0 Then
                     sendwaitword = -1
                     Exit Function
                 End If
-                If (ttists - tt) > tvalue Then
+                If (nowtics - tt) > tvalue Then
                     sendwaitword = -1
                     Exit Function
                 End If
@@ -713,7 +713,7 @@ Public Class SerialPort
         Dim Overlap As OVERLAPPED
         Overlap = New OVERLAPPED
         Dim tt As Integer
-        Dim ttists As Integer
+        Dim nowtics As Integer
         Dim tres(3) As Integer
         Dim tc As Integer = 0
         tt = RunTimeStuff.GetMegaTicks(0)
@@ -721,13 +721,13 @@ Public Class SerialPort
             res = ReadFile(m_Handle, Buffer, 1, BytesRead, Overlap)
             If Engine.StopEngine = 1 Then Exit Function
             If (BytesRead < 1) Then
-                ttists = RunTimeStuff.GetMegaTicks(0)
-                Dim rgg As Integer = ttists - tt
-                If rgg < 0 Then
+                nowtics = RunTimeStuff.GetMegaTicks(0)
+                Dim elapsed As Integer = nowtics - tt
+                If elapsed < 0 Then
                     waitword = -1
                     Exit Function
                 End If
-                If (ttists - tt) > tvalue Then
+                If (nowtics - tt) > tvalue Then
                     waitword = -1
                     Exit Function
                 End If
@@ -752,7 +752,7 @@ Public Class SerialPort
         Dim Overlap As OVERLAPPED
         Overlap = New OVERLAPPED
         Dim tt As Integer
-        Dim ttists As Integer
+        Dim nowtics As Integer
         Dim tres(3) As Integer
         Dim tc As Integer = 0
 
@@ -761,13 +761,13 @@ Public Class SerialPort
             res = ReadFile(m_Handle, Buffer, 1, BytesRead, Overlap)
             If Engine.StopEngine = 1 Then Exit Function
             If (BytesRead < 1) Then
-                ttists = RunTimeStuff.GetMegaTicks(0)
-                Dim rgg As Integer = ttists - tt
-                If rgg < 0 Then
+                nowtics = RunTimeStuff.GetMegaTicks(0)
+                Dim elapsed As Integer = nowtics - tt
+                If elapsed < 0 Then
                     waitforbyte = -1
                     Exit Function
                 End If
-                If (ttists - tt) > tvalue Then
+                If (nowtics - tt) > tvalue Then
                     waitforbyte = -1
                     Exit Function
                 End If

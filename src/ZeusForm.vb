@@ -1136,10 +1136,10 @@ Public Class ZeusForm
     ''' CInt(31.4) = 31 by CInt(13.6) = 14.
     ''' </summary>
     Public Sub DrawText(ByVal wintext As String, ByVal winxpos As Int32, ByVal winypos As Int32)
-        Dim x2y2 As New SizeF
-        x2y2 = bmg.MeasureString(wintext, curfont)
+        Dim textsize As New SizeF
+        textsize = bmg.MeasureString(wintext, curfont)
 
-        bmg.FillRectangle(BGBrush, winxpos, winypos, CInt(x2y2.Width + 1), CInt(x2y2.Height + 1))
+        bmg.FillRectangle(BGBrush, winxpos, winypos, CInt(textsize.Width + 1), CInt(textsize.Height + 1))
         bmg.DrawString(wintext, curfont, BrushText, winxpos, winypos)
         If mAutoUpdate = 1 Then Invalidate()
     End Sub
@@ -1168,18 +1168,18 @@ Public Class ZeusForm
     End Sub
 
     Public Function GetTextWidth(ByVal ttstr As String) As Integer
-        Dim x2y2 As New SizeF
-        x2y2 = bmg.MeasureString(ttstr, curfont)
+        Dim textsize As New SizeF
+        textsize = bmg.MeasureString(ttstr, curfont)
 
         ' CInt rounds half to even, so a width of 30.5 becomes 30 and 31.5 becomes 32.
-        GetTextWidth = CInt(x2y2.Width)
+        GetTextWidth = CInt(textsize.Width)
     End Function
 
     Public Function GetTextHeight(ByVal ttstr As String) As Integer
-        Dim x2y2 As New SizeF
-        x2y2 = bmg.MeasureString(ttstr, curfont)
+        Dim textsize As New SizeF
+        textsize = bmg.MeasureString(ttstr, curfont)
 
-        GetTextHeight = CInt(x2y2.Height)
+        GetTextHeight = CInt(textsize.Height)
     End Function
 
     Public Sub DrawText2(ByVal timg As Int32, ByVal wintext As String, ByVal winxpos As Int32, ByVal winypos As Int32)
