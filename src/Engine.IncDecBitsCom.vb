@@ -934,7 +934,7 @@ ErrorHandler:
                     ' Buffer sizes are applied together once, at the terminating 0, and only if
                     ' one was given. The timeout is applied as soon as it is read.
                     If sbyt = 1 Then
-                        SerialIO(portno).uptdatebuffers()
+                        SerialIO(portno).updatebuffers()
                     End If
                     Exit Sub
                 Case 1

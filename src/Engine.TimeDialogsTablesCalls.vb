@@ -524,8 +524,8 @@ Partial Module Engine
         ' script.
         If (valoptions = 6) Then
             Try
-                ZeusWindowForm.MenuItem1.MenuItems.Remove(ZeusWindowForm.MiConsole)
-                ZeusWindowForm.MenuItem1.MenuItems.Remove(ZeusWindowForm.MiConsoleBlank)
+                ZeusWindowForm.MiFile.MenuItems.Remove(ZeusWindowForm.MiConsole)
+                ZeusWindowForm.MiFile.MenuItems.Remove(ZeusWindowForm.MiConsoleBlank)
             Catch
                 MsgBox("Error")
             End Try

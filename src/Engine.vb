@@ -862,7 +862,7 @@ sockerror:
             Case 6
                 Return SocketsC(sockport).StateString
             Case 7
-                Return SocketsC(sockport).RecieveThreadStat.ToString
+                Return SocketsC(sockport).ReceiveThreadStat.ToString
 
             Case 8
                 Return SocketsC(sockport).ListenThreadStat.ToString()

@@ -18,19 +18,19 @@ Partial Public Class FileDialog
     End Property
     Public Property DialogType() As Integer
         Get
-            Return mDBOX
+            Return mDialogType
         End Get
         Set(ByVal Value As Integer)
             ' Only 1 gives save behaviour. Any other value is stored but acts as open.
             Select Case Value
                 Case 0
-                    mDBOX = Value
+                    mDialogType = Value
                     ButAction.Text = "Open"
                 Case 1
-                    mDBOX = Value
+                    mDialogType = Value
                     ButAction.Text = "Save"
                 Case Else
-                    mDBOX = Value
+                    mDialogType = Value
                     ButAction.Text = "Open"
             End Select
         End Set
@@ -88,7 +88,7 @@ Partial Public Class FileDialog
     Private mPath As String = ""
     Private mFullPath As String = ""
     Private mFolder As String = ""
-    Private mDBOX As Integer = 0
+    Private mDialogType As Integer = 0
     Private mAutoFolders As Boolean = True
     Private mZeusOnly As Boolean = True
 
@@ -246,7 +246,7 @@ DoneError:
 
         If Files.Items(Files.SelectedIndices(0)).SubItems(3).Text = "3" Then
             ' its a folder
-            If mDBOX = 0 Then FName.Text = "" : mFileName = ""
+            If mDialogType = 0 Then FName.Text = "" : mFileName = ""
             mPath = Files.Items(Files.SelectedIndices(0)).SubItems(1).Text
             mFullPath = Files.Items(Files.SelectedIndices(0)).SubItems(2).Text
             mFolder = Files.Items(Files.SelectedIndices(0)).SubItems(0).Text
@@ -311,7 +311,7 @@ DoneError:
 
     Private Sub ButAction_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ButAction.Click
         Dim irslt As Integer
-        If mDBOX = 1 Then 'save filename
+        If mDialogType = 1 Then 'save filename
             If FName.Text = "" Then
                 MsgBox("You must enter a File Name OR hit Cancel")
                 Exit Sub

@@ -406,7 +406,7 @@ Partial Public Class MainForm
     ''' Full console: Output takes the whole ZWinForm.sizex by sizey area and the program window is
     ''' hidden.
     ''' </summary>
-    Private Sub MenuItem4_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MenuItem4.Click
+    Private Sub MiFullConsole_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MiFullConsole.Click
         'full console
         ConsoleFlag = 1
         FormFlag = 1
@@ -423,7 +423,7 @@ Partial Public Class MainForm
     ''' <summary>
     ''' No console: the flags stay 1, unlike Auto Console, but only the program window is shown.
     ''' </summary>
-    Private Sub MenuItem6_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MenuItem6.Click
+    Private Sub MiNoConsole_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MiNoConsole.Click
         ConsoleFlag = 1
         FormFlag = 1
 
@@ -435,7 +435,7 @@ Partial Public Class MainForm
 
     End Sub
 
-    Private Sub MenuItem7_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MenuItem7.Click
+    Private Sub MiMiniConsole_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MiMiniConsole.Click
         ConsoleFlag = 1
         FormFlag = 1
         ' Mini console: a strip 60 pixels high at the bottom of the program window. With sizey 268
@@ -450,7 +450,7 @@ Partial Public Class MainForm
         'mini console
     End Sub
 
-    Private Sub MenuItem8_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MenuItem8.Click
+    Private Sub MiAutoConsole_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MiAutoConsole.Click
         ' Auto Console is the only mode that sets both flags back to 0.
         ConsoleFlag = 0
         FormFlag = 0
@@ -469,7 +469,7 @@ Partial Public Class MainForm
 #End Region
     '-----------------------------
 
-    Private Sub MenuItem3_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MenuItem3.Click
+    Private Sub MiClearConsole_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MiClearConsole.Click
         Output.Text = ""
     End Sub
 

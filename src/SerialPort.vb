@@ -455,7 +455,7 @@ Public Class SerialPort
     ''' <summary>
     ''' Applies MaxInputLen and MaxOutputLen to an already open port. The result is ignored.
     ''' </summary>
-    Sub uptdatebuffers()
+    Sub updatebuffers()
         If m_Handle <> INVALID_HANDLE_VALUE Then
             Dim res As Integer = SetupComm(m_Handle, m_RXBufferSize, m_TXBufferSize)
         End If

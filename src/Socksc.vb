@@ -89,14 +89,14 @@ Public Class Socksc
     ''' The receive loop runs only while State is 4, so callers pass 4 here. A new thread starts
     ''' only when no receive thread is running.
     ''' </summary>
-    Public Sub RecieveStart(ByVal tState As Int32, ByVal tcmd As Int32)
+    Public Sub ReceiveStart(ByVal tState As Int32, ByVal tcmd As Int32)
         State = tState
         LastError = 0
         StateCommand = tcmd
 
-        If RecieveThreadStat = 0 Then
-            RecieveThread = New Thread(New ThreadStart(AddressOf RecieveProc))
-            RecieveThread.Start()
+        If ReceiveThreadStat = 0 Then
+            ReceiveThread = New Thread(New ThreadStart(AddressOf ReceiveProc))
+            ReceiveThread.Start()
         End If
     End Sub
 
@@ -129,9 +129,9 @@ Public Class Socksc
 
         If Not m_RxBuffer Is Nothing AndAlso m_RxBuffer.Length > 0 Then
 
-            ' m_RxBuffer is guarded by locking RecieveThread, which is the same lock the receive
+            ' m_RxBuffer is guarded by locking ReceiveThread, which is the same lock the receive
             ' loop holds while appending.
-            Monitor.Enter(RecieveThread)
+            Monitor.Enter(ReceiveThread)
 
             ReDim newrec((m_RxBuffer.Length - 1))
             m_RxBuffer.CopyTo(newrec, 0)
@@ -139,7 +139,7 @@ Public Class Socksc
             For i = 1 To (newrec.Length - 1)
                 m_RxBuffer(i - 1) = newrec(i)
             Next
-            Monitor.Exit(RecieveThread)
+            Monitor.Exit(ReceiveThread)
 
             Return newrec(0)
 
@@ -160,12 +160,12 @@ Public Class Socksc
 
         If Not m_RxBuffer Is Nothing AndAlso m_RxBuffer.Length > 0 Then
 
-            Monitor.Enter(RecieveThread)
+            Monitor.Enter(ReceiveThread)
 
             ReDim newrec((m_RxBuffer.Length - 1))
             m_RxBuffer.CopyTo(newrec, 0)
             m_RxBuffer = Nothing
-            Monitor.Exit(RecieveThread)
+            Monitor.Exit(ReceiveThread)
 
             Dim sResult As String = ""
 
@@ -189,9 +189,9 @@ Public Class Socksc
     Public ReadOnly Property InBufferCount() As Int32
         Get
             If Not IsNothing(m_RxBuffer) Then
-                Monitor.Enter(RecieveThread)
+                Monitor.Enter(ReceiveThread)
                 InBufferCount = m_RxBuffer.Length
-                Monitor.Exit(RecieveThread)
+                Monitor.Exit(ReceiveThread)
             Else
                 Return 0
             End If
@@ -325,7 +325,7 @@ Public Class Socksc
                         Try
                             Engine.SocketsC(ps).clientSocket = listenSocket.Accept()
                             Engine.SocketsC(ps).clientSocket.Blocking = False
-                            Engine.SocketsC(ps).RecieveStart(4, 0)
+                            Engine.SocketsC(ps).ReceiveStart(4, 0)
 
                         Catch e As Exception
                             LastError = 4
@@ -351,7 +351,7 @@ Public Class Socksc
                         listenSocket.Close()
                     Catch e As Exception
                     End Try
-                    RecieveStart(4, 0)
+                    ReceiveStart(4, 0)
                     Monitor.Exit(ListenThread)
                     ListenThreadStat = 0
                     Exit Sub
@@ -388,7 +388,7 @@ Public Class Socksc
                         Try
                             Engine.SocketsC(ps).clientSocket = listenSocket.Accept()
                             Engine.SocketsC(ps).clientSocket.Blocking = False
-                            Engine.SocketsC(ps).RecieveStart(4, 0)
+                            Engine.SocketsC(ps).ReceiveStart(4, 0)
 
                         Catch e As Exception
                             Engine.SocketsC(ps).State = 0
@@ -401,7 +401,7 @@ Public Class Socksc
             Else
                 Try
                     clientSocket = listenSocket.Accept()
-                    RecieveStart(4, 0)
+                    ReceiveStart(4, 0)
                     Exit While
                 Catch
                 End Try
@@ -416,23 +416,23 @@ Public Class Socksc
         ListenThreadStat = 0
     End Sub
 
-    Private Sub RecieveProc()
+    Private Sub ReceiveProc()
         Dim returncode As Int32
         Dim poll2 As Boolean
         Dim oversize As Int32
 
         Dim poll1 As Boolean = True
 
-        RecieveThreadStat = 1
+        ReceiveThreadStat = 1
         ' This holds 5002 bytes, and one Receive reads at most 5000 of them.
         ReDim recv(5001)
         returncode = 0
 
         ' Clears bytes left over from a previous connection.
         If Not m_RxBuffer Is Nothing AndAlso m_RxBuffer.Length > 0 Then
-            Monitor.Enter(RecieveThread)
+            Monitor.Enter(ReceiveThread)
             m_RxBuffer = Nothing
-            Monitor.Exit(RecieveThread)
+            Monitor.Exit(ReceiveThread)
         End If
 
         clientSocket.Blocking = True
@@ -466,7 +466,7 @@ Public Class Socksc
 
 
             If returncode > 0 Then
-                Monitor.Enter(RecieveThread)
+                Monitor.Enter(ReceiveThread)
                 Dim sbufsize As Int32 = 0
                 If Not IsNothing(m_RxBuffer) Then
                     sbufsize = m_RxBuffer.Length
@@ -486,7 +486,7 @@ Public Class Socksc
                     ReDim Preserve m_RxBuffer(sbufsize + returncode - 1)
                     Array.Copy(recv, 0, m_RxBuffer, sbufsize, returncode)
                 End If
-                Monitor.Exit(RecieveThread)
+                Monitor.Exit(ReceiveThread)
             End If
             Thread.Sleep(1)
         End While
@@ -499,8 +499,8 @@ Public Class Socksc
         End Try
 
         State = 0
-        ' Resetting this lets RecieveStart launch a new receive thread.
-        RecieveThreadStat = 0
+        ' Resetting this lets ReceiveStart launch a new receive thread.
+        ReceiveThreadStat = 0
 
     End Sub
 
@@ -544,7 +544,7 @@ Public Class Socksc
                     Try
                         clientSocket.Connect(EP)
                         If clientSocket.Connected = True Then
-                            RecieveStart(4, 0)
+                            ReceiveStart(4, 0)
                             StateCommand = 0
                         Else
                             LastError = 2
@@ -570,8 +570,8 @@ Public Class Socksc
     Private m_Priority As Int32 = 5
     Public recv As Byte()
 
-    Public RecieveThreadStat As Int32 = 0
-    Public RecieveThread As Thread
+    Public ReceiveThreadStat As Int32 = 0
+    Public ReceiveThread As Thread
 
     Public ListenThreadStat As Int32 = 0
 
