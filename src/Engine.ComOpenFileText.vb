@@ -167,7 +167,7 @@ ErrorHandler:
                     ' covers the bytesin bytes the read gave, for example 10 gives indices 0..9.
                     ReDim bytesout(ik)
                     Try
-                        bytesin = CInt(FileIO(fileid).BR.Read(bytesout, 0, ik).ToString)
+                        bytesin = FileIO(fileid).BR.Read(bytesout, 0, ik)
                         stemp = ""
                         textout = New System.Text.StringBuilder
                         For i = 0 To bytesin - 1
@@ -413,7 +413,7 @@ ErrorHandler:
                 Try
                     ' The resource name is built as the assembly's simple name, a dot, then fname,
                     ' for example "App" and "data.txt" give "App.data.txt".
-                    aname = System.Reflection.Assembly.Load(resn).GetName.Name.ToString
+                    aname = System.Reflection.Assembly.Load(resn).GetName.Name
                     sr = System.Reflection.Assembly.Load(resn).GetManifestResourceStream(aname & "." & fname)
                     ' A missing resource returns "" rather than "-1".
                     If sr Is Nothing Then

@@ -37,7 +37,7 @@ Partial Module Engine
                             Try
                                 FileIO(t).SR = File.OpenText(tstr)
                                 FileIO(t).Status = 1
-                                runfile2 = "1"
+                                runfile2 = 1
                             Catch
                                 runfile2 = 0
                             End Try
@@ -654,10 +654,7 @@ Partial Module Engine
 
 
     Public Function runlen(ByVal curprog As EngineObj.progdef) As Integer
-        Dim t As Integer
-        t = getstringvalue(curprog, 0).Length
-
-        Return t
+        Return getstringvalue(curprog, 0).Length
     End Function
 
 
@@ -740,7 +737,6 @@ Partial Module Engine
 
 
     Public Function cvthttp(ByVal tstr As String) As String
-        Dim outstr As String = ""
         Dim ch As Integer
         Dim buf As String
         Dim ilen As Integer
@@ -765,8 +761,7 @@ Partial Module Engine
 
             sb.Append(Chr(ch))
         Next
-        outstr = sb.ToString
-        Return outstr
+        Return sb.ToString
     End Function
 
 

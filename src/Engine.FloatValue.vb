@@ -511,7 +511,7 @@ Partial Module Engine
                             If psd.Length > 0 Then
                                 ' Character code of the first character, e.g. "ABC" gives 65; an
                                 ' empty string gives 0.
-                                f = CSng(Asc(Mid(psd, 1, 1)).ToString)
+                                f = Asc(Mid(psd, 1, 1))
                             Else
                                 f = 0
                             End If

@@ -11,7 +11,6 @@ Partial Module Engine
     Function runfromfloat(ByVal curprog As EngineObj.progdef) As Single
         Dim vals() As Byte
         Dim t As Single
-        Dim retval As Single
         Dim v1type As Integer
         Dim v1loc As Integer
         Dim v2type As Integer
@@ -52,8 +51,7 @@ Partial Module Engine
             Case 2 : curprog.setfloatvarbvalue(v4loc, vals(3))
             Case 3 : curprog.setstringvarbvalue(v4loc, vals(3).ToString)
         End Select
-        retval = t
-        Return retval
+        Return t
     End Function
     ''' <summary>
     ''' vartype and varloc come straight from the code stream, so the target must be a variable: 1
@@ -88,7 +86,7 @@ Partial Module Engine
         varloc = curprog.getcodeinc()
         Select Case vartype
             Case 1 : t = curprog.getintvarbvalue(varloc) : t += 1 : curprog.setintvarbvalue(varloc, t) : runincF = Convert.ToSingle(t)
-            Case 2 : s = curprog.getfloatvarbvalue(varloc) : s += 1 : curprog.setfloatvarbvalue(varloc, s) : Return CSng(s)
+            Case 2 : s = curprog.getfloatvarbvalue(varloc) : s += 1 : curprog.setfloatvarbvalue(varloc, s) : Return s
             Case 3 : ds = curprog.getstringvarbvalue(varloc) : d = Convert.ToDouble(ds) : d += 1 : ds = d.ToString : curprog.setstringvarbvalue(varloc, ds) : Return Convert.ToSingle(ds)
         End Select
     End Function
@@ -107,7 +105,7 @@ Partial Module Engine
         Select Case vartype
             Case 1 : t = curprog.getintvarbvalue(varloc) : t += 1 : curprog.setintvarbvalue(varloc, t) : runincS = t.ToString
             Case 2 : s = curprog.getfloatvarbvalue(varloc) : s += 1 : curprog.setfloatvarbvalue(varloc, s) : Return s.ToString
-            Case 3 : ds = curprog.getstringvarbvalue(varloc) : d = Convert.ToDouble(ds) : d += 1 : ds = d.ToString : curprog.setstringvarbvalue(varloc, ds) : Return ds.ToString
+            Case 3 : ds = curprog.getstringvarbvalue(varloc) : d = Convert.ToDouble(ds) : d += 1 : ds = d.ToString : curprog.setstringvarbvalue(varloc, ds) : Return ds
         End Select
     End Function
     Function rundec(ByVal curprog As EngineObj.progdef) As Integer 'decreases an intvarb.
@@ -137,7 +135,7 @@ Partial Module Engine
         Select Case vartype
             Case 1 : t = curprog.getintvarbvalue(varloc) : t -= 1 : curprog.setintvarbvalue(varloc, t) : Return t.ToString
             Case 2 : s = curprog.getfloatvarbvalue(varloc) : s -= 1 : curprog.setfloatvarbvalue(varloc, s) : Return s.ToString
-            Case 3 : ds = curprog.getstringvarbvalue(varloc) : d = Convert.ToDouble(ds) : d -= 1 : ds = d.ToString : curprog.setstringvarbvalue(varloc, ds) : Return ds.ToString
+            Case 3 : ds = curprog.getstringvarbvalue(varloc) : d = Convert.ToDouble(ds) : d -= 1 : ds = d.ToString : curprog.setstringvarbvalue(varloc, ds) : Return ds
         End Select
     End Function
     Function rundecF(ByVal curprog As EngineObj.progdef) As Single 'decreases an intvarb.
@@ -151,7 +149,7 @@ Partial Module Engine
         varloc = curprog.getcodeinc()
         Select Case vartype
             Case 1 : t = curprog.getintvarbvalue(varloc) : t -= 1 : curprog.setintvarbvalue(varloc, t) : rundecF = Convert.ToSingle(t)
-            Case 2 : s = curprog.getfloatvarbvalue(varloc) : s -= 1 : curprog.setfloatvarbvalue(varloc, s) : Return CSng(s)
+            Case 2 : s = curprog.getfloatvarbvalue(varloc) : s -= 1 : curprog.setfloatvarbvalue(varloc, s) : Return s
             Case 3 : ds = curprog.getstringvarbvalue(varloc) : d = Convert.ToDouble(ds) : d -= 1 : ds = d.ToString : curprog.setstringvarbvalue(varloc, ds) : Return Convert.ToSingle(ds)
         End Select
     End Function
@@ -318,7 +316,6 @@ Partial Module Engine
         Dim lengthloc As Integer
         Dim currchar As Integer
         Dim headinc As Integer
-        Dim headin As Integer
         Dim tomatch As Integer
         Dim varline As Integer
         Dim srcport As Integer         'leftout until com string stuff is sorted
@@ -387,7 +384,6 @@ Partial Module Engine
         Dim lengthloc As Integer
         Dim currchar As Integer
         Dim headinc As Integer
-        Dim headin As Integer
         Dim tomatch As Integer
         Dim varline As Integer
         Dim matchto As Integer
@@ -601,9 +597,7 @@ Partial Module Engine
             SerialIO(portno).Purge()
             success = False
         Else
-            Dim newmode As Integer
-            newmode = sustype
-            SerialIO(portno).OpenMode = newmode
+            SerialIO(portno).OpenMode = sustype
             success = 1
         End If
         Return success
@@ -713,7 +707,6 @@ ErrorHandler:
     Function runcomS(ByVal curprog As EngineObj.progdef) As String
         Dim z As Integer
         Dim dstring As String
-        Dim dstring2 As String
         Dim srcport As Integer
         Dim waittime As Integer
         Try
@@ -813,7 +806,6 @@ ErrorHandler:
     Function runcomI(ByVal curprog As EngineObj.progdef) As Integer
         Dim z As Integer
         Dim dstring As String
-        Dim dstring2 As String
         Dim srcport As Integer
         Dim waittime As Integer
         Try

@@ -107,7 +107,7 @@ Partial Module Engine
                     lastop = Val(curprog.readstringvarbvalue(0))
                     GoTo doneop
                 Case EngineObj.TokenEnum.ZINTVARB
-                    lastop = CInt(curprog.readintvarbvalue(0))
+                    lastop = curprog.readintvarbvalue(0)
                     GoTo doneop
                 Case EngineObj.TokenEnum.ZEOLCRLF
                     curprog.cmdstat = 8
@@ -207,7 +207,7 @@ Partial Module Engine
                             ' An empty string gives 0 rather than failing on Asc.
                             tstring = getstringvalue(curprog, 0)
                             If tstring.Length > 0 Then
-                                lastop = Asc(Mid(tstring, 1, 1)).ToString
+                                lastop = Asc(Mid(tstring, 1, 1))
                             Else
                                 lastop = 0
                             End If

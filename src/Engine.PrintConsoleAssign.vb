@@ -863,7 +863,7 @@ errorhandler:
 			' tbuffer names the assembly and file names the resource. The resource name is the
 			' assembly's simple name, a dot, then file. Any load failure or a missing resource
 			' ends the Sub without playing.
-			Dim cname As String = System.Reflection.Assembly.Load(tbuffer).GetName.Name.ToString
+			Dim cname As String = System.Reflection.Assembly.Load(tbuffer).GetName.Name
 			stream = System.Reflection.Assembly.Load(tbuffer).GetManifestResourceStream(cname & "." & file)
 			If stream Is Nothing Then
 				Exit Sub

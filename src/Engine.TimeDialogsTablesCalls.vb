@@ -19,8 +19,6 @@ Partial Module Engine
     ''' </summary>
     Public Function rungettime(ByVal curprog As EngineObj.progdef) As String
         Dim idx As Integer
-        Dim s As String
-        Dim i As Integer
         Dim rslt As Double
         Dim tstr() As String
         Dim tspan As TimeSpan
@@ -34,12 +32,10 @@ Partial Module Engine
                 ' Resets the baseline that rungettics subtracts from, so later tick counts start
                 ' from this call.
                 EngineObj.globaltics = GetMegaTicks(1)
-                s = System.DateTime.Now.Ticks.ToString
-                Return (s)
+                Return (System.DateTime.Now.Ticks.ToString)
 
             Case -1 'long timer
-                s = System.DateTime.Now.Ticks.ToString
-                Return (s)
+                Return (System.DateTime.Now.Ticks.ToString)
 
             ' Unpadded fields, so 9:05:03 comes out as "9:5:3"; selector 1 pads it to "09:05:03".
             Case 0
@@ -53,11 +49,11 @@ Partial Module Engine
 
             Case 1
                 ReDim tstr(4)
-                tstr(0) = Format(SystemNow().Hour, "00").ToString
+                tstr(0) = Format(SystemNow().Hour, "00")
                 tstr(1) = ":"
-                tstr(2) = Format(SystemNow().Minute, "00").ToString
+                tstr(2) = Format(SystemNow().Minute, "00")
                 tstr(3) = ":"
-                tstr(4) = Format(SystemNow().Second, "00").ToString
+                tstr(4) = Format(SystemNow().Second, "00")
                 Return (String.Concat(tstr))
 
             Case 2  'Greenwhich Mean Time
@@ -69,24 +65,16 @@ Partial Module Engine
                 Return (rslt.ToString)
 
             Case 4
-                i = SystemNow().Hour
-                s = i.ToString
-                Return (s)
+                Return (SystemNow().Hour.ToString)
 
             Case 5
-                i = SystemNow().Minute
-                s = i.ToString
-                Return (s)
+                Return (SystemNow().Minute.ToString)
 
             Case 6
-                i = SystemNow().Second
-                s = i.ToString
-                Return (s)
+                Return (SystemNow().Second.ToString)
 
             Case 7
-                i = SystemNow().Millisecond
-                s = i.ToString
-                Return (s)
+                Return (SystemNow().Millisecond.ToString)
 
             Case Else
                 ' Any selector not listed falls through to TimeOfDay, which includes fractional
@@ -103,9 +91,7 @@ Partial Module Engine
     ''' </summary>
     Public Function rungetdate(ByVal curprog As EngineObj.progdef) As String
         Dim valtype As Integer
-        Dim s As String
         Dim tstr() As String
-        Dim i As Integer
 
         valtype = getvalue(curprog, 0)
 
@@ -122,56 +108,48 @@ Partial Module Engine
 
             Case 1
                 ReDim tstr(4)
-                tstr(0) = Format(SystemNow().Year, "0000").ToString
+                tstr(0) = Format(SystemNow().Year, "0000")
                 tstr(1) = "-"
-                tstr(2) = Format(SystemNow().Month, "00").ToString
+                tstr(2) = Format(SystemNow().Month, "00")
                 tstr(3) = "-"
-                tstr(4) = Format(SystemNow().Day, "00").ToString
+                tstr(4) = Format(SystemNow().Day, "00")
                 Return (String.Concat(tstr))
 
             Case 2
                 ReDim tstr(4)
-                tstr(0) = Format(SystemNow().Month, "00").ToString
+                tstr(0) = Format(SystemNow().Month, "00")
                 tstr(1) = "/"
-                tstr(2) = Format(SystemNow().Day, "00").ToString
+                tstr(2) = Format(SystemNow().Day, "00")
                 tstr(3) = "/"
                 ' Subtracts 2000 from the year, so this gives two digits only for years 2000 to
                 ' 2099.
-                tstr(4) = Format(SystemNow().Year - 2000, "00").ToString
+                tstr(4) = Format(SystemNow().Year - 2000, "00")
                 Return (String.Concat(tstr))
 
             Case 3
                 ReDim tstr(4)
-                tstr(0) = Format(SystemNow().Month, "00").ToString
+                tstr(0) = Format(SystemNow().Month, "00")
                 tstr(1) = "/"
-                tstr(2) = Format(SystemNow().Day, "00").ToString
+                tstr(2) = Format(SystemNow().Day, "00")
                 tstr(3) = "/"
-                tstr(4) = Format(SystemNow().Year, "0000").ToString
+                tstr(4) = Format(SystemNow().Year, "0000")
                 Return (String.Concat(tstr))
 
             Case 4
-                i = SystemNow().Year
-                s = i.ToString
-                Return (s)
+                Return (SystemNow().Year.ToString)
 
             Case 5
-                i = SystemNow().Month
-                s = i.ToString
-                Return (s)
+                Return (SystemNow().Month.ToString)
 
             Case 6
-                i = SystemNow().Day
-                s = i.ToString
-                Return (s)
+                Return (SystemNow().Day.ToString)
 
             Case 7
                 Return (SystemNow().DayOfWeek.ToString)
 
 
             Case 8
-                i = SystemNow().DayOfYear
-                s = i.ToString
-                Return (s)
+                Return (SystemNow().DayOfYear.ToString)
 
             Case Else
                 Return (SystemNow().ToString)
@@ -194,21 +172,13 @@ Partial Module Engine
     End Function
 
     Public Function doruncolorbox(ByVal curprog As EngineObj.progdef) As String
-        Dim idx As Integer
-        Dim msg As String
-        Dim s As String
-        s = ""
-        Return (s)
+        Return ("")
 
 
     End Function
 
     Public Function dorunappinfo(ByVal curprog As EngineObj.progdef) As String
-        Dim idx As Integer
-        Dim msg As String
-        Dim s As String
-        s = ""
-        Return (s)
+        Return ("")
 
 
     End Function
@@ -224,43 +194,42 @@ Partial Module Engine
         Dim defstr As String
         Dim defx As Integer
         Dim defy As Integer
-        Dim result As String
 
         msg = getstringvalue(curprog, 0)
 
         If curprog.cmdstat <> 0 Then
-            Return (CStr(InputBox(msg, "", "", -1, -1)))
+            Return (InputBox(msg, "", "", -1, -1))
         End If
 
         deftitle = getstringvalue(curprog, 0)
 
         If curprog.cmdstat <> 0 Then
-            Return (CStr(InputBox(msg, deftitle, "", -1, -1)))
+            Return (InputBox(msg, deftitle, "", -1, -1))
         End If
 
         defstr = getstringvalue(curprog, 0)
 
         If curprog.cmdstat <> 0 Then
-            Return (CStr(InputBox(msg, deftitle, defstr, -1, -1)))
+            Return (InputBox(msg, deftitle, defstr, -1, -1))
         End If
 
         defx = getvalue(curprog, 0)
 
         If curprog.cmdstat <> 0 Then
-            Return (CStr(InputBox(msg, deftitle, defstr, defx, -1)))
+            Return (InputBox(msg, deftitle, defstr, defx, -1))
         End If
 
         defy = getvalue(curprog, 0)
 
         If curprog.cmdstat <> 0 Then
-            Return (CStr(InputBox(msg, deftitle, defstr, defx, defy)))
+            Return (InputBox(msg, deftitle, defstr, defx, defy))
         Else
             ' Arguments beyond the fifth keep replacing defy, so the last one read becomes y.
             While 1 = 1
                 defy = getvalue(curprog, 0)
 
                 If curprog.cmdstat <> 0 Then
-                    Return (CStr(InputBox(msg, deftitle, defstr, defx, defy)))
+                    Return (InputBox(msg, deftitle, defstr, defx, defy))
                 End If
             End While
 
@@ -286,27 +255,26 @@ Partial Module Engine
         opts = getvalue(curprog, 0)
 
         If curprog.cmdstat <> 0 Then
-            Return (CType(MsgBox(msg, opts), Integer))
+            Return (MsgBox(msg, opts))
         End If
 
         title = getstringvalue(curprog, 0)
 
         If curprog.cmdstat <> 0 Then
-            Return (CType(MsgBox(msg, opts, title), Integer))
+            Return (MsgBox(msg, opts, title))
         End If
 
         While 1 = 1
             opts = getvalue(curprog, 0)
 
             If curprog.cmdstat <> 0 Then
-                Return (CType(MsgBox(msg, opts, title), Integer))
+                Return (MsgBox(msg, opts, title))
             End If
         End While
 
     End Function
 
     Public Function runrandom(ByVal curprog As EngineObj.progdef) As Integer
-        Dim rc As Integer
         Dim lowval As Integer
         Dim hival As Integer
 
@@ -416,9 +384,7 @@ Partial Module Engine
     ''' Returns the next code word as it stands, without evaluating it.
     ''' </summary>
     Public Function rungetlabel(ByVal curprog As EngineObj.progdef) As Integer
-        Dim idx As Integer
-        idx = curprog.getcodeinc()
-        Return (idx)
+        Return (curprog.getcodeinc())
     End Function
 
     Public Function runpeek(ByVal curprog As EngineObj.progdef) As Integer
@@ -592,10 +558,8 @@ Partial Module Engine
         Dim retval As Integer
         Dim testval As String
         Dim mincmd As Integer
-        Dim idx As Integer
         Dim entry As String
         Dim lstat As Integer
-        Dim tret As Integer
         Dim origcodepos As Integer
 
         retval = getvalue(curprog, 0)
@@ -668,7 +632,6 @@ Partial Module Engine
         Dim argtype As Integer
         Dim curloc As Integer
         Dim idxloc As Integer
-        Dim idx2 As Integer
         Dim tint As Integer
         Dim tflt As Single
         Dim tstr As String
@@ -747,11 +710,9 @@ Partial Module Engine
         Dim retval As Integer
         Dim testval As Integer
         Dim cmdidx As Integer
-        Dim idx As Integer
         Dim idx2 As Integer
         Dim chk As Integer
         Dim chk2 As Integer
-        Dim tstat As Integer
 
 
         retval = getvalue(curprog, 0)
@@ -791,7 +752,6 @@ Partial Module Engine
         Dim mincmd As Integer
         Dim idx As Integer
         Dim idx2 As Integer
-        Dim tstat As Integer
 
         retval = getvalue(curprog, 0)
         testval = getvalue(curprog, 0)
@@ -851,7 +811,6 @@ Partial Module Engine
     ''' fails.
     ''' </summary>
     Public Sub runapplication(ByVal curprog As EngineObj.progdef)
-        Dim csc As String
         Dim cpath As String
         Dim startStr As String
         Dim pi As ProcessInfo

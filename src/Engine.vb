@@ -891,7 +891,7 @@ sockerror:
     End Function
 
     Function procsockdata2(ByVal curprog As progdef, ByVal cmd As Integer) As Integer
-        Dim sockport, sval, lindex As Integer
+        Dim sockport, lindex As Integer
 
         sockport = getvalue(curprog, 0)
 
@@ -909,10 +909,7 @@ sockerror:
                 Return SocketsC(sockport).InBufferCount
 
             Case 665 'last error
-
-
-                sval = SocketsC(sockport).LastError
-                Return CInt(sval.ToString)
+                Return SocketsC(sockport).LastError
             ' Returns the lowest socket number, starting at the given one, that is in state 4 and
             ' has received data; -1 if there is none.
             Case 670 'findactivesocket
@@ -995,10 +992,7 @@ sockerror:
 
 
     Function runclipget(ByVal curprog As progdef) As String
-        Dim stemp As String
-
-        stemp = ZeusWindowForm.dopaste()
-        Return stemp
+        Return ZeusWindowForm.dopaste()
 
     End Function
 
@@ -1009,9 +1003,7 @@ sockerror:
     ''' </summary>
     Function runtofloat(ByVal curprog As progdef) As Single
         Dim b1, b2, b3, b4 As Integer
-        Dim sval As Single
         Dim bytes(4) As Byte
-        Dim rval As Single
 
 
         b1 = getvalue(curprog, 0)
@@ -1023,10 +1015,7 @@ sockerror:
         bytes(2) = CByte(b3)
         bytes(3) = CByte(b4)
         ' Only bytes 0 to 3 are read; the fifth array element is unused.
-        sval = System.BitConverter.ToSingle(bytes, 0)
-        rval = sval
-
-        Return rval
+        Return System.BitConverter.ToSingle(bytes, 0)
 
     End Function
     Dim tplaybuffer(1) As Byte

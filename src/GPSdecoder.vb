@@ -35,7 +35,6 @@ Public Class GPSdecoder
     ''' </summary>
     Public ReadOnly Property GPSlatitudedec() As Integer
         Get
-            Dim x As Double
             SyncLock Me
                 If m_Latitude.Length > 7 And m_Longitude.Length > 8 Then
                     Dim DDegree As String
@@ -44,8 +43,7 @@ Public Class GPSdecoder
                     DDegree = Mid(m_Latitude, 1, 2)
                     Dminutes = Mid(m_Latitude, 3, 99)
                     deg = Val(DDegree) + Val(Dminutes) / 60
-                    x = CInt(deg * (1000000))
-                    Return x
+                    Return CInt(deg * (1000000))
                 Else
                     Return 0
                 End If
@@ -59,7 +57,6 @@ Public Class GPSdecoder
     ''' </summary>
     Public ReadOnly Property GPSlongitudedec() As Integer
         Get
-            Dim x As Double
             SyncLock Me
                 If m_Longitude.Length > 8 Then
                     Dim DDegree As String
@@ -68,8 +65,7 @@ Public Class GPSdecoder
                     DDegree = Mid(m_Longitude, 1, 3)
                     Dminutes = Mid(m_Longitude, 4, 99)
                     deg = Val(DDegree) + Val(Dminutes) / 60
-                    x = CInt(deg * (1000000))
-                    Return x
+                    Return CInt(deg * (1000000))
                 Else
                     Return 0
                 End If
@@ -107,11 +103,8 @@ Public Class GPSdecoder
                     Dim dist As Integer
                     dist = CInt(x1 * (5280))
 
-                    m_GPSunitlat = (m_GPSunitlat)
                     If m_LatitudeHemisphere = "S" Then
                         m_GPSunitlat = (m_GPSunitlat) * -1
-                    Else
-                        m_GPSunitlat = (m_GPSunitlat)
                     End If
                     ' In these grid units east is negative and west positive, unlike
                     ' DecimalLongitude.

@@ -295,7 +295,6 @@ Public Class KRDB
     End Property
 
     Function AddCurrentRecord() As Integer
-        Dim RecordStatus As Byte = 0
         Dim i As Integer
         Dim TempIndex As Integer
         Dim NewRecord As Byte = 1
@@ -355,7 +354,6 @@ Public Class KRDB
     ''' before the write, and index entries can be stored first.
     ''' </summary>
     Sub AddCurrentRecordToEnd()
-        Dim RecordStatus As Byte = 0
         Dim TempIndex As Integer
         Dim NewRecord As Byte = 1
         If FileOpen = 0 Then Exit Sub
@@ -384,7 +382,6 @@ Public Class KRDB
     End Sub
 
     Sub WriteCurrentRecord(ByVal Record As Integer)
-        Dim RecordStatus As Byte = 0
         Dim TempIndex As Integer
         Dim NewRecord As Byte = 1
         If Record < 1 Then Exit Sub
@@ -416,9 +413,7 @@ Public Class KRDB
     Function ReadRecord(ByVal Record As Integer) As Integer
         Dim RecordStatus As Byte 'The first byte of a record in the KRDB is the delete status
         Dim TempIndex As Integer
-        Dim NewRecord As Byte
 
-        Dim TempStr As String
 
         'Return 0 if out of bounds
         If Record < 1 Then Exit Function
@@ -436,7 +431,6 @@ Public Class KRDB
                 Select Case FieldType(TempIndex)
 
                     Case 1
-                        TempStr = CurRecordStrings(TempIndex)
                         ' Clear string data
                         CurRecordStrings(TempIndex) = ""
                     Case 2
@@ -461,7 +455,6 @@ Public Class KRDB
                 Select Case FieldType(TempIndex)
 
                     Case 1
-                        TempStr = CurRecordStrings(TempIndex)
                         ' Clear string data
                         CurRecordStrings(TempIndex) = ""
                     Case 2
@@ -481,7 +474,6 @@ Public Class KRDB
                 Select Case FieldType(TempIndex)
 
                     Case 1
-                        TempStr = CurRecordStrings(TempIndex)
                         ' String data is read from file
                         CurRecordStrings(TempIndex) = Replace(RecordRead.ReadString, Chr(0), "")
                     Case 2
@@ -526,8 +518,6 @@ Public Class KRDB
     ''' </summary>
     Sub DeleteRecord(ByVal Record As Integer)
         ' Delete Current record
-        Dim RecordStatus As Byte = 0
-        Dim TempIndex As Integer
         Dim NewRecord As Byte = 0
         If Record < 1 Then Exit Sub
         If FileOpen = 0 Then Exit Sub

@@ -212,11 +212,9 @@ Partial Public Class MainForm
         m_msg.Msg = WM_PASTE
         MessageWindow.SendMessage(m_msg)
 
-        Dim dstr As String
         ' SendMessage returns only after the paste is handled, so ClipBox already holds the
         ' clipboard text here.
-        dstr = ClipBox.Text
-        Return dstr
+        Return ClipBox.Text
     End Function
 #End Region
     '====================================

@@ -22,11 +22,9 @@ Module RunTimeStuff
         Else
             ' "And" evaluates both calls; if either fails, the tick count is used instead.
             If QueryPerformanceCounter(counter) And QueryPerformanceFrequency(frequency) Then
-                Dim milliseconds As Int64
                 ' "/" divides as Double before CLng rounds: counter 7,159,090 at frequency
                 ' 3,579,545 gives 2000 ms.
-                milliseconds = CLng((counter / (frequency / 1000)))
-                ticks = milliseconds
+                ticks = CLng((counter / (frequency / 1000)))
             Else
                 ticks = Environment.TickCount
             End If

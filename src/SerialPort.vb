@@ -417,7 +417,6 @@ Public Class SerialPort
             m_RxBuffer.CopyTo(fbuf, 0)
             m_RxBuffer = Nothing
             System.Threading.Monitor.Exit(Me)
-            Dim res As String = ""
             Dim iw As Integer
             Dim md As New StringBuilder
             For iw = 0 To fbuf.Length - 1
@@ -425,8 +424,7 @@ Public Class SerialPort
                 ' the system code page.
                 md.Append(Chr(fbuf(iw)))
             Next
-            res = md.ToString()
-            Return res
+            Return md.ToString()
         End If
         Return ""
     End Function
@@ -457,7 +455,7 @@ Public Class SerialPort
     ''' </summary>
     Sub updatebuffers()
         If m_Handle <> INVALID_HANDLE_VALUE Then
-            Dim res As Integer = SetupComm(m_Handle, m_RXBufferSize, m_TXBufferSize)
+            SetupComm(m_Handle, m_RXBufferSize, m_TXBufferSize)
         End If
     End Sub
     ''' <summary>
@@ -477,7 +475,7 @@ Public Class SerialPort
             Timeouts.WriteTotalTimeoutMultiplier = 10
             Timeouts.WriteTotalTimeoutConstant = 100
 
-            Dim ires As Integer = SetCommTimeouts(m_Handle, Timeouts)
+            SetCommTimeouts(m_Handle, Timeouts)
         End If
     End Sub
     Public Sub Output(ByVal Value As String) 'write the serial port with a string

@@ -167,15 +167,12 @@ Public Class Socksc
             m_RxBuffer = Nothing
             Monitor.Exit(ReceiveThread)
 
-            Dim sResult As String = ""
-
             Dim strBuf As New Text.StringBuilder
 
             For i = 0 To (newrec.Length - 1)
                 strBuf.Append(Chr(newrec(i)))
             Next
-            sResult = strBuf.ToString
-            Return sResult
+            Return strBuf.ToString
 
         Else
             Return ""

@@ -455,7 +455,7 @@ Public Class ZeusForm
                 ' The resource name is the assembly's simple name, a dot, then the file name.
                 ' Assembly "Game" with file "ship.bmp" gives "Game.ship.bmp". A name with no
                 ' matching resource yields no stream, and the failure ends in the Catch.
-                Dim assy As String = System.Reflection.Assembly.Load(tresource).GetName().Name.ToString
+                Dim assy As String = System.Reflection.Assembly.Load(tresource).GetName().Name
                 Dim resourceStream As System.IO.Stream = System.Reflection.Assembly.Load(tresource).GetManifestResourceStream(assy & "." & tfile)
 
 
