@@ -89,8 +89,8 @@ Partial Module Engine
         ReDim ZWinForm.ZeusPolys(10)
         ZWinForm.tWordWrap = False
         ZWinForm.tMultiLine = True
-        ZWinForm.tAlign = 0
-        ZWinForm.tScroll = 0
+        ZWinForm.tAlign = HorizontalAlignment.Left
+        ZWinForm.tScroll = ScrollBars.None
         ZWinForm.UpdateAuto = 0
         ZWinForm.cls()
         ZWinForm.Reset()

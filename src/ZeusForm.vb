@@ -828,13 +828,12 @@ Public Class ZeusForm
 
     Public tWordWrap As Boolean = False
     Public tMultiLine As Boolean = True
-    Public tAlign As HorizontalAlignment = 0
+    Public tAlign As HorizontalAlignment = HorizontalAlignment.Left
     ''' <summary>
-    ''' HorizontalAlignment 0 is Left and ScrollBars 0 is None. These defaults are restored by
-    ''' Reset.
+    ''' These defaults are restored by Reset.
     ''' </summary>
-    Public tAlignL As ContentAlignment = 1
-    Public tScroll As ScrollBars = 0
+    Public tAlignL As ContentAlignment = ContentAlignment.TopLeft
+    Public tScroll As ScrollBars = ScrollBars.None
     Dim tg As Graphics
     ''' <summary>
     ''' Its default size of 240 x 268 must match the Size set in New. SetRes replaces this bitmap
@@ -1001,9 +1000,9 @@ Public Class ZeusForm
 
         tWordWrap = False
         tMultiLine = True
-        tAlign = 0
-        tAlignL = 1
-        tScroll = 0
+        tAlign = HorizontalAlignment.Left
+        tAlignL = ContentAlignment.TopLeft
+        tScroll = ScrollBars.None
         bmg.FillRectangle(BGBrush, 0, 0, sizex, sizey)
         Font = New Font(FontFamily.GenericMonospace, 8.25, FontStyle.Regular)
     End Sub
