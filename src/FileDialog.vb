@@ -21,12 +21,12 @@ Partial Public Class FileDialog
             Return mDialogType
         End Get
         Set(ByVal Value As Integer)
-            ' Only 1 gives save behaviour. Any other value is stored but acts as open.
+            ' Only SaveFile gives save behaviour. Any other value is stored but acts as open.
             Select Case Value
-                Case 0
+                Case Type.OpenFile
                     mDialogType = Value
                     ButAction.Text = "Open"
-                Case 1
+                Case Type.SaveFile
                     mDialogType = Value
                     ButAction.Text = "Save"
                 Case Else
@@ -246,7 +246,7 @@ DoneError:
 
         If Files.Items(Files.SelectedIndices(0)).SubItems(3).Text = "3" Then
             ' its a folder
-            If mDialogType = 0 Then FName.Text = "" : mFileName = ""
+            If mDialogType = Type.OpenFile Then FName.Text = "" : mFileName = ""
             mPath = Files.Items(Files.SelectedIndices(0)).SubItems(1).Text
             mFullPath = Files.Items(Files.SelectedIndices(0)).SubItems(2).Text
             mFolder = Files.Items(Files.SelectedIndices(0)).SubItems(0).Text
@@ -311,7 +311,7 @@ DoneError:
 
     Private Sub ButAction_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ButAction.Click
         Dim irslt As Integer
-        If mDialogType = 1 Then 'save filename
+        If mDialogType = Type.SaveFile Then 'save filename
             If FName.Text = "" Then
                 MsgBox("You must enter a File Name OR hit Cancel")
                 Exit Sub
