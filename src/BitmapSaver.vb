@@ -13,14 +13,14 @@ Public Class BitmapSaver
         Dim bitmap As Bitmap = CType(image, Bitmap)
 
         ' Each row is rounded up to a multiple of 4 bytes, so width 5 gives 15 + 3 = 18, And
-        ' -4 = 16. The total is the file size, not a height.
-        Dim iHeight As Integer = 54 + bitmap.Height * ((3 * bitmap.Width + 3) And -4)
-        Dim bmpArray As Byte() = New Byte(iHeight - 1) {}
+        ' -4 = 16.
+        Dim iFileSize As Integer = 54 + bitmap.Height * ((3 * bitmap.Width + 3) And -4)
+        Dim bmpArray As Byte() = New Byte(iFileSize - 1) {}
 
         bmpArray(0) = &H42
         bmpArray(1) = &H4D
 
-        Dim array As Byte() = BitConverter.GetBytes(iHeight)
+        Dim array As Byte() = BitConverter.GetBytes(iFileSize)
         bmpArray(2) = array(0)
         bmpArray(3) = array(1)
         bmpArray(4) = array(2)
@@ -47,7 +47,7 @@ Public Class BitmapSaver
 
         bmpArray(28) = 24
 
-        array = BitConverter.GetBytes(iHeight - 54)
+        array = BitConverter.GetBytes(iFileSize - 54)
         bmpArray(34) = array(0)
         bmpArray(35) = array(1)
         bmpArray(36) = array(2)
@@ -78,11 +78,11 @@ Public Class BitmapSaver
 
             Next
 
-            Dim num3 As Integer = (bitmap.Width * 3) Mod 4
+            Dim rowremainder As Integer = (bitmap.Width * 3) Mod 4
 
             ' Padding bytes are skipped and stay zero from the array's creation.
-            If (num3 <> 0) Then
-                k = k + (4 - num3)
+            If (rowremainder <> 0) Then
+                k = k + (4 - rowremainder)
             End If
 
         Next
