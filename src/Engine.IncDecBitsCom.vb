@@ -763,17 +763,17 @@ ErrorHandler:
                     If srcport < 1 Then srcport = 1
                     If srcport > 5 Then srcport = 5
                     waittime = getvalue(curprog, 0)
-                    ' A ComIWFB of 1 skips one wait and clears the flag. The operands are read
+                    ' A ComNoWait of 1 skips one wait and clears the flag. The operands are read
                     ' first, so the code position still moves past them. Here the function then
                     ' returns Nothing, where runcomI returns 0.
-                    If ComIWFB = 1 Then ComIWFB = 0 : Exit Function
+                    If ComNoWait = 1 Then ComNoWait = 0 : Exit Function
                     Return SerialIO(srcport).waitbyte(waittime).ToString
                 Case 514        'wait comreadword(portno,timeout) timeoutvalue if time outs occur
                     srcport = getvalue(curprog, 0)
                     If srcport < 1 Then srcport = 1
                     If srcport > 5 Then srcport = 5
                     waittime = getvalue(curprog, 0)
-                    If ComIWFB = 1 Then ComIWFB = 0 : Exit Function
+                    If ComNoWait = 1 Then ComNoWait = 0 : Exit Function
                     Return SerialIO(srcport).waitword(waittime).ToString
                 Case 516
                     srcport = getvalue(curprog, 0)
@@ -786,7 +786,7 @@ ErrorHandler:
                     If srcport > 5 Then srcport = 5
                     dstring = getstringvalue(curprog, 0)
                     waittime = getvalue(curprog, 0)
-                    If ComIWFB = 1 Then ComIWFB = 0 : Exit Function
+                    If ComNoWait = 1 Then ComNoWait = 0 : Exit Function
                     Return SerialIO(srcport).sendwaitbyte(dstring, waittime).ToString
                 Case 519    'com sendwaitword portno$,byte,timeout.... -3 time outs -2 no send_Port or 0-255 ok
                     srcport = getvalue(curprog, 0)
@@ -794,7 +794,7 @@ ErrorHandler:
                     If srcport > 5 Then srcport = 5
                     dstring = getstringvalue(curprog, 0)
                     waittime = getvalue(curprog, 0)
-                    If ComIWFB = 1 Then ComIWFB = 0 : Exit Function
+                    If ComNoWait = 1 Then ComNoWait = 0 : Exit Function
                     Return SerialIO(srcport).sendwaitword(dstring, waittime).ToString   'sendwaitword
                 Case Else : Exit Select
             End Select
@@ -863,14 +863,14 @@ ErrorHandler:
                     If srcport < 1 Then srcport = 1
                     If srcport > 5 Then srcport = 5
                     waittime = getvalue(curprog, 0)
-                    If ComIWFB = 1 Then ComIWFB = 0 : Exit Function
+                    If ComNoWait = 1 Then ComNoWait = 0 : Exit Function
                     Return SerialIO(srcport).waitbyte(waittime)
                 Case 514        'wait comreadword(portno,timeout) timeoutvalue if time outs occur
                     srcport = getvalue(curprog, 0)
                     If srcport < 1 Then srcport = 1
                     If srcport > 5 Then srcport = 5
                     waittime = getvalue(curprog, 0)
-                    If ComIWFB = 1 Then ComIWFB = 0 : Exit Function
+                    If ComNoWait = 1 Then ComNoWait = 0 : Exit Function
                     Return SerialIO(srcport).waitword(waittime)
                 Case 516
                     srcport = getvalue(curprog, 0)
@@ -883,7 +883,7 @@ ErrorHandler:
                     If srcport > 5 Then srcport = 5
                     dstring = getstringvalue(curprog, 0)
                     waittime = getvalue(curprog, 0)
-                    If ComIWFB = 1 Then ComIWFB = 0 : Exit Function
+                    If ComNoWait = 1 Then ComNoWait = 0 : Exit Function
                     Return SerialIO(srcport).sendwaitbyte(dstring, waittime)
                 Case 519    'com sendwaitword portno$,byte,timeout.... -3 time outs -2 no send_Port or 0-255 ok
                     srcport = getvalue(curprog, 0)
@@ -891,7 +891,7 @@ ErrorHandler:
                     If srcport > 5 Then srcport = 5
                     dstring = getstringvalue(curprog, 0)
                     waittime = getvalue(curprog, 0)
-                    If ComIWFB = 1 Then ComIWFB = 0 : Exit Function
+                    If ComNoWait = 1 Then ComNoWait = 0 : Exit Function
                     Return SerialIO(srcport).sendwaitword(dstring, waittime)
                 Case Else : Exit Function
             End Select

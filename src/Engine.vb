@@ -220,7 +220,7 @@ Partial Module Engine
     Public FormFlag As Integer = 0
     Public ConsoleFlag As Integer = 0
     Public AllButtons As Integer = 0
-    Public ComIWFB As Integer = 0
+    Public ComNoWait As Integer = 0
     Public GASlice As Integer = 25
 
     Sub pause(ByVal tvalue As Integer)
@@ -408,7 +408,7 @@ jbypass:
                         runif(curprog)
 
                     Case 12
-                        ComIWFB = 1
+                        ComNoWait = 1
 
                     Case 14
                         runfif(curprog)
