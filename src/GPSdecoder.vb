@@ -351,7 +351,6 @@ Public Class GPSdecoder
                 Try
                     UtcTime = CDate(UtcDateStr + " " + UtcTimeStr)
                 Catch ex As Exception
-                    Dim e As Exception = ex
                 End Try
 
                 Try
