@@ -303,7 +303,7 @@ Public Class GPSdecoder
 
     Private GPSBuffer As String
     Public Sub GPSStream(ByVal GPSData As String)
-        Dim GPRMC As String
+        Dim GPGGAString As String
         Dim GPRMCString As String
         Dim Delim1() As Char
         Dim RMCArray() As String
@@ -373,21 +373,21 @@ Public Class GPSdecoder
                 ' Southern latitudes are negative in the decimal value.
                 If LatitudeHemisphere = "S" Then m_DecimalLat = -1 * m_DecimalLat
 
-                Dim dotStr As Integer
+                Dim dotPos As Integer
 
                 ' The two digits before the dot are minutes and the rest is degrees, so this works
                 ' for both two- and three-digit degrees. A parse failure leaves the value at 0.
-                dotStr = Longitude.IndexOf(".")
+                dotPos = Longitude.IndexOf(".")
                 Try
-                    m_DecimalLon = CDbl(Longitude.Substring(0, dotStr - 2)) + CDbl(Longitude.Substring(dotStr - 2)) / 60
+                    m_DecimalLon = CDbl(Longitude.Substring(0, dotPos - 2)) + CDbl(Longitude.Substring(dotPos - 2)) / 60
                 Catch ex As Exception
                     m_DecimalLon = 0
                 End Try
 
                 If LongitudeHemisphere = "W" Then m_DecimalLon = -1 * m_DecimalLon
 
-                GPRMC = GPSBuffer.Substring(GPSBuffer.IndexOf("GPGGA"))
-                GGAArray = GPRMC.Split(Delim1)
+                GPGGAString = GPSBuffer.Substring(GPSBuffer.IndexOf("GPGGA"))
+                GGAArray = GPGGAString.Split(Delim1)
 
 
                 ' GGA field 7 is the satellite count and field 9 is the altitude.
