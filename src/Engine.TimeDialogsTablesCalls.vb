@@ -960,7 +960,6 @@ Partial Module Engine
         Dim maxint As Integer
         Dim maxfloat As Integer
         Dim maxstring As Integer
-        Dim sc1 As Integer
         Dim retval As Integer
         Dim HoldCurFunction As Integer
         Dim tmppos As Integer
@@ -991,7 +990,6 @@ Partial Module Engine
             curval = curprog.getcodeinc
             Select Case curval
                 Case 2  'getting a integer value to pass to called function
-                    sc1 = 2 ' sc1 is value param to be passed to called function
                     ' The argument is evaluated before CurFunction switches to the callee, so it
                     ' still sees the caller's value. The switch covers only the store.
                     intval = getvalue(curprog, 0)
@@ -1002,7 +1000,6 @@ Partial Module Engine
                     tempint = tempint + 1
 
                 Case 19  'getting a single value to pass to called function
-                    sc1 = 19 ' sc1 is value param to be passed to called function
                     fltval = getfloatvalue(curprog, 0)
                     HoldCurFunction = CurFunction
                     CurFunction = idx
@@ -1011,7 +1008,6 @@ Partial Module Engine
                     tempfloat = tempfloat + 1
 
                 Case 23 ' getting a string value to pass to called function
-                    sc1 = 23
                     strval = getstringvalue(curprog, 0)
                     HoldCurFunction = CurFunction
                     CurFunction = idx
@@ -1057,7 +1053,6 @@ Partial Module Engine
         Dim maxint As Integer
         Dim maxfloat As Integer
         Dim maxstring As Integer
-        Dim sc1 As Integer
         Dim retval As Integer
         Dim HoldCurFunction As Integer
         Dim tmppos As Integer
@@ -1086,7 +1081,6 @@ Partial Module Engine
             curval = curprog.getcodeinc
             Select Case curval
                 Case 2  'getting a integer value to pass to called function
-                    sc1 = 2 ' sc1 is value param to be passed to called function
                     intval = getvalue(curprog, 0)
                     HoldCurFunction = CurFunction
                     CurFunction = idx
@@ -1096,7 +1090,6 @@ Partial Module Engine
 
 
                 Case 19  'getting a single value to pass to called function
-                    sc1 = 19 ' sc1 is value param to be passed to called function
                     fltval = getfloatvalue(curprog, 0)
                     HoldCurFunction = CurFunction
                     CurFunction = idx
@@ -1105,7 +1098,6 @@ Partial Module Engine
                     tempfloat = tempfloat + 1
 
                 Case 23 ' getting a string value to pass to called function
-                    sc1 = 23
                     strval = getstringvalue(curprog, 0)
                     HoldCurFunction = CurFunction
                     CurFunction = idx
@@ -1150,7 +1142,6 @@ Partial Module Engine
         Dim maxint As Integer
         Dim maxfloat As Integer
         Dim maxstring As Integer
-        Dim sc1 As Integer
         Dim retval As Single
         Dim HoldCurFunction As Integer
         Dim tmppos As Integer
@@ -1179,7 +1170,6 @@ Partial Module Engine
             curval = curprog.getcodeinc
             Select Case curval
                 Case 2  'getting a integer value to pass to called function
-                    sc1 = 2 ' sc1 is value param to be passed to called function
                     intval = getvalue(curprog, 0)
                     HoldCurFunction = CurFunction
                     CurFunction = idx
@@ -1189,7 +1179,6 @@ Partial Module Engine
 
 
                 Case 19  'getting a single value to pass to called function
-                    sc1 = 19 ' sc1 is value param to be passed to called function
                     fltval = getfloatvalue(curprog, 0)
                     HoldCurFunction = CurFunction
                     CurFunction = idx
@@ -1198,7 +1187,6 @@ Partial Module Engine
                     tempfloat = tempfloat + 1
 
                 Case 23 ' getting a string value to pass to called function
-                    sc1 = 23
                     strval = getstringvalue(curprog, 0)
                     HoldCurFunction = CurFunction
                     CurFunction = idx
