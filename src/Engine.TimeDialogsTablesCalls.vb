@@ -954,9 +954,9 @@ Partial Module Engine
         Dim fltval As Single
         Dim strval As String
         Dim curval As Integer
-        Dim tempint As Integer
-        Dim tempfloat As Integer
-        Dim tempstring As Integer
+        Dim intcount As Integer
+        Dim floatcount As Integer
+        Dim stringcount As Integer
         Dim maxint As Integer
         Dim maxfloat As Integer
         Dim maxstring As Integer
@@ -965,9 +965,9 @@ Partial Module Engine
         Dim tmppos As Integer
 
         locvar = New EngineObj.progdef
-        tempint = 0
-        tempstring = 0
-        tempfloat = 0
+        intcount = 0
+        stringcount = 0
+        floatcount = 0
         idx = curprog.getcodeinc
         maxint = EngineObj.progdata.code(idx + 1) ' int value of total params to pass
         If (maxint > locvar.intvarbsindex) Then
@@ -995,25 +995,25 @@ Partial Module Engine
                     intval = getvalue(curprog, 0)
                     HoldCurFunction = CurFunction
                     CurFunction = idx
-                    locvar.setintvarbvalue(tempint, intval)
+                    locvar.setintvarbvalue(intcount, intval)
                     CurFunction = HoldCurFunction
-                    tempint = tempint + 1
+                    intcount = intcount + 1
 
                 Case 19  'getting a single value to pass to called function
                     fltval = getfloatvalue(curprog, 0)
                     HoldCurFunction = CurFunction
                     CurFunction = idx
-                    locvar.setfloatvarbvalue(tempfloat, fltval)
+                    locvar.setfloatvarbvalue(floatcount, fltval)
                     CurFunction = HoldCurFunction
-                    tempfloat = tempfloat + 1
+                    floatcount = floatcount + 1
 
                 Case 23 ' getting a string value to pass to called function
                     strval = getstringvalue(curprog, 0)
                     HoldCurFunction = CurFunction
                     CurFunction = idx
-                    locvar.setstringvarbvalue(tempstring, strval)
+                    locvar.setstringvarbvalue(stringcount, strval)
                     CurFunction = HoldCurFunction
-                    tempstring = tempstring + 1
+                    stringcount = stringcount + 1
 
                 Case Else
                     Exit While
@@ -1024,9 +1024,9 @@ Partial Module Engine
 
         ' Counts of arguments actually passed of each type, which may be fewer than the sizes
         ' above.
-        locvar.Passedfloats = tempfloat
-        locvar.Passedints = tempint
-        locvar.Passedstrings = tempstring
+        locvar.Passedfloats = floatcount
+        locvar.Passedints = intcount
+        locvar.Passedstrings = stringcount
 
         HoldCurFunction = CurFunction
         CurFunction = idx
@@ -1047,9 +1047,9 @@ Partial Module Engine
         Dim fltval As Single
         Dim strval As String
         Dim curval As Integer
-        Dim tempint As Integer
-        Dim tempfloat As Integer
-        Dim tempstring As Integer
+        Dim intcount As Integer
+        Dim floatcount As Integer
+        Dim stringcount As Integer
         Dim maxint As Integer
         Dim maxfloat As Integer
         Dim maxstring As Integer
@@ -1058,9 +1058,9 @@ Partial Module Engine
         Dim tmppos As Integer
 
         locvar = New EngineObj.progdef
-        tempint = 0
-        tempstring = 0
-        tempfloat = 0
+        intcount = 0
+        stringcount = 0
+        floatcount = 0
         idx = curprog.getcodeinc
         maxint = EngineObj.progdata.code(idx + 1) ' int value of total params to pass
         If (maxint > locvar.intvarbsindex) Then
@@ -1084,26 +1084,26 @@ Partial Module Engine
                     intval = getvalue(curprog, 0)
                     HoldCurFunction = CurFunction
                     CurFunction = idx
-                    locvar.setintvarbvalue(tempint, intval)
+                    locvar.setintvarbvalue(intcount, intval)
                     CurFunction = HoldCurFunction
-                    tempint = tempint + 1
+                    intcount = intcount + 1
 
 
                 Case 19  'getting a single value to pass to called function
                     fltval = getfloatvalue(curprog, 0)
                     HoldCurFunction = CurFunction
                     CurFunction = idx
-                    locvar.setfloatvarbvalue(tempfloat, fltval)
+                    locvar.setfloatvarbvalue(floatcount, fltval)
                     CurFunction = HoldCurFunction
-                    tempfloat = tempfloat + 1
+                    floatcount = floatcount + 1
 
                 Case 23 ' getting a string value to pass to called function
                     strval = getstringvalue(curprog, 0)
                     HoldCurFunction = CurFunction
                     CurFunction = idx
-                    locvar.setstringvarbvalue(tempstring, strval)
+                    locvar.setstringvarbvalue(stringcount, strval)
                     CurFunction = HoldCurFunction
-                    tempstring = tempstring + 1
+                    stringcount = stringcount + 1
 
                 Case Else
                     Exit While
@@ -1112,9 +1112,9 @@ Partial Module Engine
         End While
 
 
-        locvar.Passedfloats = tempfloat
-        locvar.Passedints = tempint
-        locvar.Passedstrings = tempstring
+        locvar.Passedfloats = floatcount
+        locvar.Passedints = intcount
+        locvar.Passedstrings = stringcount
 
         HoldCurFunction = CurFunction
         CurFunction = idx
@@ -1136,9 +1136,9 @@ Partial Module Engine
         Dim fltval As Single
         Dim strval As String
         Dim curval As Integer
-        Dim tempint As Integer
-        Dim tempfloat As Integer
-        Dim tempstring As Integer
+        Dim intcount As Integer
+        Dim floatcount As Integer
+        Dim stringcount As Integer
         Dim maxint As Integer
         Dim maxfloat As Integer
         Dim maxstring As Integer
@@ -1147,9 +1147,9 @@ Partial Module Engine
         Dim tmppos As Integer
 
         locvar = New EngineObj.progdef
-        tempint = 0
-        tempstring = 0
-        tempfloat = 0
+        intcount = 0
+        stringcount = 0
+        floatcount = 0
         idx = curprog.getcodeinc
         maxint = EngineObj.progdata.code(idx + 1) ' int value of total params to pass
         If (maxint > locvar.intvarbsindex) Then
@@ -1173,26 +1173,26 @@ Partial Module Engine
                     intval = getvalue(curprog, 0)
                     HoldCurFunction = CurFunction
                     CurFunction = idx
-                    locvar.setintvarbvalue(tempint, intval)
+                    locvar.setintvarbvalue(intcount, intval)
                     CurFunction = HoldCurFunction
-                    tempint = tempint + 1
+                    intcount = intcount + 1
 
 
                 Case 19  'getting a single value to pass to called function
                     fltval = getfloatvalue(curprog, 0)
                     HoldCurFunction = CurFunction
                     CurFunction = idx
-                    locvar.setfloatvarbvalue(tempfloat, fltval)
+                    locvar.setfloatvarbvalue(floatcount, fltval)
                     CurFunction = HoldCurFunction
-                    tempfloat = tempfloat + 1
+                    floatcount = floatcount + 1
 
                 Case 23 ' getting a string value to pass to called function
                     strval = getstringvalue(curprog, 0)
                     HoldCurFunction = CurFunction
                     CurFunction = idx
-                    locvar.setstringvarbvalue(tempstring, strval)
+                    locvar.setstringvarbvalue(stringcount, strval)
                     CurFunction = HoldCurFunction
-                    tempstring = tempstring + 1
+                    stringcount = stringcount + 1
 
                 Case Else
                     Exit While
@@ -1200,9 +1200,9 @@ Partial Module Engine
             End Select
 
         End While
-        locvar.Passedfloats = tempfloat
-        locvar.Passedints = tempint
-        locvar.Passedstrings = tempstring
+        locvar.Passedfloats = floatcount
+        locvar.Passedints = intcount
+        locvar.Passedstrings = stringcount
         HoldCurFunction = CurFunction
         CurFunction = idx
         Call runmain(locvar, 0)
